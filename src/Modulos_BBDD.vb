@@ -1,6 +1,17 @@
 Module Modulos_BBDD
 
     ''' <summary>
+    ''' Connection string for ADOconnection.OpenDatabase. Type 5 is the Access file
+    ''' sUnidad &amp; sDirectorio &amp; sNombre &amp; ".mdb" through Jet.
+    ''' </summary>
+    Public Function Sacar_String_Conexion(ByVal sUnidad As String, ByVal sDirectorio As String, ByVal sNombre As String, ByVal iTipo As Short) As String
+        Sacar_String_Conexion = ""
+        Select Case iTipo
+            Case 5 : Sacar_String_Conexion = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sUnidad & sDirectorio & sNombre & ".mdb"
+        End Select
+    End Function
+
+    ''' <summary>
     ''' Creates sTabla through ADOX on bdTmp unless a table of that name exists. Returns False when
     ''' the table already existed and True otherwise.
     ''' </summary>

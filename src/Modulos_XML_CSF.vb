@@ -1,4 +1,5 @@
 Module Modulos_Xml_CSF
+    Dim bDobles As Boolean
     ''' <summary>
     ''' Returns CSF_Generar's code unchanged and passes its message back in sMensaje.
     ''' </summary>

@@ -1,4 +1,3 @@
-Imports System.String
 Imports System.Math
 Imports System.Object
 

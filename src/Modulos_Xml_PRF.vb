@@ -158,7 +158,7 @@ Module Modulos_Xml_PRF
         Dim tFas As Short
 
 		' Cargamos el tipo de fase  idTipoFase.
-		tFas = Get_Sacar_Tipo_de_Fase(Datos_PAR.idFas)
+		Get_Sacar_Tipo_de_Fase(Datos_PAR.idFas)
 
 		' Jornada para la clasificacion a sacar.
 		iJor = PRF_Maxima_Jornada_Clasificacion()
@@ -1999,7 +1999,7 @@ Module Modulos_Xml_PRF
         tEquV = Get_Datos_Equipos(Datos_PAR.idVis)
 
         ' DATOS DE LOS ARBITROS.
-        iNum = Get_Arbitros_Partido(Datos_Param.idCal)
+        Get_Arbitros_Partido(Datos_Param.idCal)
 
         sLinea = "<DG "
         ' LA COMPETICION.

@@ -1,0 +1,48 @@
+' The tests share the DLL's global state, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A MariaDB database of the tests' own, norsatra_test, made anew from db/mysql.sql. The server
+''' comes from NORSATRA_TEST_MYSQL, by default the local one.
+''' </summary>
+Public Class BaseDatos
+    Implements IDisposable
+
+    Public ReadOnly Conexion As New ADODB.Connection
+
+    Public Sub New()
+        Dim sServidor As String = If(Environment.GetEnvironmentVariable("NORSATRA_TEST_MYSQL"), "Server=localhost;User ID=norsatra;Password=norsatra")
+        Dim bd As New ADODB.Connection
+        bd.Open(sServidor)
+        bd.Execute("DROP DATABASE IF EXISTS norsatra_test")
+        bd.Execute("CREATE DATABASE norsatra_test")
+        bd.Close()
+        Conexion.Open(sServidor & ";Database=norsatra_test")
+        Conexion.Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mysql.sql")))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Conexion.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' Calls Generar_Xml as a caller does, with the server, storage and on-line folders under a new
+''' temporary folder.
+''' </summary>
+Public Class Salida
+    Public ReadOnly Raiz As String = Path.Combine(Path.GetTempPath(), "norsatra_" & Guid.NewGuid().ToString("N"))
+    Public Mensaje As String = ""
+
+    Public Function Generar(ByVal bd As ADODB.Connection, ByVal sTipo As String, ByVal sParam As String, Optional ByVal sAlmacen As String = "\Almacen\") As Short
+        Return New NORSATRA.Generar().Generar_Xml(bd, sTipo, Raiz, Raiz, sAlmacen, Raiz, "\OnLine\", sParam, Mensaje)
+    End Function
+
+    Public Function Almacen(ByVal iCom As Integer, ByVal sFichero As String) As String
+        Return Path.Combine(Raiz, "Almacen", iCom.ToString("00000"), sFichero)
+    End Function
+
+    Public Function OnLine(ByVal sFichero As String) As String
+        Return Path.Combine(Raiz, "OnLine", sFichero)
+    End Function
+End Class
