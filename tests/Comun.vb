@@ -2,8 +2,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' A MariaDB database of the tests' own, norsatra_test, made anew from db/mysql.sql. The server
-''' comes from NORSATRA_TEST_MYSQL, by default the local one.
+''' A MariaDB database of the tests' own, NORSATRA_TEST_DB (norsatra_test), made anew from
+''' db/mysql.sql. The server comes from NORSATRA_TEST_MYSQL, by default the local one.
 ''' </summary>
 Public Class BaseDatos
     Implements IDisposable
@@ -12,12 +12,13 @@ Public Class BaseDatos
 
     Public Sub New()
         Dim sServidor As String = If(Environment.GetEnvironmentVariable("NORSATRA_TEST_MYSQL"), "Server=localhost;User ID=norsatra;Password=norsatra")
+        Dim sBase As String = If(Environment.GetEnvironmentVariable("NORSATRA_TEST_DB"), "norsatra_test")
         Dim bd As New ADODB.Connection
         bd.Open(sServidor)
-        bd.Execute("DROP DATABASE IF EXISTS norsatra_test")
-        bd.Execute("CREATE DATABASE norsatra_test")
+        bd.Execute("DROP DATABASE IF EXISTS " & sBase)
+        bd.Execute("CREATE DATABASE " & sBase)
         bd.Close()
-        Conexion.Open(sServidor & ";Database=norsatra_test")
+        Conexion.Open(sServidor & ";Database=" & sBase)
         Conexion.Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mysql.sql")))
     End Sub
 
