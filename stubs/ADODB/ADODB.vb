@@ -82,7 +82,10 @@ Namespace ADODB
         End Sub
 
         Friend Function Jet(ByVal sql As String) As String
-            Return If(IsSqlite, Regex.Replace(sql, "\bISNULL\s*\(", "JETISNULL(", RegexOptions.IgnoreCase), sql)
+            If Not IsSqlite Then Return sql
+            ' Jet's DELETE * FROM is SQLite's DELETE FROM.
+            sql = Regex.Replace(sql, "^\s*DELETE\s+\*\s+FROM\b", "DELETE FROM", RegexOptions.IgnoreCase)
+            Return Regex.Replace(sql, "\bISNULL\s*\(", "JETISNULL(", RegexOptions.IgnoreCase)
         End Function
 
         Friend Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object

@@ -1,0 +1,110 @@
+Public Class RkgTests
+    Implements IClassFixture(Of BaseDatos)
+
+    Private ReadOnly bd As ADODB.Connection
+    Private ReadOnly salida As New Salida
+
+    Public Sub New(ByVal base As BaseDatos)
+        bd = base.Conexion
+        For Each sTabla In {"Competiciones", "Servicios", "ClasificacionesXml", "ClasificacionesXmlDetalle", "ClasificacionesXmlAttr",
+                            "Estadisticas_OD_Equipos_Acumuladas", "Equipos", "Calendario"}
+            bd.Execute("DELETE FROM " & sTabla)
+        Next
+        bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo, abrEquipo) VALUES (1, 'Rayo', 'RAY'), (2, 'Atleti', 'ATM')")
+    End Sub
+
+    ' Makes the SQLite file that stands in for an Access file, from db/access/<sEsquema>.sql.
+    Private Sub Access(ByVal sFichero As String, ByVal sEsquema As String, ByVal ParamArray sFilas() As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(sFichero))
+        File.Create(sFichero).Close()
+        Dim bdAccess As New ADODB.Connection
+        bdAccess.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sFichero)
+        bdAccess.Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "access", sEsquema & ".sql")))
+        For Each sFila In sFilas
+            bdAccess.Execute(sFila)
+        Next
+        bdAccess.Close()
+    End Sub
+
+    Private Function Atributos(ByVal elementos As IEnumerable(Of XElement), ByVal sAtributo As String) As String()
+        Return elementos.Select(Function(e) e.Attribute(sAtributo).Value).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub RKG_futbol_escribe_las_tablas_de_Servicios_desde_BE_y_BF()
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (42, 1, 'Liga')")
+        bd.Execute("INSERT INTO Servicios VALUES (42, 101, 0, 'DCF'), (42, 102, 0, 'OCF'), (42, 103, 0, 'OTR')")
+        bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, NumeroItems) VALUES (101, 'DCF', 1, 0), (102, 'OCF', 2, 2)")
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
+                   " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1')")
+        Dim sCarpeta As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas")
+        Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
+               "INSERT INTO Equipos VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
+               "INSERT INTO Jugadores VALUES (7, 1, 'Pepe', 'Rayo', 2, 900, 10, 0, 6, 1), (8, 2, 'Juan', 'Atleti', 3, 450, 5, 0, 9, 0), (9, 2, 'Luis', 'Atleti', 3, 90, 1, 0, 1, 0)")
+        Access(Path.Combine(sCarpeta, "BF00042", "BF00042.mdb"), "BF",
+               "INSERT INTO EquiposFlow VALUES (1, 10, 40), (2, 10, 20)",
+               "INSERT INTO JugadoresFlow VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30), (8, 2, 'Juan', 'Atleti', 27000, 5, 50)")
+
+        Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=42"))
+
+        ' DCF: each team, by name, with its general figures and average per match, then its flow figures.
+        Dim equipos = XDocument.Load(salida.OnLine("DCF_00042_01_00101.Xml")).Root.Element("Equipos").Elements("EQU").ToList()
+        Assert.Equal({"0002", "0001"}, Atributos(equipos, "CE"))
+        Assert.Equal({"GOL", "REC"}, Atributos(equipos(1).Elements("CON"), "ID"))
+        Assert.Equal({"15", "40"}, Atributos(equipos(1).Elements("CON"), "TO"))
+        Assert.Equal({"1.50", "4.00"}, Atributos(equipos(1).Elements("CON"), "ME"))
+
+        ' OCF: the players ranked per figure, general then flow, cut at NumeroItems.
+        Dim secciones = XDocument.Load(salida.OnLine("OCF_00042_02_00102.Xml")).Root.Element("Jugadores").Elements("CON").ToList()
+        Assert.Equal({"GOL", "REC"}, Atributos(secciones, "ID"))
+        Assert.Equal({"8", "7"}, Atributos(secciones(0).Elements("JUG"), "CJ"))
+        Assert.Equal({"9", "6"}, Atributos(secciones(0).Elements("JUG"), "TO"))
+        Assert.Equal({"50.00", "150.00"}, Atributos(secciones(0).Elements("JUG"), "ME"))
+        Assert.Equal({"8", "7"}, Atributos(secciones(1).Elements("JUG"), "CJ"))
+        Assert.False(File.Exists(salida.Almacen(42, "OTR_00042_01_00103.Xml")))
+    End Sub
+
+    <Fact>
+    Public Sub RKG_otro_deporte_lee_la_tabla_TABLA_de_MySQL()
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (43, 3, 'ACB')")
+        bd.Execute("INSERT INTO Calendario (idCompe, idCal, codFase, Jornada, idEstado) VALUES (43, 1, 1, 3, 7), (43, 2, 1, 4, 0), (43, 3, 2, 9, 7)")
+        bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, idTipoOrden, OrderBy) VALUES (201, 'DCF', 1, 2, 'C002 DESC')")
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (201, 1, 'C002', 'PTS', '', '1', '0'), (201, 2, 'C003', 'REB', '', '0', '0')")
+        bd.Execute("INSERT INTO Estadisticas_OD_Equipos_Acumuladas (idCompe, idEquipo, C001, C002, C003) VALUES (43, 1, 10, 800, 300), (43, 2, 10, 900, 200)")
+
+        Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=43&TABLA=201&SIGLAS=DCF"))
+
+        Dim clf = XDocument.Load(salida.Almacen(43, "DCF_00043_01_00201.Xml")).Root
+        Assert.Equal("1", clf.Element("DG").Attribute("CODF").Value)
+        Assert.Equal("3", clf.Element("DG").Attribute("JOR").Value)
+        Dim equipos = clf.Element("Equipos").Elements("EQU").ToList()
+        Assert.Equal({"0002", "0001"}, Atributos(equipos, "CE"))
+        Assert.Equal({"900", "200"}, Atributos(equipos(0).Elements("CON"), "TO"))
+        Assert.Null(equipos(0).Element("CON").Attribute("ME"))
+    End Sub
+
+    <Fact>
+    Public Sub RKG_Zamora_crea_su_tabla_y_ordena_a_los_porteros_por_coeficiente()
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (44, 1, 'Liga')")
+        bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, idTipoOrden, OrderBy, NumeroItems) VALUES (301, 'DCF', 2, 2, 'NGolesEnContra', 5)")
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (301, 1, 'NGoles', 'GOL', '', '0', '0')")
+        Dim sBE As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas", "BE00044", "BE00044.mdb")
+        Access(sBE, "BE",
+               "INSERT INTO Equipos VALUES (1, 'Rayo', 4, 0, 0), (2, 'Atleti', 4, 0, 0)",
+               "INSERT INTO Jugadores VALUES (1, 1, 'Portero A', 'Rayo', 1, 360, 4, 3, 0, 0), (2, 2, 'Portero B', 'Atleti', 1, 360, 4, 6, 1, 0)," &
+               " (3, 2, 'Suplente', 'Atleti', 1, 70, 1, 2, 0, 0), (4, 1, 'Delantero', 'Rayo', 3, 360, 4, 0, 5, 0)",
+               "INSERT INTO BasePartidos VALUES ('P1.mdb', 'Partido'), ('P2.mdb', 'Partido'), ('P3.mdb', 'Partido'), ('P4.mdb', 'Partido')")
+        For Each sPartido In {"P1", "P2", "P3", "P4"}
+            Access(Path.Combine(salida.Raiz, "Drasara", "Estadisticas", "BE00044", sPartido & ".mdb"), "Partido",
+                   "INSERT INTO Partido VALUES (1, 1, 'Portero A', 'Rayo', 1, 1, 90), (2, 2, 'Portero B', 'Atleti', 1, 1, 90), (3, 2, 'Suplente', 'Atleti', 13, 1, " & If(sPartido = "P1", 70, 0) & ")")
+        Next
+
+        Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=44&TABLA=301&SIGLAS=DCF"))
+
+        Dim jugadores = XDocument.Load(salida.OnLine("DCF_00044_02_00301.Xml")).Root.Element("Jugadores").Elements("JUG").ToList()
+        Assert.Equal({"1", "2"}, Atributos(jugadores, "ID"))
+        Assert.Equal({"0.75", "1.5"}, Atributos(jugadores, "CO").Select(Function(s) s.Replace(",", ".")))
+        Assert.Equal({"0", "1"}, Atributos(jugadores.Select(Function(j) j.Element("CON")), "TO"))
+    End Sub
+
+End Class
