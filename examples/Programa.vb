@@ -9,7 +9,7 @@ Module Programa
             Return 1
         End If
 
-        Console.OutputEncoding = System.Text.Encoding.UTF8
+        Console.OutputEncoding = New System.Text.UTF8Encoding(False)
         Dim bd As New ADODB.Connection
         bd.Open(Environment.GetEnvironmentVariable("NORSATRA_MYSQL"))
 
