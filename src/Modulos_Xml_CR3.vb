@@ -42,6 +42,8 @@ Module Modulos_Xml_CR3
             'Componer el nombre del fichero XML con los ficheros recibidos
             sFichero_XML = Datos_DLL.TipoXml & "_" & String.Format("{0:00000}", Datos_Param.iCom)
             sFichero_XML = sFichero_XML & ".Xml"
+            ' The copy made with JOR takes the name that FG carries.
+            sFichero_XML_FG = sFichero_XML
 
             ' The competition id is padded to five digits for both the folder and the file name.
             ' For example, iCom 42 gives folder "00042\" and file TipoXml + "_00042.Xml".

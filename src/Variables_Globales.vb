@@ -182,7 +182,7 @@ Module Variables_Globales
     'Valores de Carrusel.idAccion
     Public Enum eAcciones
         enGol = 1
-        enGolPenalti = 2
+        enGolPenalti = 4
     End Enum
 
     Public Const QU As String = """"
