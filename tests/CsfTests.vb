@@ -34,7 +34,7 @@ Public Class CsfTests
     <Fact>
     Public Sub CSF_liga_escribe_la_tabla_de_la_jornada_pedida_y_la_copia_en_linea_y_como_CGF()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (71, 1, 'Liga', 1)")
-        bd.Execute("INSERT INTO Calendario (idCompe, Jornada, Fecha) VALUES (71, 2, '20240908'), (71, 3, '20240915')")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, Fecha) VALUES (7101, 71, 2, '20240908'), (7102, 71, 3, '20240915')")
         Clasificacion({71, 0, 1, "", 2, 1, 3}, {71, 0, 1, "", 1, 2, 1}, {71, 0, 1, "", 3, 3, 0},
                       {71, 0, 2, "", 3, 3, 1}, {71, 0, 2, "", 2, 2, 3}, {71, 0, 3, "", 3, 1, 7})
         bd.Execute("INSERT INTO Clasificacion (idCompe, codFase, Jornada, idEquipo, Puesto, NPuntos, NPartidosJugados, NPartidosGanados, NPartidosEmpatados, " &
@@ -80,7 +80,7 @@ Public Class CsfTests
         ' Cup: the lowest phase, its type and qualifiers from CompeticionesFases, one CLF per group,
         ' and a further copy named with the round.
         bd.Execute("INSERT INTO CompeticionesFases (idCompe, CodFase, TFases, NClasificados) VALUES (73, 3, 3, 2), (73, 5, 3, 1)")
-        bd.Execute("INSERT INTO Calendario (idCompe, codFase, Jornada, Fecha) VALUES (73, 3, 2, '20240301')")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, codFase, Jornada, Fecha) VALUES (7301, 73, 3, 2, '20240301')")
         Clasificacion({73, 5, 6, "A", 1, 1, 9}, {73, 3, 1, "A", 1, 1, 3}, {73, 3, 2, "B", 3, 1, 6}, {73, 3, 2, "A", 2, 1, 4}, {73, 3, 2, "A", 1, 2, 3})
         raiz = Csf(73, "", "CSF_00073_03.Xml")
         Dim dg = raiz.Element("DG")
@@ -107,9 +107,9 @@ Public Class CsfTests
     Public Sub CSF_tipo_4_escribe_porcentaje_GB_conferencia_racha_y_ultimos_partidos()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe, idTipoClasificacion) VALUES (75, 2, 'Canasta', 4, 4)")
         ' Team 2, newest first: win, win, loss; the match after the round's date does not count.
-        bd.Execute("INSERT INTO Calendario (idCompe, Jornada, Fecha, idLoc, idVis, ResLoc, ResVis, idEstado) VALUES " &
-                   "(75, 1, '20241001', 2, 1, 70, 80, 7), (75, 2, '20241003', 1, 2, 70, 90, 7), (75, 3, '20241005', 2, 1, 75, 60, 7), " &
-                   "(75, 4, '20241007', 2, 1, 60, 75, 7)")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, Fecha, idLoc, idVis, ResLoc, ResVis, idEstado) VALUES " &
+                   "(7501, 75, 1, '20241001', 2, 1, 70, 80, 7), (7502, 75, 2, '20241003', 1, 2, 70, 90, 7), (7503, 75, 3, '20241005', 2, 1, 75, 60, 7), " &
+                   "(7504, 75, 4, '20241007', 2, 1, 60, 75, 7)")
         bd.Execute("INSERT INTO Clasificacion (idCompe, Jornada, idEquipo, Puesto, NPuntos, GB, ConJ, ConG, ConP) VALUES " &
                    "(75, 3, 2, 1, 667, 0, 3, 2, 1), (75, 3, 1, 2, 333, 150, 3, 1, 2), (75, 4, 1, 1, 500, 0, 0, 0, 0)")
 
@@ -127,7 +127,7 @@ Public Class CsfTests
     Public Sub CSF_tenis_de_dobles_nombra_a_los_dos_jugadores()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (76, 12, 'Dobles', 1), (77, 12, 'Individual', 1)")
         bd.Execute("INSERT INTO Jugadores (idJugador, idDeporte, nbJugador, Pais) VALUES (12001234, 12, 'Ana', 'ES'), (12000567, 12, 'Eva', 'IT'), (1234, 12, 'Sola', 'IT')")
-        bd.Execute("INSERT INTO Calendario (idCompe, Jornada, idLoc, idVis, idLoc2) VALUES (76, 1, 123400567, 1, 5), (77, 1, 1234, 1, 0)")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, idLoc, idVis, idLoc2) VALUES (7601, 76, 1, 123400567, 1, 5), (7702, 77, 1, 1234, 1, 0)")
         Clasificacion({76, 0, 1, "", 123400567, 1, 2}, {77, 0, 1, "", 1234, 1, 2})
 
         Dim pareja = Csf(76, "&JOR=1", "CSF_00076_01.Xml").Element("CLF").Element("Equipo")
@@ -144,7 +144,7 @@ Public Class CsfTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe, NJornadas) VALUES (78, 11, 'Motor', 7, 3)")
         bd.Execute("INSERT INTO Jugadores (idJugador, idDeporte, nbJugador, ncJugador, Pais) VALUES (101, 11, 'Piloto Uno', 'P. Uno', 'ES'), (102, 11, 'Piloto Dos', 'P. Dos', 'IT')")
         bd.Execute("INSERT INTO JugadoresTemporadas VALUES (101, 78, 7), (102, 78, 46)")
-        bd.Execute("INSERT INTO Calendario (idCompe, Jornada, Fecha, nbLoc) VALUES (78, 1, '20240310', 'GP Uno'), (78, 2, '20240324', 'GP Dos')")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, Fecha, nbLoc) VALUES (7801, 78, 1, '20240310', 'GP Uno'), (7802, 78, 2, '20240324', 'GP Dos')")
         bd.Execute("INSERT INTO CalendarioPruebas VALUES (78, 2, 1, 1, 'Carrera', 1), (78, 2, 2, 101, 'Mundial', 2), (78, 2, 3, 30, 'Libres', 3)")
         ' idClf, Jornada, idPrueba, idPruebaUnico, Puesto, idJugador, idEquipo, minutes, seconds, thousandths, Puntos, Abandono
         bd.Execute("INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, idPrueba, idPruebaUnico, Puesto, idJugador, idEquipo, Tiempo_min, Tiempo_seg, Tiempo_dec, Puntos, Abandono) VALUES " &
@@ -188,7 +188,7 @@ Public Class CsfTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe, NJornadas, idCompeUnico) VALUES (79, 9, 'Vuelta', 7, 3, 790)")
         bd.Execute("INSERT INTO CalendarioPruebasPlantilla VALUES (790, 1, 1), (790, -102, 2), (790, 30, 3)")
         bd.Execute("INSERT INTO Jugadores (idJugador, idDeporte, nbJugador, ncJugador, Pais) VALUES (101, 9, 'Ciclista', 'C. Uno', 'ES')")
-        bd.Execute("INSERT INTO Calendario (idCompe, Jornada, Fecha, nbLoc) VALUES (79, 2, '20240821', 'B - C')")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, Fecha, nbLoc) VALUES (7901, 79, 2, '20240821', 'B - C')")
         bd.Execute("INSERT INTO CalendarioPruebas VALUES (79, 2, 1, 1, 'Etapa', 1), (79, 2, 3, 102, 'Puntos', 3)")
         bd.Execute("INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, idPrueba, idPruebaUnico, Puesto, idJugador, idEquipo, Tiempo_hor, Tiempo_min, Puntos) VALUES " &
                    "(79, 99, 2, 1, 1, 1, 101, 1, 4, 10, 0), (79, 99, 2, 3, 102, 1, 101, 1, 0, 0, 125)")
