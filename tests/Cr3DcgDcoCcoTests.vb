@@ -43,8 +43,8 @@ Public Class Cr3DcgDcoCcoTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada, idTipoCompe, Division) VALUES " &
                    "(7, 12, 'Abierto', 2026, 2, 1), (8, 112, 'Femenino', 2026, 11, 1), (9, 1, 'Liga', 2026, 2, 1), (10, 12, 'Challenger', 2026, 2, 2)")
         bd.Execute("INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (1, 8, 4, 'Feminino')")
-        bd.Execute("INSERT INTO Paises VALUES ('ESP', 'ESP', 'España', 'Espanha')")
-        GsDeportistas("INSERT INTO Torneos VALUES (7, 2026, 12, 'Abierto de Madrid', 'Aberto de Madri');")
+        bd.Execute("INSERT INTO Paises (Pais, PaisINT, nbPais, nbPaisPOR) VALUES ('ESP', 'ESP', 'España', 'Espanha')")
+        GsDeportistas("INSERT INTO Torneos (idCompGeca, Anno, idDeporte, Nombre, NombreBrasil) VALUES (7, 2026, 12, 'Abierto de Madrid', 'Aberto de Madri');")
         Partido(7, 101, 1, "20261201", "202612010900", "GSDirecto = 3, RESL1 = 6, RESV1 = 4, RESL2 = 0, RESV2 = 0, RESL3 = 6, RESV3 = 1")
         Partido(7, 102, 8, "20260101", "202612150800", "RESL1 = 7, RESV1 = 6, RtbL1 = 7, RtbV1 = 5, RESL2 = 2, RESV2 = NULL")
         Partido(8, 201, 0, "20261215", "202612151200")
@@ -110,7 +110,7 @@ Public Class Cr3DcgDcoCcoTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada, idTipoCompe) VALUES (7, 112, 'WTA', 2026, 2)")
         bd.Execute("INSERT INTO Paises (Pais, PaisINT) VALUES ('ESP', 'ESP')")
         bd.Execute("INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, Pais) VALUES (11, 'Ana Ruiz', 'A. Ruiz', 'ESP'), (12, 'Eva Sanz', NULL, 'FRA')")
-        bd.Execute("INSERT INTO ClasificacionTenis VALUES (7, 1, 11, 1, 500, 0, 2), (7, 1, 12, 2, 400, 100, 2), (7, 2, 12, 1, 900, 0, 3), (7, 2, 11, 2, 700, 200, 3)")
+        bd.Execute("INSERT INTO ClasificacionTenis (idCompe, Jornada, idJugador, Puesto, Puntos, Diferencia, Torneos) VALUES (7, 1, 11, 1, 500, 0, 2), (7, 1, 12, 2, 400, 100, 2), (7, 2, 12, 1, 900, 0, 3), (7, 2, 11, 2, 700, 200, 3)")
         bd.Execute("INSERT INTO Calendario (idCompe, idCal, Jornada, Fecha) VALUES (7, 1, 1, '20261203'), (7, 2, 2, '20261210')")
 
         Assert.Equal(0S, salida.Generar(bd, "DCO", "COM=7"))
@@ -131,7 +131,7 @@ Public Class Cr3DcgDcoCcoTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada) VALUES (5, 9, 'Vuelta', 2026)")
         bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo, abrEquipo) VALUES (3, 'Equipo & Co', 'EQC')")
         bd.Execute("INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, Pais, idEquipo) VALUES (21, 'Luis', 'L. Paz', 'ESP', 3), (22, 'Juan', 'J. Rey', 'ESP', NULL)")
-        bd.Execute("INSERT INTO ClasificacionTenis VALUES (5, 4, 21, 1, 120, 0, 3), (5, 4, 22, 2, 80, 0, 0)")
+        bd.Execute("INSERT INTO ClasificacionTenis (idCompe, Jornada, idJugador, Puesto, Puntos, Diferencia, Torneos) VALUES (5, 4, 21, 1, 120, 0, 3), (5, 4, 22, 2, 80, 0, 0)")
 
         Assert.Equal(0S, salida.Generar(bd, "DCO", "COM=5"))
         Dim jug = XDocument.Load(salida.OnLine("DCO_00005_02_0300.Xml")).Root.Element("Jugadores").Element("CON").Elements("JUG").ToList()
@@ -145,8 +145,8 @@ Public Class Cr3DcgDcoCcoTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada, Division, Pais, FechaInicio, FechaFin) VALUES " &
                    "(4, 12, 'Abierto', 2026, 1, 'ESP', '20260105', '20260112'), (6, 1, 'Liga', 2025, 1, 'XXX', NULL, NULL)")
         bd.Execute("INSERT INTO Paises (Pais, PaisINT) VALUES ('ESP', 'ESP')")
-        bd.Execute("INSERT INTO Conceptos VALUES (12, 4), (1, 4)")
-        bd.Execute("INSERT INTO Listas_Items VALUES (5, 6), (5, 4), (5, 99), (3, 1)")
+        bd.Execute("INSERT INTO Conceptos (idConcepto, idTipo) VALUES (12, 4), (1, 4)")
+        bd.Execute("INSERT INTO Listas_Items (idLista, idItem) VALUES (5, 6), (5, 4), (5, 99), (3, 1)")
 
         Assert.Equal(0S, salida.Generar(bd, "CCO", "COM=7&LISTA=5&DES=Calendario"))
 

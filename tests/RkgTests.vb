@@ -33,17 +33,17 @@ Public Class RkgTests
     <Fact>
     Public Sub RKG_futbol_escribe_las_tablas_de_Servicios_desde_BE_y_BF()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (42, 1, 'Liga')")
-        bd.Execute("INSERT INTO Servicios VALUES (42, 101, 0, 'DCF'), (42, 102, 0, 'OCF'), (42, 103, 0, 'OTR')")
+        bd.Execute("INSERT INTO Servicios (idCompe, idTabla, idEquipo, siglasProducto) VALUES (42, 101, 0, 'DCF'), (42, 102, 0, 'OCF'), (42, 103, 0, 'OTR')")
         bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, NumeroItems) VALUES (101, 'DCF', 1, 0), (102, 'OCF', 2, 2)")
-        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
                    " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1')")
         Dim sCarpeta As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas")
         Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
-               "INSERT INTO Equipos VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
-               "INSERT INTO Jugadores VALUES (7, 1, 'Pepe', 'Rayo', 2, 900, 10, 0, 6, 1), (8, 2, 'Juan', 'Atleti', 3, 450, 5, 0, 9, 0), (9, 2, 'Luis', 'Atleti', 3, 90, 1, 0, 1, 0)")
+               "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
+               "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreJugador, NombreEquipo, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGolesEnContra, NGoles, NTarjetas) VALUES (7, 1, 'Pepe', 'Rayo', 2, 900, 10, 0, 6, 1), (8, 2, 'Juan', 'Atleti', 3, 450, 5, 0, 9, 0), (9, 2, 'Luis', 'Atleti', 3, 90, 1, 0, 1, 0)")
         Access(Path.Combine(sCarpeta, "BF00042", "BF00042.mdb"), "BF",
-               "INSERT INTO EquiposFlow VALUES (1, 10, 40), (2, 10, 20)",
-               "INSERT INTO JugadoresFlow VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30), (8, 2, 'Juan', 'Atleti', 27000, 5, 50)")
+               "INSERT INTO EquiposFlow (CodigoEquipo, NPartidosJugados, NRecuperaciones) VALUES (1, 10, 40), (2, 10, 20)",
+               "INSERT INTO JugadoresFlow (NidJugador, CodigoEquipo, Nombre, NombreEquipo, NMinutosJugados, NPartidosJugados, NRecuperaciones) VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30), (8, 2, 'Juan', 'Atleti', 27000, 5, 50)")
 
         Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=42"))
 
@@ -69,7 +69,7 @@ Public Class RkgTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (43, 3, 'ACB')")
         bd.Execute("INSERT INTO Calendario (idCompe, idCal, codFase, Jornada, idEstado) VALUES (43, 1, 1, 3, 7), (43, 2, 1, 4, 0), (43, 3, 2, 9, 7)")
         bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, idTipoOrden, OrderBy) VALUES (201, 'DCF', 1, 2, 'C002 DESC')")
-        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (201, 1, 'C002', 'PTS', '', '1', '0'), (201, 2, 'C003', 'REB', '', '0', '0')")
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (201, 1, 'C002', 'PTS', '', '1', '0'), (201, 2, 'C003', 'REB', '', '0', '0')")
         bd.Execute("INSERT INTO Estadisticas_OD_Equipos_Acumuladas (idCompe, idEquipo, C001, C002, C003) VALUES (43, 1, 10, 800, 300), (43, 2, 10, 900, 200)")
 
         Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=43&TABLA=201&SIGLAS=DCF"))
@@ -87,16 +87,16 @@ Public Class RkgTests
     Public Sub RKG_Zamora_crea_su_tabla_y_ordena_a_los_porteros_por_coeficiente()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (44, 1, 'Liga')")
         bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, idTipoOrden, OrderBy, NumeroItems) VALUES (301, 'DCF', 2, 2, 'NGolesEnContra', 5)")
-        bd.Execute("INSERT INTO ClasificacionesXmlDetalle VALUES (301, 1, 'NGoles', 'GOL', '', '0', '0')")
+        bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (301, 1, 'NGoles', 'GOL', '', '0', '0')")
         Dim sBE As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas", "BE00044", "BE00044.mdb")
         Access(sBE, "BE",
-               "INSERT INTO Equipos VALUES (1, 'Rayo', 4, 0, 0), (2, 'Atleti', 4, 0, 0)",
-               "INSERT INTO Jugadores VALUES (1, 1, 'Portero A', 'Rayo', 1, 360, 4, 3, 0, 0), (2, 2, 'Portero B', 'Atleti', 1, 360, 4, 6, 1, 0)," &
+               "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 4, 0, 0), (2, 'Atleti', 4, 0, 0)",
+               "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreJugador, NombreEquipo, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGolesEnContra, NGoles, NTarjetas) VALUES (1, 1, 'Portero A', 'Rayo', 1, 360, 4, 3, 0, 0), (2, 2, 'Portero B', 'Atleti', 1, 360, 4, 6, 1, 0)," &
                " (3, 2, 'Suplente', 'Atleti', 1, 70, 1, 2, 0, 0), (4, 1, 'Delantero', 'Rayo', 3, 360, 4, 0, 5, 0)",
-               "INSERT INTO BasePartidos VALUES ('P1.mdb', 'Partido'), ('P2.mdb', 'Partido'), ('P3.mdb', 'Partido'), ('P4.mdb', 'Partido')")
+               "INSERT INTO BasePartidos (BDPartido, TablaPartido) VALUES ('P1.mdb', 'Partido'), ('P2.mdb', 'Partido'), ('P3.mdb', 'Partido'), ('P4.mdb', 'Partido')")
         For Each sPartido In {"P1", "P2", "P3", "P4"}
             Access(Path.Combine(salida.Raiz, "Drasara", "Estadisticas", "BE00044", sPartido & ".mdb"), "Partido",
-                   "INSERT INTO Partido VALUES (1, 1, 'Portero A', 'Rayo', 1, 1, 90), (2, 2, 'Portero B', 'Atleti', 1, 1, 90), (3, 2, 'Suplente', 'Atleti', 13, 1, " & If(sPartido = "P1", 70, 0) & ")")
+                   "INSERT INTO Partido (NIDJugador, CodigoEquipo, NombreJugador, NomEquipo, NumeroJugador, CodDemarcacion, NMinutosJugados) VALUES (1, 1, 'Portero A', 'Rayo', 1, 1, 90), (2, 2, 'Portero B', 'Atleti', 1, 1, 90), (3, 2, 'Suplente', 'Atleti', 13, 1, " & If(sPartido = "P1", 70, 0) & ")")
         Next
 
         Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=44&TABLA=301&SIGLAS=DCF"))
