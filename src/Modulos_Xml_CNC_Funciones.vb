@@ -213,7 +213,7 @@ Module Modulos_Xml_CNC_Funciones
 
     Get_Atributos_NVISTORAS = sRet
   End Function
-  Public Sub Get_Arbitros_Partido(idCal As Short)
+  Public Sub Get_Arbitros_Partido(idCal As Integer)
     ' Four slots, reset to 0 and "" so a match with fewer referees leaves no stale names. A fifth
     ' row would index past slot 3 and raise.
     Datos_Arbitros = New tArbitros(3) {}
