@@ -960,7 +960,6 @@ the:
      sLineaLocal = sLineaLocal & " WHERE CAL.idCompe = " & Datos_Compe.idCompe.ToString
      sLineaLocal = sLineaLocal & "   AND idEstado <> 100 "
      sLineaLocal = sLineaLocal & "   AND idCalDavis = " & idCalDavis.ToString
-     sLineaLocal = sLineaLocal & " AND TV.idClase = 1"
      sLineaLocal = sLineaLocal & " ORDER BY Orden, Fecha, Hora"
 
 
