@@ -35,8 +35,8 @@ CREATE TABLE IF NOT EXISTS Televisiones (
 );
 
 CREATE TABLE IF NOT EXISTS Paises (
-  Pais VARCHAR(10) NOT NULL PRIMARY KEY,
-  PaisINT VARCHAR(10) NULL
+  Pais VARCHAR(3) NOT NULL PRIMARY KEY,
+  PaisINT VARCHAR(3) NOT NULL DEFAULT ''
 );
 
 CREATE TABLE IF NOT EXISTS Equipos (
@@ -115,21 +115,24 @@ CREATE TABLE IF NOT EXISTS ArbitrosTemporadas (
 
 CREATE TABLE IF NOT EXISTS CalendarioArbitros (
   idCompe INT NOT NULL,
-  idArbitro INT NOT NULL
+  idCal INT NOT NULL,
+  idOrden INT NOT NULL DEFAULT 1,
+  idArbitro INT NOT NULL,
+  PRIMARY KEY (idCompe, idCal, idOrden)
 );
 
 CREATE TABLE IF NOT EXISTS Entrenadores (
   idEntrenador INT NOT NULL PRIMARY KEY,
   nbEntrenador VARCHAR(100) NULL,
   Pais VARCHAR(10) NULL,
-  FechaNac VARCHAR(8) NULL
+  FechaNac VARCHAR(8) NULL,
+  idTipoEntrenador INT NOT NULL DEFAULT 1
 );
 
 CREATE TABLE IF NOT EXISTS EntrenadoresTemporadas (
   idCompe INT NOT NULL,
   idEntrenador INT NOT NULL,
   idEquipo INT NOT NULL DEFAULT 0,
-  idTipoEntrenador INT NOT NULL DEFAULT 0,
   PRIMARY KEY (idCompe, idEntrenador, idEquipo)
 );
 
@@ -162,24 +165,30 @@ CREATE TABLE IF NOT EXISTS EstadiosTemporadas (
 
 CREATE TABLE IF NOT EXISTS Calendario (
   idCompe INT NOT NULL,
+  idCal INT NOT NULL,
   Jornada INT NOT NULL DEFAULT 0,
   idEstado INT NOT NULL DEFAULT 0,
   idLoc INT NULL,
   idLoc2 INT NULL,
   idVis INT NULL,
   idVis2 INT NULL,
-  idEstadio INT NULL
+  idEstadio INT NULL,
+  PRIMARY KEY (idCompe, idCal)
 );
 
 CREATE TABLE IF NOT EXISTS CalendarioDavis (
   idCompe INT NOT NULL,
+  idCal INT NOT NULL,
   idLoc INT NULL,
-  idVis INT NULL
+  idVis INT NULL,
+  PRIMARY KEY (idCompe, idCal)
 );
 
 CREATE TABLE IF NOT EXISTS ClasificacionPruebas (
   idCompe INT NOT NULL,
   idClf INT NOT NULL DEFAULT 0,
+  idPruebaUnico INT NOT NULL DEFAULT 0,
+  Jornada INT NOT NULL DEFAULT 0,
   idJugador INT NULL,
   idEquipo INT NULL
 );

@@ -16,7 +16,7 @@ Public Class CmpTests
                             "CalendarioDavis", "ClasificacionPruebas", "ClasificacionTenis", "CompeticionesUID", "Palmares_Jugadores"}
             bd.Execute("DELETE FROM " & sTabla)
         Next
-        bd.Execute("INSERT INTO Paises VALUES ('ESP', 'ESP'), ('ARG', 'ARG');" &
+        bd.Execute("INSERT INTO Paises (Pais, PaisINT) VALUES ('ESP', 'ESP'), ('ARG', 'ARG');" &
                    "INSERT INTO Estadios (idEstadio, nbEstadio, Pais, Localidad, Capacidad, Coordenadas) VALUES " &
                    "(30, 'Estadio Norte', 'ESP', 'Villa', 40000, '(40.4,-3.7)'), (31, 'Campo Sur', 'ESP', 'Pueblo', 8000, ''), (32, 'Pista', 'ESP', 'Centro', 500, '');" &
                    "INSERT INTO Equipos (idEquipo, nbEquipo, abrEquipo, Pais, Localidad, idEstadio, idPresidente, PaginaWeb, idEquipoOpta, idEquipoSDAPI) VALUES " &
@@ -41,18 +41,18 @@ Public Class CmpTests
     <Fact>
     Public Sub CMP_de_una_liga_de_futbol_escribe_cada_seccion_y_sus_dos_copias()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada, idTipoEquipo, idCompeUnico, idCompeOpta, idTipoEstadio) VALUES (7, 1, 'Liga', 2024, 2, 70, 23, 1);" &
-                   "INSERT INTO EquiposTemporadas VALUES (7, 10), (7, 11);" &
-                   "INSERT INTO JugadoresTemporadas VALUES (7, 1000, 10, 9), (7, 1001, 11, 1);" &
-                   "INSERT INTO CompeticionesUID VALUES (70, 2), (71, 1);" &
+                   "INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (7, 10), (7, 11);" &
+                   "INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal) VALUES (7, 1000, 10, 9), (7, 1001, 11, 1);" &
+                   "INSERT INTO CompeticionesUID (idCompeUnico, idTipoEquipo) VALUES (70, 2), (71, 1);" &
                    "INSERT INTO Palmares_Jugadores (idTipoProtagonista, idProtagonista, idCompeUnico, NPJ) VALUES (6, 1000, 70, 30), (6, 1000, 70, 12), (6, 1000, 71, 5), (6, 1001, 71, 8);" &
                    "INSERT INTO Arbitros (idArbitro, nbArbitro, Pais, FechaNac) VALUES (60, 'Arbitro', 'ESP', '9999');" &
-                   "INSERT INTO ArbitrosTemporadas VALUES (7, 60); INSERT INTO CalendarioArbitros VALUES (7, 60), (7, 61);" &
-                   "INSERT INTO Entrenadores (idEntrenador, nbEntrenador, Pais, FechaNac) VALUES (80, 'Mister', 'ESP', '19700101');" &
-                   "INSERT INTO EntrenadoresTemporadas VALUES (7, 80, 10, 1);" &
-                   "INSERT INTO Presidentes VALUES (50, 'Presidente');" &
-                   "INSERT INTO EstadiosTemporadas VALUES (7, 32);" &
-                   "INSERT INTO Calendario (idCompe, Jornada, idLoc, idVis, idEstadio) VALUES (7, 1, 10, 11, 30);" &
-                   "INSERT INTO Equipaciones VALUES (10, 1, 2, '#ffffff'), (10, 1, 1, '#ff0000'), (12, 1, 1, '#000000')")
+                   "INSERT INTO ArbitrosTemporadas (idCompe, idArbitro) VALUES (7, 60); INSERT INTO CalendarioArbitros (idCompe, idCal, idOrden, idArbitro) VALUES (7, 1, 1, 60), (7, 1, 2, 61);" &
+                   "INSERT INTO Entrenadores (idEntrenador, nbEntrenador, Pais, FechaNac, idTipoEntrenador) VALUES (80, 'Mister', 'ESP', '19700101', 2);" &
+                   "INSERT INTO EntrenadoresTemporadas (idCompe, idEntrenador, idEquipo) VALUES (7, 80, 10);" &
+                   "INSERT INTO Presidentes (idPresidente, nbPresidente) VALUES (50, 'Presidente');" &
+                   "INSERT INTO EstadiosTemporadas (idCompe, idEstadio) VALUES (7, 32);" &
+                   "INSERT INTO Calendario (idCompe, idCal, Jornada, idLoc, idVis, idEstadio) VALUES (7, 1, 1, 10, 11, 30);" &
+                   "INSERT INTO Equipaciones (idEquipo, idEquipacion, idPrenda, codColorHtml) VALUES (10, 1, 2, '#ffffff'), (10, 1, 1, '#ff0000'), (12, 1, 1, '#000000')")
 
         ' With no \Drasara\CMP\ folder the archive copy fails after the on-line one is made.
         Assert.Equal(-2003S, salida.Generar(bd, "CMP", "COM=7"))
@@ -84,7 +84,7 @@ Public Class CmpTests
         Assert.Equal({"60"}, Ids(cmp, "Arbitros"))
         Assert.Equal("", cmp.Element("Arbitros").Element("Ar").Attribute("FCH").Value)
         Dim en = cmp.Element("Entrenadores").Element("En")
-        Assert.Equal({"80", "Mister", "10", "1"}, {"ID", "NB", "CE", "TIPO"}.Select(Function(a) en.Attribute(a).Value))
+        Assert.Equal({"80", "Mister", "10", "2"}, {"ID", "NB", "CE", "TIPO"}.Select(Function(a) en.Attribute(a).Value))
         Dim pr = cmp.Element("Presidentes").Element("Pr")
         Assert.Equal({"50", "Presidente", "10"}, {"ID", "NB", "CE"}.Select(Function(a) pr.Attribute(a).Value))
 
@@ -101,8 +101,8 @@ Public Class CmpTests
     <Fact>
     Public Sub CMJ_municipal_anade_la_proxima_jornada_y_los_jugadores_clasificados()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe, idTipoEquipo, idTipoEstadio) VALUES (9, 1, 'Municipal', 7, 1, 1);" &
-                   "INSERT INTO Calendario (idCompe, Jornada, idEstado, idEstadio) VALUES (9, 1, 7, 30), (9, 2, 7, 30), (9, 3, 1, 31), (9, 4, 0, 30);" &
-                   "INSERT INTO ClasificacionPruebas VALUES (9, 1, 1002, 11), (9, 1, 1000, 10), (9, 2, 1001, 11), (9, 1, 0, 11)")
+                   "INSERT INTO Calendario (idCompe, idCal, Jornada, idEstado, idEstadio) VALUES (9, 1, 1, 7, 30), (9, 2, 2, 7, 30), (9, 3, 3, 1, 31), (9, 4, 4, 0, 30);" &
+                   "INSERT INTO ClasificacionPruebas (idCompe, idClf, idPruebaUnico, Jornada, idJugador, idEquipo) VALUES (9, 1, 1, 1, 1002, 11), (9, 1, 1, 1, 1000, 10), (9, 2, 1, 1, 1001, 11), (9, 1, 1, 1, 0, 11)")
         Directory.CreateDirectory(Path.Combine(salida.Raiz, "Drasara", "CMP"))
 
         ' The first matchday with a fixture not finished (idEstado < 7), and its stadium.
@@ -121,12 +121,12 @@ Public Class CmpTests
     <Fact>
     Public Sub CMP_de_tenis_toma_los_jugadores_del_calendario_y_los_equipos_de_la_Davis()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada, idTipoCompe, idTipoEstadio) VALUES (8, 12, 'Davis', 2024, 11, 3), (5, 12, 'Abierto', 2024, 1, 3);" &
-                   "INSERT INTO CalendarioDavis VALUES (8, 11, 10), (8, 10, 0);" &
-                   "INSERT INTO Calendario (idCompe, idLoc, idLoc2, idVis, idVis2, idEstadio) VALUES (8, 1002, 1000, 1001, 0, 32), (8, 1000, 0, 1002, 0, 32), (5, 1001, 0, 1000, 0, 32);" &
-                   "INSERT INTO ClasificacionTenis VALUES (7400, 1000, '20240610', 5), (7400, 1002, '20240101', 3), (7400, 1002, '20231201', 9), (7453, 1000, '20231201', 7);" &
-                   "INSERT INTO ArbitrosTemporadas VALUES (8, 60); INSERT INTO Arbitros (idArbitro) VALUES (60);" &
-                   "INSERT INTO EquiposTemporadas VALUES (8, 10); INSERT INTO Equipaciones VALUES (10, 1, 1, '#ff0000');" &
-                   "INSERT INTO EntrenadoresTemporadas VALUES (8, 80, 10, 1); INSERT INTO Entrenadores (idEntrenador) VALUES (80)")
+                   "INSERT INTO CalendarioDavis (idCompe, idCal, idLoc, idVis) VALUES (8, 1, 11, 10), (8, 2, 10, 0);" &
+                   "INSERT INTO Calendario (idCompe, idCal, idLoc, idLoc2, idVis, idVis2, idEstadio) VALUES (8, 1, 1002, 1000, 1001, 0, 32), (8, 2, 1000, 0, 1002, 0, 32), (5, 1, 1001, 0, 1000, 0, 32);" &
+                   "INSERT INTO ClasificacionTenis (idCompe, idJugador, Fecha, Puesto) VALUES (7400, 1000, '20240610', 5), (7400, 1002, '20240101', 3), (7400, 1002, '20231201', 9), (7453, 1000, '20231201', 7);" &
+                   "INSERT INTO ArbitrosTemporadas (idCompe, idArbitro) VALUES (8, 60); INSERT INTO Arbitros (idArbitro) VALUES (60);" &
+                   "INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (8, 10); INSERT INTO Equipaciones (idEquipo, idEquipacion, idPrenda, codColorHtml) VALUES (10, 1, 1, '#ff0000');" &
+                   "INSERT INTO EntrenadoresTemporadas (idCompe, idEntrenador, idEquipo) VALUES (8, 80, 10); INSERT INTO Entrenadores (idEntrenador) VALUES (80)")
         Directory.CreateDirectory(Path.Combine(salida.Raiz, "Drasara", "CMP"))
 
         Dim cmp = Generar("CMP", 8)
