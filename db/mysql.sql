@@ -113,7 +113,16 @@ CREATE TABLE IF NOT EXISTS Equipos (
   abrEquipo VARCHAR(20) NOT NULL DEFAULT '',
   Pais VARCHAR(10) NOT NULL DEFAULT '',
   idEntrenador INT NOT NULL DEFAULT 0,
-  Grupo VARCHAR(10) NOT NULL DEFAULT ''
+  Grupo VARCHAR(10) NOT NULL DEFAULT '',
+  Provincia VARCHAR(100) NULL,
+  Localidad VARCHAR(100) NULL,
+  idEstadio INT NULL,
+  idPresidente INT NULL,
+  InternacionalRkg INT NULL,
+  PaginaWeb VARCHAR(255) NULL,
+  idEquipoOpta INT NULL,
+  idEquipoSDAPI VARCHAR(50) NULL,
+  Fundacion INT NULL
 );
 
 CREATE TABLE IF NOT EXISTS Jugadores (
@@ -123,7 +132,17 @@ CREATE TABLE IF NOT EXISTS Jugadores (
   Pais VARCHAR(10) NULL,
   idEquipo INT NULL,
   idDeporte INT NOT NULL DEFAULT 0,
-  abrJugador VARCHAR(50) NOT NULL DEFAULT ''
+  abrJugador VARCHAR(50) NOT NULL DEFAULT '',
+  FechaNac VARCHAR(8) NULL,
+  idDemarcacion INT NULL,
+  idDemarcacionDet INT NULL,
+  Altura INT NULL,
+  Peso INT NULL,
+  Dorsal INT NULL,
+  idConcepto5 INT NOT NULL DEFAULT 0,
+  idConcepto6 INT NOT NULL DEFAULT 0,
+  idJugadorOpta INT NULL,
+  InternacionalNro INT NULL
 );
 
 CREATE TABLE IF NOT EXISTS Paises (
@@ -135,7 +154,10 @@ CREATE TABLE IF NOT EXISTS Paises (
 
 CREATE TABLE IF NOT EXISTS Entrenadores (
   idEntrenador INT NOT NULL PRIMARY KEY,
-  nbEntrenador VARCHAR(100) NOT NULL DEFAULT ''
+  nbEntrenador VARCHAR(100) NOT NULL DEFAULT '',
+  Pais VARCHAR(10) NULL,
+  FechaNac VARCHAR(8) NULL,
+  idTipoEntrenador INT NOT NULL DEFAULT 1
 );
 
 CREATE TABLE IF NOT EXISTS Calendario (
@@ -239,13 +261,13 @@ CREATE TABLE IF NOT EXISTS Carrusel (
 
 CREATE TABLE IF NOT EXISTS ClasificacionTenis (
   idCompe INT NOT NULL,
-  Jornada INT NOT NULL,
+  Jornada INT NOT NULL DEFAULT 0,
   idJugador INT NOT NULL,
   Puesto INT NOT NULL DEFAULT 0,
   Puntos INT NOT NULL DEFAULT 0,
   Diferencia INT NOT NULL DEFAULT 0,
   Torneos INT NOT NULL DEFAULT 0,
-  PRIMARY KEY (idCompe, Jornada, idJugador)
+  Fecha VARCHAR(8) NOT NULL DEFAULT ''
 );
 
 CREATE TABLE IF NOT EXISTS Listas_Items (
@@ -276,6 +298,7 @@ CREATE TABLE IF NOT EXISTS JugadoresTemporadas (
   idJugador INT NOT NULL,
   idCompe INT NOT NULL,
   Dorsal INT NULL,
+  idEquipo INT NULL,
   PRIMARY KEY (idJugador, idCompe)
 );
 
@@ -358,18 +381,33 @@ CREATE TABLE IF NOT EXISTS ClasificacionPruebas (
   EtapaAbandono INT NOT NULL DEFAULT 0,
   Abandono INT NOT NULL DEFAULT 0,
   Descalificado INT NOT NULL DEFAULT 0,
-  PuestosTmp VARCHAR(100) NULL,
-  PRIMARY KEY (idCompe, idClf, Jornada, idPruebaUnico, Puesto)
+  PuestosTmp VARCHAR(100) NULL
 );
 
 CREATE TABLE IF NOT EXISTS Estadios (
   idEstadio INT NOT NULL PRIMARY KEY,
-  nbEstadio VARCHAR(100) NOT NULL DEFAULT ''
+  nbEstadio VARCHAR(100) NOT NULL DEFAULT '',
+  Pais VARCHAR(10) NULL,
+  Localidad VARCHAR(100) NULL,
+  Provincia VARCHAR(100) NULL,
+  Capacidad INT NULL,
+  Largo INT NULL,
+  Ancho INT NULL,
+  idZonaHoraria INT NULL,
+  Direccion VARCHAR(255) NULL,
+  Coordenadas VARCHAR(50) NULL,
+  Fundacion INT NULL,
+  FechaUltModif VARCHAR(8) NULL
 );
 
 CREATE TABLE IF NOT EXISTS Arbitros (
   idArbitro INT NOT NULL PRIMARY KEY,
-  nbArbitro VARCHAR(100) NOT NULL DEFAULT ''
+  nbArbitro VARCHAR(100) NOT NULL DEFAULT '',
+  Pais VARCHAR(10) NULL,
+  FechaNac VARCHAR(8) NULL,
+  Profesion VARCHAR(100) NULL,
+  InternacionalNro INT NULL,
+  Colegio VARCHAR(100) NULL
 );
 
 CREATE TABLE IF NOT EXISTS CalendarioArbitros (
@@ -469,4 +507,42 @@ CREATE TABLE IF NOT EXISTS Equipaciones (
   idPrenda INT NOT NULL,
   codColorHtml VARCHAR(7) NOT NULL DEFAULT '',
   PRIMARY KEY (idEquipo, idEquipacion, idPrenda)
+);
+
+CREATE TABLE IF NOT EXISTS ArbitrosTemporadas (
+  idCompe INT NOT NULL,
+  idArbitro INT NOT NULL,
+  PRIMARY KEY (idCompe, idArbitro)
+);
+
+CREATE TABLE IF NOT EXISTS EntrenadoresTemporadas (
+  idCompe INT NOT NULL,
+  idEntrenador INT NOT NULL,
+  idEquipo INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (idCompe, idEntrenador, idEquipo)
+);
+
+CREATE TABLE IF NOT EXISTS Presidentes (
+  idPresidente INT NOT NULL PRIMARY KEY,
+  nbPresidente VARCHAR(100) NULL
+);
+
+CREATE TABLE IF NOT EXISTS EstadiosTemporadas (
+  idCompe INT NOT NULL,
+  idEstadio INT NOT NULL,
+  PRIMARY KEY (idCompe, idEstadio)
+);
+
+CREATE TABLE IF NOT EXISTS CompeticionesUID (
+  idCompeUnico INT NOT NULL PRIMARY KEY,
+  idTipoEquipo INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS Palmares_Jugadores (
+  idTipoProtagonista INT NOT NULL,
+  idProtagonista INT NOT NULL,
+  idCompeUnico INT NOT NULL,
+  idEquipo INT NOT NULL DEFAULT 0,
+  Year INT NOT NULL DEFAULT 0,
+  NPJ INT NOT NULL DEFAULT 0
 );
