@@ -33,3 +33,159 @@ CREATE TABLE IF NOT EXISTS Televisiones (
   idClase INT NOT NULL DEFAULT 1,
   idCategoria INT NOT NULL DEFAULT 1
 );
+
+CREATE TABLE IF NOT EXISTS Calendario (
+  idCompe INT NOT NULL,
+  idCal INT NOT NULL,
+  codFase INT NOT NULL DEFAULT 0,
+  Jornada INT NOT NULL DEFAULT 0,
+  Grupo VARCHAR(10) NOT NULL DEFAULT '',
+  idLoc INT NOT NULL DEFAULT 0,
+  idVis INT NOT NULL DEFAULT 0,
+  nbLoc VARCHAR(100) NOT NULL DEFAULT '',
+  nbVis VARCHAR(100) NOT NULL DEFAULT '',
+  PaisLoc VARCHAR(3) NOT NULL DEFAULT '',
+  PaisVis VARCHAR(3) NOT NULL DEFAULT '',
+  Fecha VARCHAR(8) NOT NULL DEFAULT '',
+  Hora VARCHAR(4) NOT NULL DEFAULT '',
+  idEstadio INT NOT NULL DEFAULT 0,
+  idTV INT NOT NULL DEFAULT 0,
+  GSDirecto INT NOT NULL DEFAULT 0,
+  PuestoFinal INT NOT NULL DEFAULT 0,
+  idLoc2 INT NOT NULL DEFAULT 0,
+  idVis2 INT NOT NULL DEFAULT 0,
+  nbLoc2 VARCHAR(100) NOT NULL DEFAULT '',
+  nbVis2 VARCHAR(100) NOT NULL DEFAULT '',
+  PaisLoc2 VARCHAR(3) NOT NULL DEFAULT '',
+  PaisVis2 VARCHAR(3) NOT NULL DEFAULT '',
+  idEquipoLoc INT NOT NULL DEFAULT 0,
+  idEquipoVis INT NOT NULL DEFAULT 0,
+  idCalOpta INT NOT NULL DEFAULT 0,
+  idEstado INT NOT NULL DEFAULT 0,
+  ResLoc INT NOT NULL DEFAULT 0,
+  ResVis INT NOT NULL DEFAULT 0,
+  PenLoc INT NOT NULL DEFAULT 0,
+  PenVis INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (idCompe, idCal)
+);
+
+CREATE TABLE IF NOT EXISTS Estadios (
+  idEstadio INT NOT NULL PRIMARY KEY,
+  nbEstadio VARCHAR(100) NOT NULL DEFAULT '',
+  Capacidad INT NULL
+);
+
+CREATE TABLE IF NOT EXISTS CompeticionesFases (
+  idCompe INT NOT NULL,
+  codFase INT NOT NULL,
+  TFases INT NOT NULL DEFAULT 0,
+  NClasificados INT NOT NULL DEFAULT 0,
+  NGrupos INT NOT NULL DEFAULT 0,
+  NVictorias INT NOT NULL DEFAULT 0,
+  DesFase VARCHAR(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (idCompe, codFase)
+);
+
+CREATE TABLE IF NOT EXISTS Clasificacion (
+  idCompe INT NOT NULL,
+  codFase INT NOT NULL,
+  Jornada INT NOT NULL,
+  idEquipo INT NOT NULL,
+  Puesto INT NOT NULL DEFAULT 0,
+  NPuntos INT NOT NULL DEFAULT 0,
+  NPartidosJugados INT NOT NULL DEFAULT 0,
+  NPartidosGanados INT NOT NULL DEFAULT 0,
+  NPartidosEmpatados INT NOT NULL DEFAULT 0,
+  NPartidosPerdidos INT NOT NULL DEFAULT 0,
+  NGolesAFavor INT NOT NULL DEFAULT 0,
+  NGolesEnContra INT NOT NULL DEFAULT 0,
+  NPuntosCasa INT NOT NULL DEFAULT 0,
+  NPartidosJugadosCasa INT NOT NULL DEFAULT 0,
+  NPartidosGanadosCasa INT NOT NULL DEFAULT 0,
+  NPartidosEmpatadosCasa INT NOT NULL DEFAULT 0,
+  NPartidosPerdidosCasa INT NOT NULL DEFAULT 0,
+  NGolesAFavorCasa INT NOT NULL DEFAULT 0,
+  NGolesEnContraCasa INT NOT NULL DEFAULT 0,
+  NPuntosFuera INT NOT NULL DEFAULT 0,
+  NPartidosJugadosFuera INT NOT NULL DEFAULT 0,
+  NPartidosGanadosFuera INT NOT NULL DEFAULT 0,
+  NPartidosEmpatadosFuera INT NOT NULL DEFAULT 0,
+  NPartidosPerdidosFuera INT NOT NULL DEFAULT 0,
+  NGolesAFavorFuera INT NOT NULL DEFAULT 0,
+  NGolesEnContraFuera INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (idCompe, codFase, Jornada, idEquipo)
+);
+
+CREATE TABLE IF NOT EXISTS Equipos (
+  idEquipo INT NOT NULL PRIMARY KEY,
+  nbEquipo VARCHAR(100) NOT NULL DEFAULT '',
+  abrEquipo VARCHAR(20) NOT NULL DEFAULT '',
+  Pais VARCHAR(3) NOT NULL DEFAULT '',
+  idEntrenador INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS Paises (
+  Pais VARCHAR(3) NOT NULL PRIMARY KEY,
+  PaisINT VARCHAR(3) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE IF NOT EXISTS Entrenadores (
+  idEntrenador INT NOT NULL PRIMARY KEY,
+  nbEntrenador VARCHAR(100) NOT NULL DEFAULT '',
+  idTipoEntrenador INT NOT NULL DEFAULT 1
+);
+
+CREATE TABLE IF NOT EXISTS Arbitros (
+  idArbitro INT NOT NULL PRIMARY KEY,
+  nbArbitro VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE IF NOT EXISTS CalendarioArbitros (
+  idCompe INT NOT NULL,
+  idCal INT NOT NULL,
+  idOrden INT NOT NULL,
+  idArbitro INT NOT NULL,
+  PRIMARY KEY (idCompe, idCal, idOrden)
+);
+
+CREATE TABLE IF NOT EXISTS Jugadores (
+  idJugador INT NOT NULL PRIMARY KEY,
+  nbJugador VARCHAR(100) NOT NULL DEFAULT '',
+  ncJugador VARCHAR(100) NOT NULL DEFAULT '',
+  idDeporte INT NOT NULL DEFAULT 1,
+  idEquipo INT NOT NULL DEFAULT 0,
+  idDemarcacion INT NULL,
+  FechaNac VARCHAR(8) NOT NULL DEFAULT '',
+  Altura INT NOT NULL DEFAULT 0,
+  Peso INT NOT NULL DEFAULT 0,
+  Pais VARCHAR(3) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE IF NOT EXISTS JugadoresTemporadas (
+  idCompe INT NOT NULL,
+  idJugador INT NOT NULL,
+  idEquipo INT NOT NULL DEFAULT 0,
+  Dorsal INT NOT NULL DEFAULT 0,
+  idPuesto INT NOT NULL DEFAULT 1,
+  PRIMARY KEY (idCompe, idJugador, idEquipo)
+);
+
+CREATE TABLE IF NOT EXISTS EquiposTemporadas (
+  idCompe INT NOT NULL,
+  idEquipo INT NOT NULL,
+  PRIMARY KEY (idCompe, idEquipo)
+);
+
+-- Motor sports: idClf 1 with idPruebaUnico 1 (race) or 5 (grid); idClf 99 with 101 (drivers'
+-- standings) or 104 (teams' standings).
+CREATE TABLE IF NOT EXISTS ClasificacionPruebas (
+  idCompe INT NOT NULL,
+  idClf INT NOT NULL,
+  idPruebaUnico INT NOT NULL,
+  Jornada INT NOT NULL,
+  idJugador INT NOT NULL DEFAULT 0,
+  idEquipo INT NOT NULL DEFAULT 0,
+  Puesto INT NOT NULL DEFAULT 0,
+  Puntos INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (idCompe, idClf, idPruebaUnico, Jornada, idJugador, idEquipo)
+);

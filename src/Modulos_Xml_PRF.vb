@@ -915,12 +915,10 @@ Module Modulos_Xml_PRF
             End If
 
             ' CONTADORES DE CLASIFICACION TOTAL DE LA COMPETICION EN CURSO.
-            ' Goles a favor y en contra.
-            iGOL_FAV = iGOL_FAV + rsTmp.Fields("GolesLoc").Value
-            iGOL_CON = iGOL_CON + rsTmp.Fields("GolesVis").Value
-
-            ' Numero de partidos ganado, empatados, perdidos y las ultimas temporadas de cada uno.
+            ' Goles a favor y en contra, numero de partidos ganado, empatados, perdidos y las ultimas temporadas de cada uno.
             If rsTmp.Fields("CodigoLoc").Value = Datos_PAR.idLoc Then
+                iGOL_FAV = iGOL_FAV + rsTmp.Fields("GolesLoc").Value
+                iGOL_CON = iGOL_CON + rsTmp.Fields("GolesVis").Value
                 Select Case rsTmp.Fields("GolesLoc").Value
                     Case Is > rsTmp.Fields("GolesVis").Value
                         ' Victoria
@@ -942,6 +940,8 @@ Module Modulos_Xml_PRF
                         End If
                 End Select
             Else
+                iGOL_FAV = iGOL_FAV + rsTmp.Fields("GolesVis").Value
+                iGOL_CON = iGOL_CON + rsTmp.Fields("GolesLoc").Value
                 Select Case rsTmp.Fields("GolesVis").Value
                     Case Is > rsTmp.Fields("GolesLoc").Value
                         ' Victoria
