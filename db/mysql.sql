@@ -208,7 +208,7 @@ CREATE TABLE IF NOT EXISTS Calendario (
   RESV5 INT NULL DEFAULT 0,
   RtbL5 INT NULL,
   RtbV5 INT NULL,
-  Hora VARCHAR(4) NULL,
+  Hora VARCHAR(4) NULL DEFAULT '',
   Minuto INT NULL,
   PenLoc INT NOT NULL DEFAULT 0,
   PenVis INT NOT NULL DEFAULT 0,
@@ -224,7 +224,7 @@ CREATE TABLE IF NOT EXISTS Calendario (
   idTV INT NOT NULL DEFAULT 0,
   GsFicha INT NOT NULL DEFAULT 0,
   DesUTC VARCHAR(50) NULL,
-  idCalOpta INT NULL,
+  idCalOpta INT NOT NULL DEFAULT 0,
   idCalDavis INT NOT NULL DEFAULT 0,
   Orden INT NULL,
   PuestoFinal INT NOT NULL DEFAULT 0,
@@ -299,6 +299,7 @@ CREATE TABLE IF NOT EXISTS JugadoresTemporadas (
   idCompe INT NOT NULL,
   Dorsal INT NULL,
   idEquipo INT NULL,
+  idPuesto INT NOT NULL DEFAULT 1,
   PRIMARY KEY (idJugador, idCompe)
 );
 
@@ -381,7 +382,8 @@ CREATE TABLE IF NOT EXISTS ClasificacionPruebas (
   EtapaAbandono INT NOT NULL DEFAULT 0,
   Abandono INT NOT NULL DEFAULT 0,
   Descalificado INT NOT NULL DEFAULT 0,
-  PuestosTmp VARCHAR(100) NULL
+  PuestosTmp VARCHAR(100) NULL,
+  PRIMARY KEY (idCompe, idClf, idPruebaUnico, Jornada, idJugador, idEquipo)
 );
 
 CREATE TABLE IF NOT EXISTS Estadios (
