@@ -26,8 +26,9 @@ Module Modulos_Txt
 
 	''' <summary>
 	''' Writes the file TipoXml_00042.txt for iCom 42 into the folder ...\00042\, in UTF-16,
-	''' replacing any earlier copy. Returns 0, or -3000 with the exception text. The writer is
-	''' opened before the Try, so a failure to create the file is not turned into -3000.
+	''' replacing any earlier copy, and copies it to the on-line folder. Returns 0, -2003 when the
+	''' copy fails, or -3000 with the exception text. The writer is opened before the Try, so a
+	''' failure to create the file is not turned into -3000.
 	''' </summary>
 	Public Function TX1_Generar(ByRef sMensaje As String) As Short
 
@@ -69,8 +70,9 @@ Module Modulos_Txt
 			streamWriter = Nothing
 
 			Try
+				FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
 			Catch ex As Exception
-				sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & sFichero_XML
+				sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML
 				iRet = -2003
 			End Try
 
