@@ -24,7 +24,14 @@ CREATE TABLE IF NOT EXISTS Competiciones (
   idCompeSDAPI VARCHAR(50) NOT NULL DEFAULT '',
   Pais VARCHAR(10) NOT NULL DEFAULT '',
   FechaInicio VARCHAR(8) NULL,
-  FechaFin VARCHAR(8) NULL
+  FechaFin VARCHAR(8) NULL,
+  opcAgencia INT NOT NULL DEFAULT 0,
+  opcResultados INT NOT NULL DEFAULT 0,
+  opcCarrusel INT NOT NULL DEFAULT 0,
+  opcClasificacion INT NOT NULL DEFAULT 0,
+  idTipoPrevia INT NOT NULL DEFAULT 0,
+  idCategoriaAgenda INT NOT NULL DEFAULT 0,
+  idTipoParticipante INT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE IF NOT EXISTS Televisiones (
@@ -41,7 +48,8 @@ CREATE TABLE IF NOT EXISTS Servicios (
   idCompe INT NOT NULL,
   idTabla INT NOT NULL DEFAULT 0,
   idEquipo INT NOT NULL DEFAULT 0,
-  siglasProducto VARCHAR(10) NOT NULL DEFAULT ''
+  siglasProducto VARCHAR(10) NOT NULL DEFAULT '',
+  idCliente INT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE IF NOT EXISTS ClasificacionesXml (
@@ -134,7 +142,7 @@ CREATE TABLE IF NOT EXISTS Jugadores (
   idDeporte INT NOT NULL DEFAULT 0,
   abrJugador VARCHAR(50) NOT NULL DEFAULT '',
   FechaNac VARCHAR(8) NULL,
-  idDemarcacion INT NULL,
+  idDemarcacion INT NULL DEFAULT 0,
   idDemarcacionDet INT NULL,
   Altura INT NULL,
   Peso INT NULL,
@@ -142,14 +150,19 @@ CREATE TABLE IF NOT EXISTS Jugadores (
   idConcepto5 INT NOT NULL DEFAULT 0,
   idConcepto6 INT NOT NULL DEFAULT 0,
   idJugadorOpta INT NULL,
-  InternacionalNro INT NULL
+  InternacionalNro INT NULL,
+  idTipoJugador INT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE IF NOT EXISTS Paises (
   Pais VARCHAR(10) NOT NULL PRIMARY KEY,
   PaisINT VARCHAR(10) NULL,
   nbPais VARCHAR(100) NULL,
-  nbPaisPOR VARCHAR(100) NULL
+  nbPaisPOR VARCHAR(100) NULL,
+  idPais INT NOT NULL DEFAULT 0,
+  nbPaisINT VARCHAR(100) NOT NULL DEFAULT '',
+  idPaisISO INT NOT NULL DEFAULT 0,
+  AlfaISO3 VARCHAR(3) NOT NULL DEFAULT ''
 );
 
 CREATE TABLE IF NOT EXISTS Entrenadores (
@@ -169,7 +182,7 @@ CREATE TABLE IF NOT EXISTS Calendario (
   Fecha VARCHAR(8) NOT NULL DEFAULT '',
   FechaUTC VARCHAR(20) NULL,
   FechaFinUTC VARCHAR(12) NULL,
-  Grupo VARCHAR(10) NOT NULL DEFAULT '',
+  Grupo VARCHAR(10) NULL DEFAULT '',
   idLoc INT NOT NULL DEFAULT 0,
   idVis INT NOT NULL DEFAULT 0,
   idLoc2 INT NOT NULL DEFAULT 0,
@@ -279,6 +292,9 @@ CREATE TABLE IF NOT EXISTS Listas_Items (
 CREATE TABLE IF NOT EXISTS Conceptos (
   idConcepto INT NOT NULL,
   idTipo INT NOT NULL,
+  nbConcepto VARCHAR(100) NOT NULL DEFAULT '',
+  abrConcepto VARCHAR(20) NOT NULL DEFAULT '',
+  nbConceptoING VARCHAR(100) NOT NULL DEFAULT '',
   PRIMARY KEY (idTipo, idConcepto)
 );
 
@@ -291,6 +307,10 @@ CREATE TABLE IF NOT EXISTS CompeticionesFases (
   NVictorias INT NOT NULL DEFAULT 0,
   DesFase VARCHAR(100) NOT NULL DEFAULT '',
   NJornadas INT NOT NULL DEFAULT 0,
+  TGrupos INT NOT NULL DEFAULT 0,
+  Puesto INT NOT NULL DEFAULT 0,
+  Sets INT NOT NULL DEFAULT 0,
+  DifUltSet INT NOT NULL DEFAULT 0,
   PRIMARY KEY (idCompe, CodFase)
 );
 
@@ -537,7 +557,8 @@ CREATE TABLE IF NOT EXISTS EstadiosTemporadas (
 
 CREATE TABLE IF NOT EXISTS CompeticionesUID (
   idCompeUnico INT NOT NULL PRIMARY KEY,
-  idTipoEquipo INT NOT NULL DEFAULT 0
+  idTipoEquipo INT NOT NULL DEFAULT 0,
+  idDeporte INT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE IF NOT EXISTS Palmares_Jugadores (
@@ -547,4 +568,107 @@ CREATE TABLE IF NOT EXISTS Palmares_Jugadores (
   idEquipo INT NOT NULL DEFAULT 0,
   Year INT NOT NULL DEFAULT 0,
   NPJ INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS ClientesMaster (
+  idClienteMaster INT NOT NULL PRIMARY KEY,
+  nbClienteMaster VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE IF NOT EXISTS Clientes (
+  idCliente INT NOT NULL PRIMARY KEY,
+  idClienteMaster INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS CompeticionesUID_Detalle (
+  idCompe INT NOT NULL PRIMARY KEY,
+  idCompeUnico INT NOT NULL DEFAULT 0,
+  nbCompe VARCHAR(100) NOT NULL DEFAULT '',
+  idTipoCompe INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE IF NOT EXISTS TimeZones (
+  idZona INT NOT NULL PRIMARY KEY,
+  Pais_Zona VARCHAR(100) NOT NULL DEFAULT '',
+  idPaisISO INT NOT NULL DEFAULT 0,
+  LatLong VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+-- The statistics columns are C001, C002...: ClasificacionesXmlCampos.Columna names them.
+CREATE TABLE IF NOT EXISTS ClasificacionesXmlCampos (
+  idDeporte INT NOT NULL,
+  idTipoProtagonista INT NOT NULL,
+  Columna VARCHAR(10) NOT NULL,
+  attrPB3 VARCHAR(20) NOT NULL DEFAULT '',
+  nbDescri VARCHAR(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (idDeporte, idTipoProtagonista, Columna)
+);
+
+CREATE TABLE IF NOT EXISTS Estadisticas_OD_Equipos_Partidos (
+  idCompe INT NOT NULL,
+  idCal INT NOT NULL,
+  idEquipo INT NOT NULL,
+  C001 INT NULL,
+  C002 INT NULL,
+  C003 INT NULL,
+  C004 INT NULL,
+  C005 INT NULL,
+  C006 INT NULL,
+  C007 INT NULL,
+  C008 INT NULL,
+  C009 INT NULL,
+  C010 INT NULL,
+  C011 INT NULL,
+  C012 INT NULL,
+  C013 INT NULL,
+  C014 INT NULL,
+  C015 INT NULL,
+  C016 INT NULL,
+  C017 INT NULL,
+  C018 INT NULL,
+  C019 INT NULL,
+  PRIMARY KEY (idCompe, idCal, idEquipo)
+);
+
+CREATE TABLE IF NOT EXISTS Estadisticas_OD_Jugadores_Partidos (
+  idCompe INT NOT NULL,
+  idCal INT NOT NULL,
+  idEquipo INT NOT NULL,
+  idJugador INT NOT NULL,
+  C001 INT NULL,
+  C002 INT NULL,
+  C003 INT NULL,
+  C004 INT NULL,
+  C005 INT NULL,
+  C006 INT NULL,
+  C007 INT NULL,
+  C008 INT NULL,
+  C009 INT NULL,
+  C010 INT NULL,
+  C011 INT NULL,
+  C012 INT NULL,
+  C013 INT NULL,
+  C014 INT NULL,
+  C015 INT NULL,
+  C016 INT NULL,
+  C017 INT NULL,
+  C018 INT NULL,
+  C019 INT NULL,
+  PRIMARY KEY (idCompe, idCal, idEquipo, idJugador)
+);
+
+CREATE TABLE IF NOT EXISTS ClasificacionFin (
+  idCompe INT NOT NULL,
+  CodFase INT NOT NULL,
+  Jornada INT NOT NULL,
+  idEquipo INT NOT NULL,
+  Puesto INT NOT NULL DEFAULT 0,
+  NPartidosJugados INT NOT NULL DEFAULT 0,
+  NPartidosGanados INT NOT NULL DEFAULT 0,
+  NPartidosEmpatados INT NOT NULL DEFAULT 0,
+  NPartidosPerdidos INT NOT NULL DEFAULT 0,
+  NGolesAFavor INT NOT NULL DEFAULT 0,
+  NGolesEnContra INT NOT NULL DEFAULT 0,
+  NPuntos INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (idCompe, CodFase, Jornada, idEquipo)
 );
