@@ -247,6 +247,13 @@ Namespace ADODB
             End Get
         End Property
 
+        ' rs(0): the field by its 0-based ordinal
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As Field
+            Get
+                Return flds(Index)
+            End Get
+        End Property
+
         Public Sub MoveNext()
             If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             pos += 1
