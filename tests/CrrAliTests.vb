@@ -126,7 +126,7 @@ Public Class CrrAliTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (75, 1, 'Quiniela', 10), (76, 11, 'Mundial', 1)")
         bd.Execute("INSERT INTO AliasConfig (idDeporte, lstAlias) VALUES (0, '2')")
         bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (751, 'A'), (752, 'B'), (753, 'C')")
-        bd.Execute("INSERT INTO Quiniela_Calendario (idCompeQuiniela, idLoc, idVis) VALUES (75, 751, 752), (75, 753, 751)")
+        bd.Execute("INSERT INTO Quiniela_Calendario (idCompeQuiniela, JornadaQuiniela, Orden, idLoc, idVis) VALUES (75, 1, 1, 751, 752), (75, 1, 2, 753, 751)")
         bd.Execute("INSERT INTO Calendario (idCal, idCompe, Jornada, Fecha, nbLoc, idEstadio) VALUES (40008, 76, 2, '20260301', 'GP del Sur', 761), (40009, 76, 1, '20260201', 'GP del Norte', 0)")
         bd.Execute("INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (3, 761, 2, 'GP Sur')")
 
