@@ -1,4 +1,5 @@
--- HistoricoRes.mdb (\Drasara\Historicos\): results history of football (sport 1) read by the previews (PRF).
+-- HistoricoRes.mdb, HistoricoResBC.mdb and HistoricoResBM.mdb (\Drasara\Historicos\): the results history of
+-- football (sport 1), sport 3 and sport 4, read by the previews (PRF); the three hold the same tables.
 -- Equivalencias maps the competition's idCompeUnico to the history's divisions.
 CREATE TABLE Equivalencias (
   idUnico INTEGER NOT NULL,
