@@ -46,4 +46,18 @@ Public Class Salida
     Public Function OnLine(ByVal sFichero As String) As String
         Return Path.Combine(Raiz, "OnLine", sFichero)
     End Function
+
+    ' Makes the Access file Raiz\sFichero (an SQLite file standing in for it) from
+    ' db/access/sEsquema.sql and the given rows.
+    Public Sub Access(ByVal sFichero As String, ByVal sEsquema As String, ByVal ParamArray sFilas() As String)
+        sFichero = Path.Combine(Raiz, sFichero)
+        Directory.CreateDirectory(Path.GetDirectoryName(sFichero))
+        Using sqlite As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFichero)
+            sqlite.Open()
+            Using cmd = sqlite.CreateCommand()
+                cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "access", sEsquema & ".sql")) & ";" & String.Join(";", sFilas)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
 End Class

@@ -15,19 +15,6 @@ Public Class Cr3DcgDcoCcoTests
         Next
     End Sub
 
-    ' Makes <Raiz>\Drasara\BasesDatos\GsDeportistas.mdb from db/access/GsDeportistas.sql, with the given rows.
-    Private Sub GsDeportistas(ByVal sFilas As String)
-        Dim sCarpeta As String = Path.Combine(salida.Raiz, "Drasara", "BasesDatos")
-        Directory.CreateDirectory(sCarpeta)
-        Using sqlite As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(sCarpeta, "GsDeportistas.mdb"))
-            sqlite.Open()
-            Using cmd = sqlite.CreateCommand()
-                cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "access", "GsDeportistas.sql")) & sFilas
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
     Private Shared Function A(ByVal e As XElement, ByVal sNombre As String) As String
         Return e.Attribute(sNombre).Value
     End Function
@@ -44,7 +31,7 @@ Public Class Cr3DcgDcoCcoTests
                    "(7, 12, 'Abierto', 2026, 2, 1), (8, 112, 'Femenino', 2026, 11, 1), (9, 1, 'Liga', 2026, 2, 1), (10, 12, 'Challenger', 2026, 2, 2)")
         bd.Execute("INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (1, 8, 4, 'Feminino')")
         bd.Execute("INSERT INTO Paises (Pais, PaisINT, nbPais, nbPaisPOR) VALUES ('ESP', 'ESP', 'España', 'Espanha')")
-        GsDeportistas("INSERT INTO Torneos (idCompGeca, Anno, idDeporte, Nombre, NombreBrasil) VALUES (7, 2026, 12, 'Abierto de Madrid', 'Aberto de Madri');")
+        salida.Access(Path.Combine("Drasara", "BasesDatos", "GsDeportistas.mdb"), "GsDeportistas", "INSERT INTO Torneos (idCompGeca, Anno, idDeporte, Nombre, NombreBrasil) VALUES (7, 2026, 12, 'Abierto de Madrid', 'Aberto de Madri');")
         Partido(7, 101, 1, "20261201", "202612010900", "GSDirecto = 3, RESL1 = 6, RESV1 = 4, RESL2 = 0, RESV2 = 0, RESL3 = 6, RESV3 = 1")
         Partido(7, 102, 8, "20260101", "202612150800", "RESL1 = 7, RESV1 = 6, RtbL1 = 7, RtbV1 = 5, RESL2 = 2, RESV2 = NULL")
         Partido(8, 201, 0, "20261215", "202612151200")

@@ -13,19 +13,6 @@ Public Class PrfTests
         bd.Execute("INSERT INTO Paises (Pais, PaisINT) VALUES ('ESP', 'ESP'), ('FRA', 'FRA'), ('ITA', 'ITA')")
     End Sub
 
-    ''' <summary>Makes the Access file Raiz\Drasara\sCarpeta\sNombre.mdb from db/access/sEsquema.sql and the rows in sDatos.</summary>
-    Private Sub Access(ByVal sCarpeta As String, ByVal sNombre As String, ByVal sEsquema As String, ByVal sDatos As String)
-        Dim sDir As String = Path.Combine(salida.Raiz, "Drasara", sCarpeta)
-        Directory.CreateDirectory(sDir)
-        Using sqlite As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(sDir, sNombre & ".mdb"))
-            sqlite.Open()
-            Using cmd = sqlite.CreateCommand()
-                cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "access", sEsquema & ".sql")) & ";" & sDatos
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
-
     ''' <summary>
     ''' Competition 7 (sport 1, type iTipo), match 100 of phase 1 matchday 3: Norte (10) v Sur (20), with
     ''' two played matchdays each, the standings after matchdays 1 and 2, squads, and IdiomasPrevias.
@@ -48,7 +35,7 @@ Public Class PrfTests
         bd.Execute("INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, idDemarcacion, FechaNac, Altura, Peso, Pais) VALUES " &
                    "(101, 'Goleador', 'Juan Goleador', 4, '19900512', 180, 75, 'ESP'), (102, 'Portero', 'Pablo Portero', 1, '19880101', 190, 85, 'ESP'), (201, 'Delantero', 'Dani Delantero', 4, '19950202', 175, 70, 'FRA')")
         bd.Execute("INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal) VALUES (7, 101, 10, 9), (7, 102, 10, 1), (7, 201, 20, 11)")
-        Access("BasesDatos", "IdiomasPrevias", "IdiomasPrevias",
+        salida.Access(Path.Combine("Drasara", "BasesDatos", "IdiomasPrevias.mdb"), "IdiomasPrevias",
                "INSERT INTO PreviasXml (Control, Indice, NombreCampo, Nivel, idDeporte, Demar) VALUES " &
                "('AccionesEquipos', 1, 'NGoles', 0, 1, 0), ('AccionesEquipos', 2, 'NAsistencias', 2, 1, 0), ('AccionesJugadores', 1, 'NGoles', 0, 1, 0)," &
                "('AccionesEstrella', 1, 'NGoles', 0, 1, 2)")
@@ -57,13 +44,13 @@ Public Class PrfTests
     <Fact>
     Public Sub PRF_de_futbol_escribe_datos_clasificacion_resultados_historico_y_estadisticas()
         Futbol(1)
-        Access("Historicos", "HistoricoRes", "HistoricoRes",
+        salida.Access(Path.Combine("Drasara", "Historicos", "HistoricoRes.mdb"), "HistoricoRes",
                "INSERT INTO Equivalencias (idUnico, Division, LocVis, Completa) VALUES (70, 1, 0, 1);" &
                "INSERT INTO Resultados (Temporada, Division, CodFase, Jornada, Fecha, CodigoLoc, CodigoVis, GolesLoc, GolesVis, PuestoLoc, PuestoVis, PuntosLoc, PuntosVis) VALUES " &
                "(2023, 1, 1, 5, '20230301', 10, 20, 2, 1, 3, 8, 12, 7), (2022, 1, 1, 7, NULL, 10, 20, 0, 0, 5, 6, 10, 9), (2021, 1, 1, 9, NULL, 20, 10, 4, 0, 1, 2, 20, 18)," &
                "(2023, 1, 1, 3, '20230201', 10, 50, 1, 0, 4, 9, 6, 3), (2023, 2, 1, 8, '20230401', 10, 20, 5, 5, 1, 1, 1, 1);" &
                "INSERT INTO Palmares (Temporada, Division, CodigoEquipo, Puesto, PJ, PG, PP, GF, GC) VALUES (2023, 1, 10, 1, 38, 25, 5, 70, 30), (2023, 1, 20, 8, 38, 14, 12, 50, 45), (2022, 1, 20, 2, 38, 20, 8, 60, 40)")
-        Access("Estadisticas\BE00007", "BE00007", "BE",
+        salida.Access(Path.Combine("Drasara", "Estadisticas", "BE00007", "BE00007.mdb"), "BE",
                "INSERT INTO Descripcion (Nivel) VALUES ('1,2,3,4');" &
                "INSERT INTO Equipos (CodigoEquipo, NPartidosJugados, NGoles, NAsistencias) VALUES (10, 2, 3, 1), (20, 2, 2, 0);" &
                "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreEquipo, NombreJugador, NumeroJugador, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGoles) VALUES " &
@@ -125,7 +112,7 @@ Public Class PrfTests
     <Fact>
     Public Sub PRF_con_equivalencias_lee_el_cruce_en_ambos_campos_y_cuenta_desde_el_equipo_local()
         Futbol(2)
-        Access("Historicos", "HistoricoRes", "HistoricoRes",
+        salida.Access(Path.Combine("Drasara", "Historicos", "HistoricoRes.mdb"), "HistoricoRes",
                "INSERT INTO Equivalencias (idUnico, Division, LocVis, Completa, AñoResultados) VALUES (70, 1, 1, 0, 1990), (70, 20, 1, 0, 1990);" &
                "INSERT INTO Resultados (Temporada, Division, CodFase, Jornada, CodigoLoc, CodigoVis, GolesLoc, GolesVis) VALUES (2023, 1, 1, 5, 10, 20, 2, 1), (2022, 20, 1, 4, 20, 10, 3, 0);" &
                "INSERT INTO Palmares (Temporada, Division, CodigoEquipo, Puesto) VALUES (2023, 1, 10, 3), (2022, 20, 20, 1)")
@@ -174,7 +161,7 @@ Public Class PrfTests
         bd.Execute("INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (8, 11), (8, 12)")
         bd.Execute("INSERT INTO ClasificacionPruebas (idCompe, idClf, idPruebaUnico, Jornada, idJugador, idEquipo, Puesto, Puntos) VALUES " &
                    "(8, 1, 1, 1, 1, 11, 1, 0), (8, 1, 5, 1, 1, 11, 3, 0), (8, 99, 101, 1, 1, 11, 1, 250), (8, 99, 104, 1, 0, 11, 2, 0), (8, 1, 1, 1, 2, 12, 2, 0)")
-        Access("Historicos", "HistoricoF1", "HistoricoF1",
+        salida.Access(Path.Combine("Drasara", "Historicos", "HistoricoF1.mdb"), "HistoricoF1",
                "INSERT INTO Circuitos (Nid_Estadio, Estadio, Ciudad, Pais, Capacidad, Curvas, CurvasDcha, CurvasIzda, Direccion, Longitud, Vueltas, VelocidadMax, RecordAño, RecordPiloto, RecordEquipo, RecordTiempo, RecordNidJugador, RecordNidEquipo) VALUES (50, 'Circuito Uno', 'Montmeló', 'ESP', 140000, 16, 9, 7, 'horario', '4.657', 66, 330, 2021, 'Piloto A', 'Equipo Rojo', '1:16.330', 1, 11);" &
                "INSERT INTO GrandesPremios (NidGP, NidEstadioGS) VALUES (5, 50);" &
                "INSERT INTO Resultados (Temporada, NidGP, NidJugador, Jugador, Pais, NidEquipo, Equipo, Puesto, PtoParrilla) VALUES (2023, 5, 1, 'Piloto A', 'ESP', 11, 'Equipo Rojo', 1, 2), (2023, 5, 2, 'Piloto B', 'FRA', 12, 'Equipo Azul', 2, 1), (2022, 5, 2, 'Piloto B', NULL, 12, 'Equipo Azul', 1, 1);" &

@@ -13,19 +13,6 @@ Public Class RkgTests
         bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo, abrEquipo) VALUES (1, 'Rayo', 'RAY'), (2, 'Atleti', 'ATM')")
     End Sub
 
-    ' Makes the SQLite file that stands in for an Access file, from db/access/<sEsquema>.sql.
-    Private Sub Access(ByVal sFichero As String, ByVal sEsquema As String, ByVal ParamArray sFilas() As String)
-        Directory.CreateDirectory(Path.GetDirectoryName(sFichero))
-        File.Create(sFichero).Close()
-        Dim bdAccess As New ADODB.Connection
-        bdAccess.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sFichero)
-        bdAccess.Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "access", sEsquema & ".sql")))
-        For Each sFila In sFilas
-            bdAccess.Execute(sFila)
-        Next
-        bdAccess.Close()
-    End Sub
-
     Private Function Atributos(ByVal elementos As IEnumerable(Of XElement), ByVal sAtributo As String) As String()
         Return elementos.Select(Function(e) e.Attribute(sAtributo).Value).ToArray()
     End Function
@@ -37,11 +24,11 @@ Public Class RkgTests
         bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, NumeroItems) VALUES (101, 'DCF', 1, 0), (102, 'OCF', 2, 2)")
         bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
                    " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1')")
-        Dim sCarpeta As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas")
-        Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
+        Dim sCarpeta As String = Path.Combine("Infofutbol", "Estadisticas")
+        salida.Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
                "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
                "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreJugador, NombreEquipo, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGolesEnContra, NGoles, NTarjetas) VALUES (7, 1, 'Pepe', 'Rayo', 2, 900, 10, 0, 6, 1), (8, 2, 'Juan', 'Atleti', 3, 450, 5, 0, 9, 0), (9, 2, 'Luis', 'Atleti', 3, 90, 1, 0, 1, 0)")
-        Access(Path.Combine(sCarpeta, "BF00042", "BF00042.mdb"), "BF",
+        salida.Access(Path.Combine(sCarpeta, "BF00042", "BF00042.mdb"), "BF",
                "INSERT INTO EquiposFlow (CodigoEquipo, NPartidosJugados, NRecuperaciones) VALUES (1, 10, 40), (2, 10, 20)",
                "INSERT INTO JugadoresFlow (NidJugador, CodigoEquipo, Nombre, NombreEquipo, NMinutosJugados, NPartidosJugados, NRecuperaciones) VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30), (8, 2, 'Juan', 'Atleti', 27000, 5, 50)")
 
@@ -88,14 +75,14 @@ Public Class RkgTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (44, 1, 'Liga')")
         bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, idTipoOrden, OrderBy, NumeroItems) VALUES (301, 'DCF', 2, 2, 'NGolesEnContra', 5)")
         bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (301, 1, 'NGoles', 'GOL', '', '0', '0')")
-        Dim sBE As String = Path.Combine(salida.Raiz, "Infofutbol", "Estadisticas", "BE00044", "BE00044.mdb")
-        Access(sBE, "BE",
+        Dim sBE As String = Path.Combine("Infofutbol", "Estadisticas", "BE00044", "BE00044.mdb")
+        salida.Access(sBE, "BE",
                "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 4, 0, 0), (2, 'Atleti', 4, 0, 0)",
                "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreJugador, NombreEquipo, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGolesEnContra, NGoles, NTarjetas) VALUES (1, 1, 'Portero A', 'Rayo', 1, 360, 4, 3, 0, 0), (2, 2, 'Portero B', 'Atleti', 1, 360, 4, 6, 1, 0)," &
                " (3, 2, 'Suplente', 'Atleti', 1, 70, 1, 2, 0, 0), (4, 1, 'Delantero', 'Rayo', 3, 360, 4, 0, 5, 0)",
                "INSERT INTO BasePartidos (BDPartido, TablaPartido) VALUES ('P1.mdb', 'Partido'), ('P2.mdb', 'Partido'), ('P3.mdb', 'Partido'), ('P4.mdb', 'Partido')")
         For Each sPartido In {"P1", "P2", "P3", "P4"}
-            Access(Path.Combine(salida.Raiz, "Drasara", "Estadisticas", "BE00044", sPartido & ".mdb"), "Partido",
+            salida.Access(Path.Combine("Drasara", "Estadisticas", "BE00044", sPartido & ".mdb"), "Partido",
                    "INSERT INTO Partido (NIDJugador, CodigoEquipo, NombreJugador, NomEquipo, NumeroJugador, CodDemarcacion, NMinutosJugados) VALUES (1, 1, 'Portero A', 'Rayo', 1, 1, 90), (2, 2, 'Portero B', 'Atleti', 1, 1, 90), (3, 2, 'Suplente', 'Atleti', 13, 1, " & If(sPartido = "P1", 70, 0) & ")")
         Next
 
