@@ -9,11 +9,13 @@ Module Modulos_Txt
 	Public Const ALIAS_ZENNOREL As Short = 67
 
 	''' <summary>
-	''' Only when Datos_Param gives neither phase nor round is Datos_JOR set to the latest finished
-	''' round. Otherwise Datos_JOR is used as it already stands.
+	''' Datos_JOR takes the phase and round of Datos_Param; when it gives neither, the latest
+	''' finished round.
 	''' </summary>
 	Public Function TX1_Preparar(ByRef sMensaje As String) As Short
 
+		Datos_JOR.idFas = Datos_Param.idFas
+		Datos_JOR.idJor = Datos_Param.idJor
 		If Datos_Param.idFas = 0 And Datos_Param.idJor = 0 Then
 			SacarUltimaJornadaJugada(Datos_Compe.idCompe)
 		End If

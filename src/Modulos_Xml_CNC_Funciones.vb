@@ -410,7 +410,7 @@ Module Modulos_Xml_CNC_Funciones
         sCodG = Trim(rsTmp.Fields("idEquipoVis").Value)
       End If
     Else
-      sCon2 = ANSI_To_UTF8(Trim(rsTmp.Fields("Clf").Value))
+      sCon2 = Trim(rsTmp.Fields("Clf").Value)
       sCodG = ""
     End If
     sRet = " CON2=" & Chr(34) & ANSI_To_UTF8(sCon2) & Chr(34) & " CODG=" & Chr(34) & Trim(sCodG) & Chr(34)

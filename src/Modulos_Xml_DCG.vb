@@ -107,9 +107,9 @@ Module Modulos_Xml_DCG
             ' PTO is the row position 1 to 30, so tied players still get different numbers.
             sLinea = "<JUG PTO=" & Chr(34) & Trim(CStr(ii)) & Chr(34)
             sLinea = sLinea & " NID=" & Chr(34) & Trim(CStr(Con.Fields("idJugador").Value)) & Chr(34)
-            sLinea = sLinea & " NB=" & Chr(34) & Trim(CStr(Con.Fields("nbJugador").Value)) & Chr(34)
+            sLinea = sLinea & " NB=" & Chr(34) & ANSI_To_UTF8(Trim(CStr(Con.Fields("nbJugador").Value))) & Chr(34)
             sLinea = sLinea & " CE=" & Chr(34) & Trim(CStr(Con.Fields("idEquipo").Value)) & Chr(34)
-            sLinea = sLinea & " NE=" & Chr(34) & Trim(CStr(Con.Fields("nbEquipo").Value)) & Chr(34)
+            sLinea = sLinea & " NE=" & Chr(34) & ANSI_To_UTF8(Trim(CStr(Con.Fields("nbEquipo").Value))) & Chr(34)
             sLinea = sLinea & " TO=" & Chr(34) & Trim(CStr(Con.Fields("Total").Value)) & Chr(34)
             ' This runs one extra query per listed player.
             sLinea = sLinea & " GP=" & Chr(34) & Trim(CStr(Sacar_Atributo_Goles_Penalti(CLng(Con.Fields("idJugador").Value)))) & Chr(34)

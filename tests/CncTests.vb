@@ -68,7 +68,7 @@ Public Class CncTests
         bd.Execute("INSERT INTO CompeticionesFases (idCompe, CodFase, DesFase, TFases, NJornadas) VALUES (50, 2, 'Semifinales', 2, 1), (50, 1, 'Final', 2, 1)")
         bd.Execute("INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, Fecha, idEstado, idLoc, idVis, nbLoc, nbVis, ResLoc, ResVis, PenLoc, PenVis, Clf) VALUES " &
                    "(50, 1, 2, 1, '20261010', 7, 1, 2, 'Rojos', 'Azules', 1, 1, 4, 3, 'L'), (50, 2, 2, 1, '20261011', 7, 3, 4, 'Verdes', 'Negros', 0, 2, 0, 0, 'V'), " &
-                   "(50, 3, 1, 1, '20261101', 0, -1, -2, 'Ganador 1', 'Ganador 2', 0, 0, 0, 0, '')")
+                   "(50, 3, 1, 1, '20261101', 0, -1, -2, 'Ganador 1', 'Ganador 2', 0, 0, 0, 0, 'A puerta cerrada & sin público')")
 
         Assert.Equal(0S, salida.Generar(bd, "CNC", "COM=50"))
         Dim cnc = Leer(50, "CNC_00050.Xml")
@@ -80,6 +80,7 @@ Public Class CncTests
         Assert.Equal({"1", "1", "4", "3", "Rojos", "1"}, {"GL", "GV", "PL", "PV", "CON2", "CODG"}.Select(Function(a) semi(0).Attribute(a).Value))
         Assert.Equal({"Negros", "4"}, {semi(1).Attribute("CON2").Value, semi(1).Attribute("CODG").Value})
         Assert.Equal({"3"}, Ids(fases(1).Descendants("Par")))
+        Assert.Equal("A puerta cerrada & sin público", fases(1).Descendants("Par")(0).Attribute("CON2").Value)
 
         Assert.Equal(0S, salida.Generar(bd, "CNF", "COM=50"))
         Dim cnf = Leer(50, "CNF_00050.Xml")

@@ -77,7 +77,7 @@ Public Class Cr3DcgDcoCcoTests
     Public Sub DCG_lista_los_goleadores_con_sus_goles_de_penalti()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, Temporada) VALUES (9, 1, 'Liga', 2026)")
         bd.Execute("INSERT INTO Jugadores (idJugador, nbJugador) VALUES (31, 'Pedro'), (32, 'Tomas'), (33, 'Zoilo')")
-        bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (1, 'Uno'), (2, 'Dos')")
+        bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (1, 'Uno'), (2, 'Sur & Co')")
         ' Goals are 1 and penalty goals 4, as CRR reads Carrusel; 2 (card) and 3 do not count, nor
         ' other states, competitions or rows with no player.
         bd.Execute("INSERT INTO Carrusel (idCompe, idAccion, idEstado, idJugador, idEquipo) VALUES " &
@@ -88,7 +88,7 @@ Public Class Cr3DcgDcoCcoTests
 
         Dim clf = XDocument.Load(salida.OnLine("DCG_00009.Xml")).Root
         Assert.Equal("Liga", A(clf.Element("DG"), "DES"))
-        Assert.Equal({"1 32 Tomas 2 Dos 3 2", "2 31 Pedro 1 Uno 2 0", "3 33 Zoilo 2 Dos 1 1"},
+        Assert.Equal({"1 32 Tomas 2 Sur & Co 3 2", "2 31 Pedro 1 Uno 2 0", "3 33 Zoilo 2 Sur & Co 1 1"},
                      clf.Element("Jugadores").Elements("JUG").Select(Function(j) String.Join(" ", {"PTO", "NID", "NB", "CE", "NE", "TO", "GP"}.Select(Function(s) A(j, s)))))
     End Sub
 

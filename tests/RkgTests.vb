@@ -20,16 +20,16 @@ Public Class RkgTests
     <Fact>
     Public Sub RKG_futbol_escribe_las_tablas_de_Servicios_desde_BE_y_BF()
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (42, 1, 'Liga')")
-        bd.Execute("INSERT INTO Servicios (idCompe, idTabla, idEquipo, siglasProducto) VALUES (42, 101, 0, 'DCF'), (42, 102, 0, 'OCF'), (42, 103, 0, 'OTR')")
-        bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, NumeroItems) VALUES (101, 'DCF', 1, 0), (102, 'OCF', 2, 2)")
+        bd.Execute("INSERT INTO Servicios (idCompe, idTabla, idEquipo, siglasProducto) VALUES (42, 101, 0, 'DCF'), (42, 102, 0, 'OCF'), (42, 103, 0, 'OTR'), (42, 104, 0, 'OCF')")
+        bd.Execute("INSERT INTO ClasificacionesXml (idTabla, siglasProducto, idProtagonista, NumeroItems) VALUES (101, 'DCF', 1, 0), (102, 'OCF', 2, 2), (104, 'OCF', 1, 2)")
         bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
-                   " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1')")
+                   " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1'), (104, 1, 'NRecuperaciones', 'REC', '', '0', '1')")
         Dim sCarpeta As String = Path.Combine("Infofutbol", "Estadisticas")
         salida.Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
                "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
                "INSERT INTO Jugadores (NidJugador, CodigoEquipo, NombreJugador, NombreEquipo, CodDemarcacion, NMinutosJugados, NPartidosJugados, NGolesEnContra, NGoles, NTarjetas) VALUES (7, 1, 'Pepe', 'Rayo', 2, 900, 10, 0, 6, 1), (8, 2, 'Juan', 'Atleti', 3, 450, 5, 0, 9, 0), (9, 2, 'Luis', 'Atleti', 3, 90, 1, 0, 1, 0)")
         salida.Access(Path.Combine(sCarpeta, "BF00042", "BF00042.mdb"), "BF",
-               "INSERT INTO EquiposFlow (CodigoEquipo, NPartidosJugados, NRecuperaciones) VALUES (1, 10, 40), (2, 10, 20)",
+               "INSERT INTO EquiposFlow (CodigoEquipo, NombreEquipo, NPartidosJugados, NRecuperaciones) VALUES (1, 'Rayo', 10, 40), (2, 'Atleti', 10, 20)",
                "INSERT INTO JugadoresFlow (NidJugador, CodigoEquipo, Nombre, NombreEquipo, NMinutosJugados, NPartidosJugados, NRecuperaciones) VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30), (8, 2, 'Juan', 'Atleti', 27000, 5, 50)")
 
         Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=42"))
@@ -49,6 +49,10 @@ Public Class RkgTests
         Assert.Equal({"50.00", "150.00"}, Atributos(secciones(0).Elements("JUG"), "ME"))
         Assert.Equal({"8", "7"}, Atributos(secciones(1).Elements("JUG"), "CJ"))
         Assert.False(File.Exists(salida.Almacen(42, "OTR_00042_01_00103.Xml")))
+
+        ' OCF of teams: a flow figure read from EquiposFlow.
+        Dim flujo = XDocument.Load(salida.OnLine("OCF_00042_01_00104.Xml")).Root.Element("Equipos").Element("CON")
+        Assert.Equal({"Rayo", "Atleti"}, Atributos(flujo.Elements(), "NE"))
     End Sub
 
     <Fact>

@@ -115,6 +115,11 @@ Public Class TpaPb3Tx1Tests
                       "[CLASIFICACION]", "1=1. R. Norte;4;3;1;0;9;3;10", "2=2. Club Este;4;1;2;1;5;6;5",
                       "[JORNADA]", "1=Club Este-Unión Oeste"}, File.ReadAllLines(sFichero, Text.Encoding.Unicode))
         Assert.Equal(File.ReadAllBytes(sFichero), File.ReadAllBytes(salida.OnLine("TX1_00010.txt")))
+
+        ' FAS and JOR name the round whose results and standings are written.
+        Assert.Equal(0S, salida.Generar(bd, "TX1", "COM=10&FAS=1&JOR=3"))
+        Assert.Equal({"[RESULTADOS]", "1=R. Norte - Atlético Sur;1 - 0", "[CLASIFICACION]", "1=1. Atlético Sur;3;3;0;0;6;1;9"},
+                     File.ReadAllLines(sFichero, Text.Encoding.Unicode).Skip(4).Take(4))
     End Sub
 
 End Class

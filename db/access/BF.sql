@@ -1,6 +1,7 @@
 -- BF<COM5>.mdb: a competition's flow statistics (an SQLite file standing in for the Access file).
 CREATE TABLE EquiposFlow (
   CodigoEquipo INTEGER NOT NULL PRIMARY KEY,
+  NombreEquipo TEXT NOT NULL DEFAULT '',
   NPartidosJugados INTEGER NOT NULL DEFAULT 0,
   NRecuperaciones INTEGER
 );
