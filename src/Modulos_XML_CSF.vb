@@ -153,9 +153,15 @@ Module Modulos_Xml_CSF
 
                 Catch ex As Exception
                     ' The partial file stays in storage, but the node check and all copies are
-                    ' skipped.
-                    streamWriter.Flush()
-                    streamWriter.Close()
+                    ' skipped. A failing Flush or Close (e.g. disk full) must not stop the -8888.
+                    Try
+                        streamWriter.Flush()
+                    Catch ex2 As Exception
+                    End Try
+                    Try
+                        streamWriter.Close()
+                    Catch ex2 As Exception
+                    End Try
                     streamWriter = Nothing
 
                     sMensaje = "Error: CSF_Generar " & ex.ToString

@@ -14,11 +14,15 @@ Module Modulos_Xml_CNC
         Case 10 ' **** La CNC de las pruebas de Motos es diferente ****'
            iCom1 = Sacar_IDS_Competiciones_Motos(Datos_Param.iCom)
            ' Three consecutive competitions are processed: from iCom1 = 500 the loop covers 500,
-           ' 501 and 502. If the lookup returned 0, the loop covers ids 0 to 2.
+           ' 501 and 502. If the lookup returned 0, only the requested competition is processed.
            iComN = iCom1 + 2
            T_COMPE_MOTOS(1) = iCom1
            T_COMPE_MOTOS(2) = iCom1 + 1
            T_COMPE_MOTOS(3) = iCom1 + 2
+           If iCom1 = 0 Then
+              iCom1 = Datos_Param.iCom : iComN = iCom1
+              T_COMPE_MOTOS(1) = iCom1 : T_COMPE_MOTOS(2) = 0 : T_COMPE_MOTOS(3) = 0
+           End If
            CNC_Rellenar_Array_GANADOR_MOTOS()
         Case Else
            iCom1 = Datos_Param.iCom
@@ -180,9 +184,15 @@ Module Modulos_Xml_CNC
 
      Catch ex As Exception
         ' The writer is closed here too, so the partial file is not left locked. It is never
-        ' copied online.
-        streamWriter.Flush()
-        streamWriter.Close()
+        ' copied online. A failing Flush or Close (e.g. disk full) must not stop the -8888.
+        Try
+           streamWriter.Flush()
+        Catch ex2 As Exception
+        End Try
+        Try
+           streamWriter.Close()
+        Catch ex2 As Exception
+        End Try
         streamWriter = Nothing
         sMensaje = "Error: CNC_Generar " & ex.ToString
         CNC_Generar = -8888 : GoTo the
@@ -439,6 +449,7 @@ the:
                  streamWriter.WriteLine(vbTab & vbTab & vbTab & vbTab & sLinea)
                  rdoTennis.MoveNext()
               End While
+              rdoTennis.Close()
               sLinea = "</Par>"
               streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
               rsMySQL.MoveNext()
@@ -454,6 +465,7 @@ the:
         streamWriter.WriteLine(vbTab & "</Fase>")
         If rsMySQL.EOF Then Exit While
      End While
+     rsMySQL.Close()
 
      CNC_Generar_Partidos_Copa_Davis = ""
   End Function
@@ -474,6 +486,7 @@ the:
      rsMySQL.Open(sql, bdMySQL)
 
      If rsMySQL.EOF Then
+        rsMySQL.Close()
         Exit Function
      End If
 
@@ -555,6 +568,7 @@ the:
 
         rsMySQL.MoveNext()
      End While
+     rsMySQL.Close()
 
      ' This is reached only when there was at least one row, so a Fase and a Jor are still open.
      streamWriter.WriteLine(vbTab & vbTab & "</Jor>")

@@ -264,7 +264,7 @@ Module Modulos_Xml_CNC_Funciones
       If rsTV.EOF = False Then
         ' Drops the first and last character of the stored list, e.g. ",4,9," becomes "4,9". A
         ' missing channel row gives "0", like idTV 0.
-        sIDS = Mid(Trim(rsTV.Fields("idsTelevisiones").Value), 2, Len(rsTV.Fields("idsTelevisiones").Value) - 2)
+        sIDS = Mid(Trim(rsTV.Fields("idsTelevisiones").Value), 2, Math.Max(Len(rsTV.Fields("idsTelevisiones").Value) - 2, 0))
       Else
         sIDS = "0"
       End If

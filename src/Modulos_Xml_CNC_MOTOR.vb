@@ -120,11 +120,11 @@ Module Modulos_Xml_CNC_MOTOR
             tbXmClf = New ADODB.Recordset
             tbXmClf.Open(sSQL, bdMySQL)
             While tbXmClf.EOF = False
-                ' The "#" is added only for rows actually found, so a championship with no row for
-                ' this round and position leaves no empty slot between the separators.
+                ' A "#" is added for each earlier championship not yet separated, so a championship with
+                ' no row for this round and position leaves an empty slot between the separators.
                 If wCat > 1 Then
-                    T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & "#"
-                    T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & "#"
+                    T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & StrDup(wCat - 1 - UBound(Split(T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value), "#")), "#")
+                    T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & StrDup(wCat - 1 - UBound(Split(T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value), "#")), "#")
                 End If
                 T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & Trim(tbXmClf.Fields("ncJugador").Value)
                 T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) = T_COMPE_MOTOS_ID_GANADOR(tbXmClf.Fields("Jornada").Value, tbXmClf.Fields("Puesto").Value) & Trim(tbXmClf.Fields("idJugador").Value)
@@ -148,9 +148,9 @@ Module Modulos_Xml_CNC_MOTOR
                 If wCat > 1 Then
                     ' The schedule tables use "," to separate championships, while the winner
                     ' tables use "#".
-                    T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) & ","
-                    T_COMPE_MOTOS_FECHAS(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_FECHAS(tbXmClf.Fields("Jornada").Value, iHora) & ","
-                    T_COMPE_MOTOS_UTC(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_UTC(tbXmClf.Fields("Jornada").Value, iHora) & ","
+                    T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) & StrDup(wCat - 1 - UBound(Split(T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora), ",")), ",")
+                    T_COMPE_MOTOS_FECHAS(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_FECHAS(tbXmClf.Fields("Jornada").Value, iHora) & StrDup(wCat - 1 - UBound(Split(T_COMPE_MOTOS_FECHAS(tbXmClf.Fields("Jornada").Value, iHora), ",")), ",")
+                    T_COMPE_MOTOS_UTC(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_UTC(tbXmClf.Fields("Jornada").Value, iHora) & StrDup(wCat - 1 - UBound(Split(T_COMPE_MOTOS_UTC(tbXmClf.Fields("Jornada").Value, iHora), ",")), ",")
                 End If
                 T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) = T_COMPE_MOTOS_HORARIO(tbXmClf.Fields("Jornada").Value, iHora) & Trim(tbXmClf.Fields("Hora").Value)
                 ' Reorders the characters of Fecha, e.g. "12345678" becomes "78-56-1234".

@@ -423,6 +423,12 @@ Module Modulos_Xml_CSF_MOTOR
             '- Cargar el ARRAY de los puntos de las carreras por JORNADAS
             ARRAY_PUNTOS_JORNADA(rsClasificacion.Fields("Jornada").Value, 0) = rsClasificacion.Fields("Puntos").Value
 
+            '- Los PUNTOS de la JORNADA pedida
+            If rsClasificacion.Fields("Jornada").Value = iJor Then
+                Puntos = rsClasificacion.Fields("Puntos").Value
+                HayDatos = True
+            End If
+
             '- Siguiente registro
             rsClasificacion.MoveNext()
 
@@ -440,8 +446,6 @@ Module Modulos_Xml_CSF_MOTOR
         '---------------------------------
         ' - Solo si es el CAMPEONATO DEL MUNDO.....
         nPru = 0
-        ' Puntos is not loaded from the grouped query above, so the text built below depends on
-        ' nPru and HayDatos only.
         Select Case Datos_Compe.idDeporte
 
             ' - CAMPEONATO DEL MUNDO.....
@@ -842,6 +846,9 @@ Module Modulos_Xml_CSF_MOTOR
                 rsClasificacion = Nothing
 
             Else
+
+                '- Cerrar conexión con la tabla.....
+                rsClasificacion.Close()
 
                 'Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
                 If Trim(Puestos) <> "" Then

@@ -134,7 +134,8 @@ Public Class CncTests
         bd.Execute("INSERT INTO Jugadores (idJugador, ncJugador) VALUES (31, 'Piloto A'), (32, 'Piloto B')")
         bd.Execute("INSERT INTO Calendario (idCompe, idCal, Jornada, Fecha, idEstado, nbLoc) VALUES (500, 1, 1, '20260301', 7, 'GP'), (501, 1, 1, '20260301', 7, 'GP'), (502, 1, 1, '20260301', 7, 'GP')")
         bd.Execute("INSERT INTO CalendarioPruebas (idCompe, idCal, idPrueba, idPruebaUnico, nbPrueba, Orden, Fecha, Hora, idEstado) VALUES " &
-                   "(500, 1, 1, -1, 'Carrera', 1, '20260301', '2000', 7), (501, 1, 1, -1, 'Carrera', 1, '20260301', '1800', 7), (502, 1, 1, -1, 'Carrera', 1, '20260301', '1600', 7)")
+                   "(500, 1, 1, -1, 'Carrera', 1, '20260301', '2000', 7), (501, 1, 1, -1, 'Carrera', 1, '20260301', '1800', 7), (502, 1, 1, -1, 'Carrera', 1, '20260301', '1600', 7), " &
+                   "(500, 1, 2, -2, 'Libres', 2, '20260228', '1000', 7), (502, 1, 2, -2, 'Libres', 2, '20260228', '0900', 7)")
         bd.Execute("INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, idPruebaUnico, Puesto, idJugador) VALUES (500, 1, 1, 1, 1, 31), (502, 1, 1, 1, 1, 32)")
 
         Assert.Equal(0S, salida.Generar(bd, "CAL", "COM=501"))
@@ -143,9 +144,11 @@ Public Class CncTests
             Assert.True(File.Exists(salida.OnLine(String.Format("CNF_{0:00000}.Xml", iCom))))
         Next
         Dim par = Leer(500, "CNC_00500.Xml").Descendants("Par").Single()
-        Assert.Equal({"S", "Piloto A#Piloto B", "31#32"}, {par.Attribute("PRB").Value, par.Attribute("PTO1").Value, par.Attribute("IDPTO1").Value})
+        ' The second championship has no winner nor practice: its slots stay empty.
+        Assert.Equal({"S", "Piloto A##Piloto B", "31##32"}, {par.Attribute("PRB").Value, par.Attribute("PTO1").Value, par.Attribute("IDPTO1").Value})
         Dim prueba = par.Element("Prb")
         Assert.Equal({"1", "Carrera", "2000", "2000,1800,1600"}, {"ID", "PDES", "PHOR", "THOR"}.Select(Function(a) prueba.Attribute(a).Value))
+        Assert.Equal("1000,,0900", par.Elements("Prb").Last().Attribute("THOR").Value)
         Assert.Equal("1,1,1", Enviados("Calendario"))
     End Sub
 
