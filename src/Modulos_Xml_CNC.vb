@@ -797,9 +797,9 @@ the:
      End If
 
      ' idsTelevisiones is stored with a leading and a trailing delimiter, and Mid drops both:
-     ' ",3,7," becomes "3,7". The IFNULL default ",," yields "". A value shorter than two
-     ' characters makes the length negative, and Mid then throws.
-     sLineaLocal = sLineaLocal & " CTVS=""" & Mid(Trim(rsTmp.Fields("idsTelevisiones").Value), 2, Len(rsTmp.Fields("idsTelevisiones").Value) - 2) & """"
+     ' ",3,7," becomes "3,7". The IFNULL default ",," yields "", and so does a value shorter
+     ' than two characters.
+     sLineaLocal = sLineaLocal & " CTVS=""" & Mid(Trim(rsTmp.Fields("idsTelevisiones").Value), 2, Math.Max(Len(rsTmp.Fields("idsTelevisiones").Value) - 2, 0)) & """"
 
      If Not IsDBNull(rsTmp.Fields("NombrePartido").Value) Then
         sLineaLocal = sLineaLocal & " NBP=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("NombrePartido").Value)) & """"
