@@ -412,6 +412,11 @@ Module Modulos_Xml_PRF
             lPPF = Trim(rsTmp.Fields("NPartidosPerdidosFuera").Value)
             lGFF = Trim(rsTmp.Fields("NGolesAFavorFuera").Value)
             lGCF = Trim(rsTmp.Fields("NGolesEnContraFuera").Value)
+        Else
+            ' Sin fila para el equipo, todo a cero (no los datos del equipo anterior).
+            lPU = 0 : lPT = 0 : lPJ = 0 : lPG = 0 : lPE = 0 : lPP = 0 : lGF = 0 : lGC = 0
+            lPTC = 0 : lPJC = 0 : lPGC = 0 : lPEC = 0 : lPPC = 0 : lGFC = 0 : lGCC = 0
+            lPTF = 0 : lPJF = 0 : lPGF = 0 : lPEF = 0 : lPPF = 0 : lGFF = 0 : lGCF = 0
 		End If
 
 		rsTmp.Close()
@@ -814,8 +819,7 @@ Module Modulos_Xml_PRF
 
             ' With LocVis 0, idTipoCompe 1 reads only the same home/away pairing. Types 2, 6 and
             ' 11 also read the reversed pairing, and when the current phase is not 1 the reversed
-            ' pairing is limited to CodFase 1. Any other idTipoCompe adds no team condition, so
-            ' every result of the listed divisions is read.
+            ' pairing is limited to CodFase 1. Any other idTipoCompe reads both pairings.
             Case 0
 
                 ' Dependiendo del tipo de competicion hay que sacar los resultados en casa o fuera
@@ -833,6 +837,9 @@ Module Modulos_Xml_PRF
                             sql = sql & " AND (   (CodigoLoc = " & Trim(Datos_PAR.idLoc) & " AND CodigoVis = " & Trim(Datos_PAR.idVis) & ")"
                             sql = sql & "      OR (CodigoLoc = " & Trim(Datos_PAR.idVis) & " AND CodigoVis = " & Trim(Datos_PAR.idLoc) & "))"
                         End If
+                    Case Else
+                        sql = sql & " AND (   (CodigoLoc = " & Trim(Datos_PAR.idLoc) & " AND CodigoVis = " & Trim(Datos_PAR.idVis) & ")"
+                        sql = sql & "      OR (CodigoLoc = " & Trim(Datos_PAR.idVis) & " AND CodigoVis = " & Trim(Datos_PAR.idLoc) & "))"
                 End Select
 
             Case Else

@@ -52,9 +52,9 @@ Module Modulos_Xml_PRF_MOTOR
 
         ' False overwrites any earlier file. Encoding.UTF8 writes a byte-order mark before the
         ' declaration.
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
-
         Try
+
+            streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
 
             streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
 
@@ -118,6 +118,10 @@ Module Modulos_Xml_PRF_MOTOR
             End Try
 
         Catch ex As Exception
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             iError = -3000
             sMensaje = ex.ToString
         End Try
@@ -157,6 +161,9 @@ Salida:
             streamWriter.WriteLine(vbTab & vbTab & "</CAL>")
             rsCal.MoveNext()
         Loop
+
+        rsCal.Close()
+        rsCal = Nothing
 
     End Sub
 
@@ -321,6 +328,8 @@ Salida:
             End If
             rsJug.MoveNext()
         Loop
+        rsJug.Close()
+        rsJug = Nothing
 
         ' Forces both lists into two comma-separated slots. With no drivers the value is ",". With
         ' one driver it is "12, ". With two it is "12, 34".
@@ -1268,11 +1277,12 @@ Salida:
             rsGP.Close()
             rsGP = Nothing
 
-            ' The fast lap is looked up by circuit and season, with no Tipo filter, and only its
-            ' first row is used.
+            ' The fast lap (Tipo 1) is looked up by circuit and season, and only its first row
+            ' is used.
             SQL = "SELECT * FROM VueltaRapida"
             SQL = SQL & " WHERE NidCircuito = " & Trim(iEstadio)
             SQL = SQL & "   AND Temporada = " & Trim(rsTmp.Fields("Temporada").Value)
+            SQL = SQL & "   AND Tipo = 1"
             Select Case Datos_Compe.idDeporte
                 Case 10
                     SQL = SQL & "   AND Modalidad = " & Trim(iCat)
@@ -1444,6 +1454,9 @@ Salida:
 
         End If
 
+        rsCir.Close()
+        rsCir = Nothing
+
         sLinea = sLinea & PRF_MOTOR_Datos_ExtraCircuitos(iEstadio, iCat)
 
         PRF_MOTOR_Datos_Circuitos = sLinea
@@ -1466,9 +1479,10 @@ Salida:
         SQL = SQL & " WHERE NidCircuito = " & Trim(iEstadio)
         SQL = SQL & " AND Modalidad = " & Trim(iCat)
         SQL = SQL & " AND Tipo = 3 "
-        ' Only the first row after this descending sort is used, so the order of Tiempo decides
-        ' which record is shown. The same applies to the Tipo 4 and Tipo 1 lookups below.
-        SQL = SQL & " ORDER BY Tiempo DESC"
+        ' Only the first row after this sort is used, so the order of Tiempo decides which
+        ' record is shown: the lowest time for the pole and the fast lap (Tipo 1), the highest
+        ' for the top speed (Tipo 4).
+        SQL = SQL & " ORDER BY Tiempo"
 
         rsVue = New ADODB.Recordset
         rsVue.Open(SQL, bdHIS)
@@ -1587,7 +1601,7 @@ Salida:
         SQL = SQL & " WHERE NidCircuito = " & Trim(iEstadio)
         SQL = SQL & " AND Modalidad = " & Trim(iCat)
         SQL = SQL & " AND Tipo = 1 "
-        SQL = SQL & " ORDER BY Tiempo DESC"
+        SQL = SQL & " ORDER BY Tiempo"
 
         rsVue = New ADODB.Recordset
         rsVue.Open(SQL, bdHIS)

@@ -105,6 +105,10 @@ Module Modulos_Xml_PRF_MOTOR_MySql
             End Try
 
         Catch ex As Exception
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             PRF_MOTOR_Generar = -3000
             sMensaje = ex.ToString
         End Try
@@ -143,6 +147,9 @@ Module Modulos_Xml_PRF_MOTOR_MySql
 
             rs.MoveNext()
         Loop
+
+        rs.Close()
+        rs = Nothing
     End Sub
 
 
@@ -289,6 +296,8 @@ Module Modulos_Xml_PRF_MOTOR_MySql
             End If
             rs.MoveNext()
         End While
+        rs.Close()
+        rs = Nothing
 
         ' This closes the quote when fewer than two rows were read. Zero rows write a bare comma
         ' and one row writes a trailing ", ", so JUGNID always has two comma-separated slots.
@@ -1211,6 +1220,7 @@ Module Modulos_Xml_PRF_MOTOR_MySql
             sql = "SELECT * FROM " & PREFIX_TABLA_HIS & "VueltaRapida"
             sql = sql & " WHERE NidCircuito = " & Trim(iEstadio)
             sql = sql & "   AND Temporada = " & Trim(rs_B.Fields("Temporada").Value)
+            sql = sql & "   AND Tipo = 1"
             Select Case Datos_Compe.idDeporte
                 Case 10
                     sql = sql & "   AND Modalidad = " & Trim(iCat)
@@ -1380,6 +1390,9 @@ Module Modulos_Xml_PRF_MOTOR_MySql
 
         End If
 
+        rs.Close()
+        rs = Nothing
+
         s = s & PRF_MOTOR_Datos_ExtraCircuitos(iEstadio, iCat)
         PRF_MOTOR_Datos_Circuitos = s
     End Function
@@ -1387,8 +1400,8 @@ Module Modulos_Xml_PRF_MOTOR_MySql
     ''' <summary>
     ''' Appends three lap records for the circuit and category from VueltaRapida. Tipo 3 uses the
     ''' POLE prefix, Tipo 4 the VMAX prefix and Tipo 1 the VRAPIDA prefix. Each takes only the first
-    ''' row of ORDER BY Tiempo DESC. Unlike Calendario_TEMP, Modalidad = iCat is applied for both
-    ''' sports.
+    ''' row: the lowest Tiempo for the pole and the fast lap, the highest for the top speed. Unlike
+    ''' Calendario_TEMP, Modalidad = iCat is applied for both sports.
     ''' </summary>
     Private Function PRF_MOTOR_Datos_ExtraCircuitos(ByVal iEstadio As Long, ByVal iCat As Integer) As String
         Dim s As String, rs As Recordset, iMinImp As Short
@@ -1397,7 +1410,7 @@ Module Modulos_Xml_PRF_MOTOR_MySql
         sql = sql & " WHERE NidCircuito = " & Trim(iEstadio)
         sql = sql & " AND Modalidad = " & Trim(iCat)
         sql = sql & " AND Tipo = 3 "
-        sql = sql & " ORDER BY Tiempo DESC"
+        sql = sql & " ORDER BY Tiempo"
 
         rs = New Recordset
         rs.Open(sql, bdMySQL)
@@ -1418,7 +1431,7 @@ Module Modulos_Xml_PRF_MOTOR_MySql
             If IsDBNull(rs.Fields("Equipo").Value) Then
                 s = s & " POLEEQU="""""
             Else
-                s = s & " POLEDEQU=""" & ANSI_To_UTF8(Trim(rs.Fields("Equipo").Value)) & """"
+                s = s & " POLEEQU=""" & ANSI_To_UTF8(Trim(rs.Fields("Equipo").Value)) & """"
             End If
             If IsDBNull(rs.Fields("Tiempo").Value) Then
                 s = s & " POLETPO="""""
@@ -1511,7 +1524,7 @@ Module Modulos_Xml_PRF_MOTOR_MySql
         sql = sql & " WHERE NidCircuito = " & Trim(iEstadio)
         sql = sql & " AND Modalidad = " & Trim(iCat)
         sql = sql & " AND Tipo = 1 "
-        sql = sql & " ORDER BY Tiempo DESC"
+        sql = sql & " ORDER BY Tiempo"
 
 
         rs = New Recordset

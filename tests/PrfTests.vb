@@ -107,6 +107,18 @@ Public Class PrfTests
                      jug.Select(Function(j) String.Join("|", {"ID", "NID", "MJ", "NOM", "NAC", "ALT", "PES"}.Select(Function(a) j.Attribute(a).Value))))
         Assert.Equal({"NGoles", "3", "60", "1,5"}, {"ID", "TOT", "MED", "MEDPAR"}.Select(Function(a) jug(0).Element("CON").Attribute(a).Value))
         Assert.Empty(jug(1).Elements("CON"))
+
+        ' A visitor with no standings row at that matchday gets zeros, not the home team's figures.
+        bd.Execute("DELETE FROM Clasificacion WHERE idEquipo = 20")
+        Assert.Equal(0S, salida.Generar(bd, "PRF", "COM=7&IDCAL=100"))
+        equ = XDocument.Load(salida.OnLine(sFichero)).Root.Element("ClfActual").Elements("EQU").ToList()
+        Assert.Equal({"Sur", "0", "0", "0", "0"}, {"NOM", "PTO", "PUN", "PJ", "PUNC"}.Select(Function(a) equ(1).Attribute(a).Value))
+
+        ' Another type of competition (LocVis 0) reads the meetings of the two teams both ways, and no other match.
+        bd.Execute("UPDATE Competiciones SET idTipoCompe = 3 WHERE idCompe = 7")
+        Assert.Equal(0S, salida.Generar(bd, "PRF", "COM=7&IDCAL=100"))
+        his = XDocument.Load(salida.OnLine(sFichero)).Root.Element("Historico")
+        Assert.Equal({"3", "1", "1", "1", "2", "5"}, {"NPAR", "NPG", "NPP", "NPE", "NGF", "NGC"}.Select(Function(a) his.Attribute(a).Value))
     End Sub
 
     <Fact>
@@ -165,7 +177,8 @@ Public Class PrfTests
                "INSERT INTO Circuitos (Nid_Estadio, Estadio, Ciudad, Pais, Capacidad, Curvas, CurvasDcha, CurvasIzda, Direccion, Longitud, Vueltas, VelocidadMax, RecordAño, RecordPiloto, RecordEquipo, RecordTiempo, RecordNidJugador, RecordNidEquipo) VALUES (50, 'Circuito Uno', 'Montmeló', 'ESP', 140000, 16, 9, 7, 'horario', '4.657', 66, 330, 2021, 'Piloto A', 'Equipo Rojo', '1:16.330', 1, 11);" &
                "INSERT INTO GrandesPremios (NidGP, NidEstadioGS) VALUES (5, 50);" &
                "INSERT INTO Resultados (Temporada, NidGP, NidJugador, Jugador, Pais, NidEquipo, Equipo, Puesto, PtoParrilla) VALUES (2023, 5, 1, 'Piloto A', 'ESP', 11, 'Equipo Rojo', 1, 2), (2023, 5, 2, 'Piloto B', 'FRA', 12, 'Equipo Azul', 2, 1), (2022, 5, 2, 'Piloto B', NULL, 12, 'Equipo Azul', 1, 1);" &
-               "INSERT INTO VueltaRapida (NidCircuito, Temporada, Modalidad, Tipo, Tiempo, Jugador, Equipo, Pais, NidJugador, NidEquipo) VALUES (50, 2023, 1, 1, '1:18.100', 'Piloto A', 'Equipo Rojo', 'ESP', 1, 11);" &
+               "INSERT INTO VueltaRapida (NidCircuito, Temporada, Modalidad, Tipo, Tiempo, Jugador, Equipo, Pais, NidJugador, NidEquipo) VALUES (50, 2023, 1, 3, '1:17.000', 'Piloto B', 'Equipo Azul', 'FRA', 2, 12), " &
+               "(50, 2023, 1, 1, '1:18.100', 'Piloto A', 'Equipo Rojo', 'ESP', 1, 11), (50, 2021, 1, 3, '1:15.500', 'Piloto A', 'Equipo Rojo', 'ESP', 1, 11), (50, 2021, 1, 1, '1:19.000', 'Piloto B', 'Equipo Azul', 'FRA', 2, 12);" &
                "INSERT INTO ClasificacionJugadores (Temporada, NidJugador, Orden, NidEquipo, Equipo, Puesto, Puntos) VALUES (2023, 1, 1, 11, 'Equipo Rojo', 1, 2505), (2023, 2, 2, 12, 'Equipo Azul', 2, 2000);" &
                "INSERT INTO ClasificacionEquipos (Temporada, NidEquipo, Puesto) VALUES (2023, 11, 1)")
 
@@ -175,9 +188,9 @@ Public Class PrfTests
         Assert.True(File.Exists(salida.Almacen(8, "PRF_00008.Xml")))
         Assert.Equal({"0008", "02", "11", "2024"}, {"ID", "JOR", "DEP", "TEMP"}.Select(Function(a) raiz.Element("DG").Attribute(a).Value))
 
-        ' Each round: its circuit, its records, and the earlier winners there with pole and fastest lap.
+        ' Each round: its circuit, its records (the fastest pole and lap), and the earlier winners there with pole and fastest lap.
         Dim cal = raiz.Element("Calendario").Elements("CAL").ToList()
-        Assert.Equal({"1", "Montmeló", "66", "2021", "Piloto A", "1:16.330", "Circuito Uno", "ESP", "", "1:18.100"},
+        Assert.Equal({"1", "Montmeló", "66", "2021", "Piloto A", "1:16.330", "Circuito Uno", "ESP", "1:15.500", "1:18.100"},
                      {"ID", "CIU", "VUE", "RECORDTEM", "RECORDPIL", "RECORDTPO", "NOMEST", "PACOI", "POLETPO", "VRAPIDATPO"}.Select(Function(a) cal(0).Attribute(a).Value))
         Assert.Equal({"2023|Piloto A|EQUIPO ROJO|Piloto B|1:18.100", "2022|Piloto B|EQUIPO AZUL|Piloto B|"},
                      cal(0).Elements("TEM").Select(Function(t) String.Join("|", {"ID", "JUG", "EQU", "JUGP", "RECORDTPO"}.Select(Function(a) t.Attribute(a).Value))))
