@@ -32,7 +32,7 @@ Module Modulos_Xml_CMP
         ' Writes the catalogue for competition Datos_Param.iCom, checks its nodes and copies it to
         ' the publishing and archive folders. Returns 0 on success, -9999 when the node check
         ' fails and -2003 when a copy fails. Database or file errors raised while the sections are
-        ' written are not caught here and reach the caller.
+        ' written close the writer here and reach the caller.
         Dim iRetorno As Short = 0
         Dim sDirectorio As String
 
@@ -52,6 +52,7 @@ Module Modulos_Xml_CMP
         ' replaced. Encoding.UTF8 writes a byte order mark before this declaration. streamWriter
         ' is module-level, and the section routines write through it, so they may only run between
         ' this open and the close below.
+        Try
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competicion>")
 
@@ -105,6 +106,11 @@ Module Modulos_Xml_CMP
         streamWriter.WriteLine(vbTab & "</Equipaciones>")
 
         streamWriter.WriteLine("</Competicion>")
+        Catch ex As Exception
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
         ' Flushing and closing must come before the node check and the copies, which read the file
         ' from disk. Setting streamWriter to Nothing keeps later calls from reaching the closed
         ' writer.
@@ -1038,8 +1044,8 @@ salir_generar:
             sql = sql & ", IFNULL(Altura,'0') as Altura"
             sql = sql & ", IFNULL(Peso,'0') as Peso"
             sql = sql & ", '' as Dorsal"
-            sql = sql & ", idConcepto5"
-            sql = sql & ", idConcepto6"
+            sql = sql & ", IFNULL(idConcepto5,'') as idConcepto5"
+            sql = sql & ", IFNULL(idConcepto6,'') as idConcepto6"
             sql = sql & ", IFNULL(idJugadorOpta,'-1') as idJugadorOpta"
             sql = sql & " FROM Calendario CAL"
             sql = sql & " LEFT OUTER JOIN Jugadores JUG     ON JUG.idJugador = CAL." & aCampo(iCampo)

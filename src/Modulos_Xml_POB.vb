@@ -45,6 +45,7 @@ Module Modulos_Xml_POB
         ' False overwrites any existing file of the same name. Encoding.UTF8 writes a byte-order
         ' mark before the declaration.
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Partido>")
 
@@ -85,6 +86,12 @@ Module Modulos_Xml_POB
         End Select
 
         streamWriter.WriteLine("</Partido>")
+        Catch ex As Exception
+            ' A failed section leaves the file closed, not held open, and passes the error on.
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
 
         ' The writer must be flushed and closed before Comprobar_Nodos_Xml reads the file and
         ' before FileCopy uses it. Otherwise the file on disk may be incomplete or still held
@@ -116,6 +123,7 @@ Module Modulos_Xml_POB
 
     Public Sub POB_Seccion_Datos_Generales()
         Dim DatosEquiposL, DatosEquiposV As tEqu
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
 
         DatosEquiposL = Get_Datos_Equipos(Datos_PAR.idLoc)
         DatosEquiposV = Get_Datos_Equipos(Datos_PAR.idVis)
@@ -194,13 +202,12 @@ Module Modulos_Xml_POB
                 sLinea = sLinea & " IDPAR=""" & Trim(Datos_Param.idCal) & """"
                 sLinea = sLinea & " HRI=""""" '-- TEXTO INFORMATIVO PRE-PARTIDO A AVISAR CON URGENCIA (información editada)
                 sLinea = sLinea & " HRIOFF="""""   '-- TEXTO INFORMATIVO PRE-PARTIDO NO ACTUALIZABLE A AVISAR CON URGENCIA (información editada)
-                ' Drops the first and last character of the list, so ",3,7," becomes "3,7". The
-                ' length comes from the untrimmed value, and Mid raises an error for a negative
-                ' length, so the list needs at least two characters.
-                sLinea = sLinea & " CTVS=""" & Mid(Trim(Datos_PAR.sListaTV), 2, Len(Datos_PAR.sListaTV) - 2) & """"  '-- Lista de Territorios separados por comas
-                ' A 14-digit local timestamp: four digits for the year, then two each for month,
+                ' Drops the first and last character of the trimmed list, so ",3,7," becomes "3,7".
+                ' A list shorter than two characters gives an empty CTVS.
+                sLinea = sLinea & " CTVS=""" & Mid(Trim(Datos_PAR.sListaTV), 2, Math.Max(Len(Trim(Datos_PAR.sListaTV)) - 2, 0)) & """"  '-- Lista de Territorios separados por comas
+                ' A 14-digit local timestamp, read once: four digits for the year, then two each for month,
                 ' day, hour, minute and second.
-                sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+                sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dAhora.Year) & String.Format("{0:00}", dAhora.Month) & String.Format("{0:00}", dAhora.Day) & String.Format("{0:00}", dAhora.Hour) & String.Format("{0:00}", dAhora.Minute) & String.Format("{0:00}", dAhora.Second) & """"
                 sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
                 sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"
                 sLinea = sLinea & " PACOIL=""" & Trim(DatosEquiposL.PaisCOI) & """"
@@ -371,7 +378,7 @@ Module Modulos_Xml_POB
         '-- Sentencia Select
         sql = "SELECT TEM.idJugador as idJugador"
         sql = sql & ", nbJugador"
-        sql = sql & ", TEM.Dorsal as Dorsal"
+        sql = sql & ", IFNULL(TEM.Dorsal,'') as Dorsal"
         sql = sql & ", idPuesto"
         sql = sql & ", idDemarcacion"
         sql = sql & ", idPosicion"
@@ -436,6 +443,10 @@ Module Modulos_Xml_POB
             RS.Close()
             RS = Nothing
         Catch Err
+            ' The error is passed on, so a file missing players is not published.
+            If Not RS1 Is Nothing Then RS1.Close()
+            RS.Close()
+            Throw
         End Try
 
     End Sub

@@ -42,6 +42,7 @@ Module Modulos_Xml_POP
         ' byte-order mark before the declaration.
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sSubDiresctorio & sFichero_XML, False, System.Text.Encoding.UTF8)
 
+        Try
         streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
         streamWriter.WriteLine("<Partido>")
 
@@ -63,6 +64,12 @@ Module Modulos_Xml_POP
         'CERRAR EL DOCUMENTO
         '--------------------
         streamWriter.WriteLine("</Partido>")
+        Catch ex As Exception
+            ' A failed section leaves the file closed, not held open, and passes the error on.
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
 
         ' The writer must be closed before the check, because the check reads the finished file
         ' back from disk.
@@ -147,6 +154,7 @@ Module Modulos_Xml_POP
 
         Dim tEquL As tEqu
         Dim tEquV As tEqu
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
 
         ' CARGAR DATOS: JUGADORES LOCAL, JUGADORES VIS, ARBITROS
         '-------------------------------------------------------
@@ -262,14 +270,14 @@ Module Modulos_Xml_POP
         sLinea = sLinea & " TCOM=" & Chr(34) & Trim(Datos_Compe.idTipoCompe) & Chr(34)
         sLinea = sLinea & " DEP=" & Chr(34) & Trim(Datos_Compe.idDeporte) & Chr(34)
 
-        ' Fourteen digits, year to second, from the local clock.
+        ' Fourteen digits, year to second, from one reading of the local clock.
         sLinea = sLinea & " TS=" & Chr(34) & _
-                 String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+                 String.Format("{0:0000}", dAhora.Year) & _
+                 String.Format("{0:00}", dAhora.Month) & _
+                 String.Format("{0:00}", dAhora.Day) & _
+                 String.Format("{0:00}", dAhora.Hour) & _
+                 String.Format("{0:00}", dAhora.Minute) & _
+                 String.Format("{0:00}", dAhora.Second) & Chr(34)
 
 
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
@@ -286,9 +294,9 @@ Module Modulos_Xml_POP
 
         sLinea = sLinea & " PACOIL=" & Chr(34) & Trim(tEquL.PaisCOI) & Chr(34)
         sLinea = sLinea & " PACOIV=" & Chr(34) & Trim(tEquV.PaisCOI) & Chr(34)
-        ' Drops the first and last character of the trimmed TV list, so ",5,7," becomes "5,7". The
-        ' length comes from the untrimmed value, so the list needs at least two characters.
-        sLinea = sLinea & " CTVS=" & Chr(34) & Mid(Trim(Datos_PAR.sListaTV), 2, Len(Datos_PAR.sListaTV) - 2) & Chr(34)
+        ' Drops the first and last character of the trimmed TV list, so ",5,7," becomes "5,7". A
+        ' list shorter than two characters gives an empty CTVS.
+        sLinea = sLinea & " CTVS=" & Chr(34) & Mid(Trim(Datos_PAR.sListaTV), 2, Max(Len(Trim(Datos_PAR.sListaTV)) - 2, 0)) & Chr(34)
 
         sLinea = sLinea & " TEQU=" & Chr(34) & Trim(Datos_Compe.idTipoEquipo) & Chr(34)
         sLinea = sLinea & " WIDPAR=" & Chr(34) & Trim(Datos_PAR.idCalOpta) & Chr(34)
@@ -382,7 +390,7 @@ Module Modulos_Xml_POP
         '-------------------------------
         sql = "SELECT TEM.idJugador as idJugador"
         sql = sql & ", nbJugador"
-        sql = sql & ", TEM.Dorsal as Dorsal"
+        sql = sql & ", IFNULL(TEM.Dorsal,'') as Dorsal"
         sql = sql & ", idPuesto"
         sql = sql & ", idDemarcacion"
         sql = sql & ", idPosicion"
@@ -399,6 +407,7 @@ Module Modulos_Xml_POP
         SQLConv.Open(sql, bdMySQL)
 
 
+        Try
         Do While SQLConv.EOF = False
 
             ' Dorsal
@@ -453,6 +462,10 @@ Module Modulos_Xml_POP
             ' Without MoveNext the loop never reaches EOF.
             SQLConv.MoveNext()
         Loop
+        Catch ex As Exception
+            SQLConv.Close()
+            Throw
+        End Try
         SQLConv.Close()
         SQLConv = Nothing
 

@@ -65,11 +65,21 @@ Public Class PopPobTests
         Dim salida2 As New Salida
         Assert.Equal(0S, salida2.Generar(bd, "POP", "COM=10&IDCAL=77&DIRECTO=1"))
         Assert.Equal({"PO3_00010_01_15_00045_00678.Xml"}, Directory.GetFiles(Path.Combine(salida2.Raiz, "OnLine")).Select(Function(f) Path.GetFileName(f)))
+
+        ' An empty TV list gives an empty CTVS; a squad entry without a number an empty Dorsal.
+        bd.Execute("UPDATE Televisiones SET idsTelevisiones = ''")
+        bd.Execute("UPDATE JugadoresTemporadas SET Dorsal = NULL WHERE idJugador = 1003")
+        Assert.Equal(0S, salida.Generar(bd, "POP", "COM=10&IDCAL=77&DIRECTO=99"))
+        raiz = XDocument.Load(salida.Almacen(10, sFichero)).Root
+        Assert.Equal("", raiz.Element("DG").Attribute("CTVS").Value)
+        Assert.Equal({"1", "9", ""}, raiz.Element("EquipoLocal").Elements("Jugador").Select(Function(j) j.Attribute("Dorsal").Value))
     End Sub
 
     <Fact>
     Public Sub POB_de_baloncesto_terminado_escribe_las_estadisticas_y_los_cuartos()
-        Partido(30, 3, 88, ", idEstado, ResLoc, ResVis, ResL1, ResV1, ResL2, ResV2, ResL3, ResV3, ResL4, ResV4, ResL5, ResV5", ", 7, 88, 80, 20, 18, 25, 22, 23, 20, 20, 20, 0, 0")
+        ' Its TV list is empty.
+        bd.Execute("INSERT INTO Televisiones (idTV, nbTV, idsTelevisiones, idClase, idCategoria) VALUES (6, 'Tele', '', 1, 1)")
+        Partido(30, 3, 88, ", idTV, idEstado, ResLoc, ResVis, ResL1, ResV1, ResL2, ResV2, ResL3, ResV3, ResL4, ResV4, ResL5, ResV5", ", 6, 7, 88, 80, 20, 18, 25, 22, 23, 20, 20, 20, 0, 0")
         bd.Execute("INSERT INTO CalendarioArbitros (idCompe, idCal, idOrden, idArbitro) VALUES (30, 88, 3, 10)")
         bd.Execute("INSERT INTO Estadisticas_OD_Equipos_Partidos (idCompe, idCal, idEquipo, C019, C012, C005, C004) VALUES (30, 88, 45, 88, 40, 50, 30), (30, 88, 678, 80, 35, 45, 28)")
         bd.Execute("INSERT INTO Estadisticas_OD_Jugadores_Partidos (idCompe, idCal, idEquipo, idJugador, C019, C002, C012, C005, C004) VALUES (30, 88, 45, 1002, 21, 30, 6, 10, 7)")
@@ -78,8 +88,8 @@ Public Class PopPobTests
 
         Const sFichero As String = "POB_00030_01_15_00045_00678.Xml"
         Dim raiz = XDocument.Load(salida.OnLine(sFichero)).Root
-        Assert.Equal({"7", "88", "80", "Árbitro Principal", "Asistente", "Tercero", "Míster Uno", "ESP", sFichero},
-                     Valores(raiz.Element("DG"), "EP", "PL", "PV", "Arb1", "Arb2", "Arb3", "EnL", "PACOIL", "FN"))
+        Assert.Equal({"7", "88", "80", "Árbitro Principal", "Asistente", "Tercero", "Míster Uno", "ESP", "", sFichero},
+                     Valores(raiz.Element("DG"), "EP", "PL", "PV", "Arb1", "Arb2", "Arb3", "EnL", "PACOIL", "CTVS", "FN"))
         Dim loc = raiz.Element("EquipoLocal")
         Assert.Equal({"88", "40", "50", "30", "0"}, Valores(loc, "PM", "NA", "T2", "T2OK", "NC"))
         Assert.Equal({"80", "35"}, Valores(raiz.Element("EquipoVisitante"), "PM", "NA"))
@@ -96,6 +106,12 @@ Public Class PopPobTests
         Assert.Equal(0S, salida.Generar(bd, "POB", "COM=30&IDCAL=88"))
         raiz = XDocument.Load(salida.OnLine(sFichero)).Root
         Assert.Equal({"0", "0"}, {raiz.Element("EquipoLocal").Attribute("PM").Value, raiz.Element("EquipoLocal").Element("Jugador").Attribute("NP").Value})
+
+        ' A squad entry whose player is missing from Jugadores fails the job; no file goes on-line.
+        bd.Execute("INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal, idPuesto) VALUES (30, 1004, 45, 4, 1)")
+        Dim salida2 As New Salida
+        Assert.ThrowsAny(Of Exception)(Function() salida2.Generar(bd, "POB", "COM=30&IDCAL=88"))
+        Assert.False(File.Exists(salida2.OnLine(sFichero)))
     End Sub
 
     <Fact>
