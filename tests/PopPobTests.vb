@@ -101,11 +101,13 @@ Public Class PopPobTests
         Assert.Equal({"1:20-18", "2:25-22", "3:23-20", "4:20-20"},
                      raiz.Element("RTCOS").Elements("RC").Select(Function(r) r.Attribute("ID").Value & ":" & r.Attribute("MLC").Value & "-" & r.Attribute("MVC").Value))
 
-        ' Before the end the statistics are not read.
+        ' Before the end the statistics are not read. A squad entry without a number has an empty Dorsal.
         bd.Execute("UPDATE Calendario SET idEstado = 1 WHERE idCal = 88")
+        bd.Execute("UPDATE JugadoresTemporadas SET Dorsal = NULL WHERE idJugador = 1002")
         Assert.Equal(0S, salida.Generar(bd, "POB", "COM=30&IDCAL=88"))
         raiz = XDocument.Load(salida.OnLine(sFichero)).Root
-        Assert.Equal({"0", "0"}, {raiz.Element("EquipoLocal").Attribute("PM").Value, raiz.Element("EquipoLocal").Element("Jugador").Attribute("NP").Value})
+        Assert.Equal({"0", "0", ""}, {raiz.Element("EquipoLocal").Attribute("PM").Value, raiz.Element("EquipoLocal").Element("Jugador").Attribute("NP").Value,
+                                      raiz.Element("EquipoLocal").Element("Jugador").Attribute("Dorsal").Value})
 
         ' A squad entry whose player is missing from Jugadores fails the job; no file goes on-line.
         bd.Execute("INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal, idPuesto) VALUES (30, 1004, 45, 4, 1)")
