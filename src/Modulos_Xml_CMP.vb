@@ -208,8 +208,9 @@ salir_generar:
 
         sLinea = sLinea & " DIV=""" & Trim(Datos_Compe.Division) & """"
         ' Local time as 14 digits: four for the year, then two each for month, day, hour, minute
-        ' and second, with no separators. Each part reads the clock again.
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        ' and second, with no separators. The clock is read once.
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dAhora.Year) & String.Format("{0:00}", dAhora.Month) & String.Format("{0:00}", dAhora.Day) & String.Format("{0:00}", dAhora.Hour) & String.Format("{0:00}", dAhora.Minute) & String.Format("{0:00}", dAhora.Second) & """"
         sLinea = sLinea & " WIDSEASON=""" & Trim(Datos_Compe.idSeasonOpta) & """"
         ' An Opta competition id of -1 means none is set, and WIDCOMP carries the SDAPI id
         ' instead.
