@@ -2110,9 +2110,9 @@ Module Modulos_Xml_PRF
         sLinea = sLinea & " PACOIL=" & Chr(34) & Trim(tEquL.PaisCOI) & Chr(34)
         sLinea = sLinea & " PACOIV=" & Chr(34) & Trim(tEquV.PaisCOI) & Chr(34)
 
-        ' Drops the first and last characters of the TV list, so "[3,7]" gives "3,7". A list
-        ' shorter than two characters makes the length negative, and Mid raises an error.
-        sLinea = sLinea & " CTVS=" & Chr(34) & Mid(Trim(Datos_PAR.sListaTV), 2, Len(Datos_PAR.sListaTV) - 2) & Chr(34)
+        ' Drops the first and last characters of the trimmed TV list, so "[3,7]" gives "3,7". A
+        ' list shorter than two characters gives an empty CTVS.
+        sLinea = sLinea & " CTVS=" & Chr(34) & Mid(Trim(Datos_PAR.sListaTV), 2, Math.Max(Len(Trim(Datos_PAR.sListaTV)) - 2, 0)) & Chr(34)
 
         ' ID DEL PARTIDO EN EL CALENDARIO DE OPTA. *****
         sLinea = sLinea & " WIDPAR=" & Chr(34) & Trim(Datos_PAR.idCalOpta) & Chr(34)
