@@ -104,6 +104,7 @@ Module Modulos_Xml_ALI
         Dim ListaAlias As String = ALI_Sacar_Lista_de_idAlias()
         Dim lAlias() As String
         lAlias = Split(ListaAlias, ",")
+        If ListaAlias = "" Then lAlias = New String() {}
 
         Dim rstEquipos As ADODB.Recordset
         Dim rstAlias As ADODB.Recordset
@@ -119,9 +120,10 @@ Module Modulos_Xml_ALI
                 sql_where = ALI_Sacar_Where_Equipos_Quiniela()
                 sql = "SELECT idEquipo, nbEquipo"
                 sql = sql & " FROM Equipos"
+                If Trim(sql_where) = "" Then sql_where = "NULL"
                 sql = sql & " WHERE idEquipo IN (" & Trim(sql_where) & ")"
             Case Else
-                sql = "SELECT EQU.idEquipo as idEquipo"
+                sql = "SELECT TEM.idEquipo as idEquipo"
                 sql = sql & ", IFNULL(EQU.nbEquipo,'') as nbEquipo"
                 sql = sql & " FROM EquiposTemporadas TEM"
                 sql = sql & " LEFT OUTER JOIN Equipos   EQU  ON TEM.idEquipo = EQU.idEquipo"
@@ -161,6 +163,7 @@ Module Modulos_Xml_ALI
                 Else
                     sAlias = sAlias & """" & ANSI_To_UTF8(Trim(rstEquipos!nbEquipo)) & """"
                 End If
+                rstAlias.Close()
 
 
             Next
@@ -214,7 +217,7 @@ Module Modulos_Xml_ALI
         sql = "SELECT DISTINCT idVis"
         sql = sql & " FROM Quiniela_Calendario"
         sql = sql & " WHERE idCompeQuiniela = " & Trim(Datos_Compe.idCompe)
-        sql = sql & "   AND idVis NOT IN (" & sql_equipos & ")"
+        If sql_equipos <> "" Then sql = sql & "   AND idVis NOT IN (" & sql_equipos & ")"
 
         rst = New ADODB.Recordset
         rst.Open(sql, bdMySQL)
@@ -238,6 +241,7 @@ Module Modulos_Xml_ALI
         Dim ListaAlias As String = ALI_Sacar_Lista_de_idAlias()
         Dim lAlias
         lAlias = Split(ListaAlias, ",")
+        If ListaAlias = "" Then lAlias = New String() {}
 
         Dim rstGP As ADODB.Recordset
         Dim rstAlias As ADODB.Recordset
@@ -282,6 +286,7 @@ Module Modulos_Xml_ALI
                 Else
                     sAlias = sAlias & """" & ANSI_To_UTF8(Trim(rstGP!nbLoc)) & """"
                 End If
+                rstAlias.Close()
 
 
             Next

@@ -103,27 +103,27 @@ Public Class CrrAliTests
         bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (74, 1, 'Liga', 1)")
         bd.Execute("INSERT INTO AliasConfig (idDeporte, lstAlias) VALUES (1, '1,2,50')")
         bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (741, 'Real Norte'), (742, 'Atletico Sur')")
-        bd.Execute("INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (74, 741), (74, 742)")
+        bd.Execute("INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (74, 741), (74, 742), (74, 743)")
         bd.Execute("INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (1, 74, 50, 'La Liga'), (2, 741, 2, 'Norte'), (2, 742, 1, 'Sur Uno'), (2, 742, 50, 'Sur & Cia')")
 
         Assert.Equal(0S, salida.Generar(bd, "ALI", "COM=74"))
 
         Dim raiz = XDocument.Load(salida.OnLine("ALI_00074.Xml")).Root
         Assert.Equal("La Liga", raiz.Element("DG").Attribute("ALIAS50").Value)
-        ' Each listed alias falls back to the team's name; alias 2 is written as ALIAS.
-        Assert.Equal({"741:Real Norte|Norte|Real Norte", "742:Sur Uno|Atletico Sur|Sur & Cia"},
+        ' Each listed alias falls back to the team's name; alias 2 is written as ALIAS. Team 743 has no Equipos row.
+        Assert.Equal({"741:Real Norte|Norte|Real Norte", "742:Sur Uno|Atletico Sur|Sur & Cia", "743:||"},
                      raiz.Element("Equipos").Elements("Eq").OrderBy(Function(e) e.Attribute("ID").Value).Select(Function(e) e.Attribute("ID").Value & ":" & e.Attribute("ALIAS1").Value & "|" & e.Attribute("ALIAS").Value & "|" & e.Attribute("ALIAS50").Value))
         Assert.True(File.Exists(salida.Almacen(74, "ALI_00074.Xml")))
     End Sub
 
     <Fact>
     Public Sub ALI_toma_los_equipos_de_la_quiniela_y_los_grandes_premios_del_motor()
-        Limpiar(75) : Limpiar(76)
-        bd.Execute("DELETE FROM Quiniela_Calendario WHERE idCompeQuiniela = 75")
+        Limpiar(75) : Limpiar(76) : Limpiar(77)
+        bd.Execute("DELETE FROM Quiniela_Calendario WHERE idCompeQuiniela IN (75, 77)")
         bd.Execute("DELETE FROM Alias WHERE idTipoItem = 3 AND idItem = 761")
         bd.Execute("DELETE FROM Equipos WHERE idEquipo IN (751, 752, 753)")
         bd.Execute("DELETE FROM AliasConfig WHERE idDeporte IN (0, 1, 11)")
-        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (75, 1, 'Quiniela', 10), (76, 11, 'Mundial', 1)")
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe) VALUES (75, 1, 'Quiniela', 10), (76, 11, 'Mundial', 1), (77, 1, 'Quiniela', 10)")
         bd.Execute("INSERT INTO AliasConfig (idDeporte, lstAlias) VALUES (0, '2')")
         bd.Execute("INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (751, 'A'), (752, 'B'), (753, 'C')")
         bd.Execute("INSERT INTO Quiniela_Calendario (idCompeQuiniela, JornadaQuiniela, Orden, idLoc, idVis) VALUES (75, 1, 1, 751, 752), (75, 1, 2, 753, 751)")
@@ -137,6 +137,16 @@ Public Class CrrAliTests
         Assert.Equal(0S, salida.Generar(bd, "ALI", "COM=76"))
         Dim gps = XDocument.Load(salida.OnLine("ALI_00076.Xml")).Root.Element("GPs").Elements("GP")
         Assert.Equal({"1:GP del Norte:GP del Norte", "2:GP del Sur:GP Sur"}, gps.Select(Function(g) g.Attribute("ID").Value & ":" & g.Attribute("DES").Value & ":" & g.Attribute("ALIAS").Value))
+
+        ' A pool with no fixtures yet has no teams; with no AliasConfig row at all, no alias attributes.
+        Assert.Equal(0S, salida.Generar(bd, "ALI", "COM=77"))
+        Assert.Empty(XDocument.Load(salida.OnLine("ALI_00077.Xml")).Root.Element("Equipos").Elements())
+        bd.Execute("DELETE FROM AliasConfig WHERE idDeporte = 0")
+        Assert.Equal(0S, salida.Generar(bd, "ALI", "COM=75"))
+        Assert.Equal({"751:0", "752:0", "753:0"}, XDocument.Load(salida.OnLine("ALI_00075.Xml")).Root.Element("Equipos").Elements("Eq").
+                     Select(Function(e) e.Attribute("ID").Value & ":" & e.Attributes().Count() - 1).OrderBy(Function(s) s))
+        Assert.Equal(0S, salida.Generar(bd, "ALI", "COM=76"))
+        Assert.Equal(2, XDocument.Load(salida.OnLine("ALI_00076.Xml")).Root.Element("GPs").Elements("GP").Count(Function(g) g.Attributes().Count() = 2))
     End Sub
 
 End Class
