@@ -52,22 +52,31 @@ Module Modulos_Xml_CCO
         ' False means an existing file with the same name is overwritten, not appended to.
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
 
-        streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
+        Try
+            streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
 
-        streamWriter.WriteLine("<CalendarioCompeticiones>")
+            streamWriter.WriteLine("<CalendarioCompeticiones>")
 
-        CCO_Seccion_Datos_Generales(Datos_Param.idLista, idDeporte, idTemporada)
+            CCO_Seccion_Datos_Generales(Datos_Param.idLista, idDeporte, idTemporada)
 
-        streamWriter.WriteLine(vbTab & "<ListaCompeticiones>")
-        CCO_ListaCompeticiones(Datos_Param.idLista)
-        streamWriter.WriteLine(vbTab & "</ListaCompeticiones>")
+            streamWriter.WriteLine(vbTab & "<ListaCompeticiones>")
+            CCO_ListaCompeticiones(Datos_Param.idLista)
+            streamWriter.WriteLine(vbTab & "</ListaCompeticiones>")
 
-        streamWriter.WriteLine("</CalendarioCompeticiones>")
-        streamWriter.Flush()
-        ' The writer must be closed before the node check reads the file and before it is copied.
-        streamWriter.Close()
+            streamWriter.WriteLine("</CalendarioCompeticiones>")
+            streamWriter.Flush()
+            ' The writer must be closed before the node check reads the file and before it is copied.
+            streamWriter.Close()
 
-        streamWriter = Nothing
+            streamWriter = Nothing
+        Catch ex As Exception
+            ' The writer is closed so the file is not left locked; the error still reaches the caller.
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
+            Throw
+        End Try
 
         sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML,
                                        "<Competiciones>,<DG,<Deportes,<Deporte,<Idiomas,<IDM,<ListaCompeticiones,<Competicion,<FASE")

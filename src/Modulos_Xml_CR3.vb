@@ -10,10 +10,12 @@ Module Modulos_Xml_CR3
         bdTorneos = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, "\Drasara\BasesDatos\", "GsDeportistas", 5)
         bdADO = Nothing
 
-        iRes = CR3_Generar(sMensaje)
-
-        'Cerrar base de datos
-        bdTorneos.Close()
+        Try
+            iRes = CR3_Generar(sMensaje)
+        Finally
+            'Cerrar base de datos
+            bdTorneos.Close()
+        End Try
 
         CR3_Preparar = iRes
     End Function
@@ -108,6 +110,10 @@ Module Modulos_Xml_CR3
                 ' text in sMensaje.
                 iCodError = -3000
                 sMensaje = ex.ToString
+                If streamWriter IsNot Nothing Then
+                    streamWriter.Close()
+                    streamWriter = Nothing
+                End If
             Finally
             End Try
         End If
@@ -188,12 +194,14 @@ Salida:
             'Abrir conexion
             rsTmp.Open(sql, bdMySQL)
 
-            While Not rsTmp.EOF
-                CR3_Seccion_RES(rsTmp)
-                rsTmp.MoveNext()
-            End While
-
-            rsTmp.Close()
+            Try
+                While Not rsTmp.EOF
+                    CR3_Seccion_RES(rsTmp)
+                    rsTmp.MoveNext()
+                End While
+            Finally
+                rsTmp.Close()
+            End Try
             rsTmp = Nothing
         Next i
 

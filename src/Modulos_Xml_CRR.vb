@@ -16,7 +16,8 @@ Module Modulos_Xml_CRR
 
     ''' <summary>
     ''' Returns 0 on success with sMensaje naming the publishing folder, or one of these codes:
-    ''' -2010 when no round is found, -9999 when the node check fails, -2003 when a copy fails,
+    ''' -2010 when no round is found, -2006 when the round date has no match to write, -9999
+    ''' when the node check fails, -2003 when a copy fails,
     ''' and -3000 for any other exception, with its full text.
     ''' </summary>
     Public Function CRR_Generar(ByRef sMensaje As String) As Short
@@ -94,6 +95,12 @@ Module Modulos_Xml_CRR
             streamWriter.Close()
             streamWriter = Nothing
 
+            ' -2006 keeps the match listing's message; the file stays in storage.
+            If iRetorno < 0 Then
+                CRR_Generar = iRetorno
+                Exit Function
+            End If
+
             ' A non-empty message means a listed node is missing. The file then stays in
             ' storage and is not copied to the publishing folder.
             sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, "<CRR>,<DG,<RES>,<RE,<GOL,<TAR,<RCTOS>,<RC")
@@ -135,9 +142,11 @@ Module Modulos_Xml_CRR
 
         Catch ex As System.Exception
 
-            streamWriter.Flush()
-            streamWriter.Close()
-            streamWriter = Nothing
+            If streamWriter IsNot Nothing Then
+                streamWriter.Flush()
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
 
             CRR_Generar = -3000
             sMensaje = "Error CRR_Generar: " & ex.ToString()
@@ -282,6 +291,7 @@ Module Modulos_Xml_CRR
             If rsTmp.EOF Then
                 sMensaje = (String.Format("{0:00000}", Datos_Compe.idCompe)) & "-CRR-Error. No existe en calendario " & Trim(sql)
                 CRR_Seccion_Partidos = -2006
+                rsTmp.Close()
                 Exit For
             End If
 
@@ -856,6 +866,7 @@ Module Modulos_Xml_CRR
             iGolesVis = 0
             iGolesLoc = 0
         End If
+        rsIda.Close()
 
     End Sub
 
@@ -1550,6 +1561,7 @@ FinDefinitivo:
             If Not dsTmp.EOF Then
                 CRR_Sacar_datos_Jornada_bkp = 3
             Else
+                dsTmp.Close()
 
                 sql = "SELECT * FROM Calendario"
                 sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Compe.idCompe))

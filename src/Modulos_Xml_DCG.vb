@@ -47,6 +47,10 @@ Module Modulos_Xml_DCG
         Catch ex As Exception
             DCG_Generar = -3000
             sMensaje = sMensaje & Chr(13) & Chr(13) & ex.ToString
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
         End Try
         '
     End Function
@@ -93,7 +97,7 @@ Module Modulos_Xml_DCG
         sql = sql & "   AND idEstado = 0"
         ' This leaves out events with no player assigned.
         sql = sql & "   AND CRR.idJugador > 0"
-        sql = sql & " GROUP BY JUG.idJugador, JUG.nbJugador, EQU.idEquipo, EQU.nbEquipo"
+        sql = sql & " GROUP BY CRR.idJugador, JUG.nbJugador, EQU.idEquipo, EQU.nbEquipo"
         ' Players tied on goals are ordered by name, and the 30-row limit can split a tie.
         sql = sql & " ORDER BY Total DESC, nbJugador"
         sql = sql & " LIMIT 0, 30"

@@ -100,6 +100,10 @@ Module Modulos_Xml_DCO
             ' the message.
             DCO_Generar = -3000
             sMensaje = ex.ToString
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
         End Try
 SalirDeGenerar:
     End Function
@@ -183,7 +187,7 @@ SalirDeGenerar:
         sLinea = sLinea & " TCOM=""" & Trim(Datos_Compe.idTipoCompe) & """"
         sLinea = sLinea & " DEP=""" & Trim(Datos_Compe.idDeporte) & """"
         sLinea = sLinea & " FN=""" & Trim(sFichero_XML) & """"
-        sLinea = sLinea & " FG=""" & Trim(sFichero_XML) & """"
+        sLinea = sLinea & " FG=""" & Trim(sFichero_XML_FG) & """"
         ' Local time as fourteen digits, year to second, e.g. "20240105093007".
         sLinea = sLinea & " TS=""" &
                 String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) &

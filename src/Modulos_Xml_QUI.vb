@@ -107,6 +107,10 @@ Module Modulos_Xml_QUI
       ' Any exception while writing or checking ends up here with the full exception text.
       QUI_Generar = -3000
       sMensaje = ex.ToString
+      If streamWriter IsNot Nothing Then
+        streamWriter.Close()
+        streamWriter = Nothing
+      End If
     End Try
   End Function
   Sub QUI_Seccion_Datos_Generales()
