@@ -83,7 +83,7 @@ Module Modulos_Xml_DCG
         DCG_Seccion_Jugadores = 0
 
         sql = "SELECT  CRR.idJugador"
-        sql = sql & ", JUG.nbJugador"
+        sql = sql & ", IFNULL(JUG.nbJugador,'') as nbJugador"
         sql = sql & ", EQU.idEquipo"
         sql = sql & ", EQU.nbEquipo"
         sql = sql & ", Count(*) as Total"
