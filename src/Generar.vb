@@ -2,8 +2,7 @@ Public Class Generar
 
     ''' <summary>
     ''' Builds the feed named by sTipoXml and returns its result code. Parameter and lookup errors
-    ''' return negative codes and set sMensaje; a folder error sets sMensaje and returns the current
-    ''' rdo.
+    ''' return negative codes and set sMensaje; a folder error sets sMensaje and returns -4000.
     ''' </summary>
     Public Function Generar_Xml(ByVal bbdd As ADODB.Connection, ByVal sTipoXml As String, ByVal sUnidad_Servidor As String, ByVal sUnidad_Almacen As String, ByVal sDirectorio_Almacen As String, ByVal sUnidad_OnLine As String, ByVal sDirectorio_OnLine As String, ByVal sParam As String, ByRef sMensaje As String) As Short
 
@@ -127,14 +126,14 @@ Public Class Generar
         ' non-empty answer from Crear_Directorios is the error text.
         If respuestaDirectorio <> "" Then
             sMensaje = respuestaDirectorio
-            Return rdo
+            Return -4000 '4xxx objeto inexistente
         End If
 
         respuestaDirectorio = Crear_Directorios(Datos_DLL.Unidad_OnLine, Datos_DLL.Directorio_OnLine)
 
         If respuestaDirectorio <> "" Then
             sMensaje = respuestaDirectorio
-            Return rdo
+            Return -4000 '4xxx objeto inexistente
         End If
 
         'Sacamos los datos de la competición NECESARIO PARA USAR idTemporada

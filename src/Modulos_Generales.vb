@@ -524,16 +524,16 @@ Module Modulos_Generales
                     Dim sTmp() As String
                     sTmp = Split(sFec, "-")
 
-                    sDia = String.Format("{0:00}", sTmp(2))
-                    sMes = String.Format("{0:00}", sTmp(1))
-                    sAno = String.Format("{0:0000}", sTmp(0))
+                    sDia = String.Format("{0:00}", Val(sTmp(2)))
+                    sMes = String.Format("{0:00}", Val(sTmp(1)))
+                    sAno = String.Format("{0:0000}", Val(sTmp(0)))
                 Case "D-M-A"
                     Dim sTmp() As String
                     sTmp = Split(sFec, "-")
 
-                    sDia = String.Format("{0:00}", sTmp(0))
-                    sMes = String.Format("{0:00}", sTmp(1))
-                    sAno = String.Format("{0:0000}", sTmp(2))
+                    sDia = String.Format("{0:00}", Val(sTmp(0)))
+                    sMes = String.Format("{0:00}", Val(sTmp(1)))
+                    sAno = String.Format("{0:0000}", Val(sTmp(2)))
             End Select
 
             ' The result is built with "-" first, and the next step swaps in the separator the

@@ -79,6 +79,10 @@ Module Modulos_Txt
 			End Try
 
 		Catch ex As Exception
+			If Not streamWriter Is Nothing Then
+				streamWriter.Close()
+				streamWriter = Nothing
+			End If
 			iRet = -3000
 			sMensaje = ex.ToString
 		End Try

@@ -123,8 +123,8 @@ Module Modulos_Xml_PB3
 				End Select
 				'
 				sLinea = sLinea & " TEQU=" & Chr(34) & Trim(Datos_Compe.idTipoEquipo) & Chr(34)		' Tipo de Juego
-				sLinea = sLinea & " CORL=" & Chr(34) & Trim(str_Datos_Equipo_Loc.abrEquipo) & Chr(34)	' Nombre Corto Local
-				sLinea = sLinea & " CORV=" & Chr(34) & Trim(str_Datos_Equipo_Vis.abrEquipo) & Chr(34)	' Nombre Corto Visitante
+				sLinea = sLinea & " CORL=" & Chr(34) & ANSI_To_UTF8(Trim(str_Datos_Equipo_Loc.abrEquipo)) & Chr(34)	' Nombre Corto Local
+				sLinea = sLinea & " CORV=" & Chr(34) & ANSI_To_UTF8(Trim(str_Datos_Equipo_Vis.abrEquipo)) & Chr(34)	' Nombre Corto Visitante
 				sLinea = sLinea & " Est=" & Chr(34) & ANSI_To_UTF8(Trim(rsCal.Fields("nbEstadio").Value)) & Chr(34)		' Nombre Completo del Estadio
 				sLinea = sLinea & " NES=" & Chr(34) & Trim(rsCal.Fields("idEstadio").Value) & Chr(34)					' Codigo del Estadio	
 				sLinea = sLinea & " EnL=" & Chr(34) & ANSI_To_UTF8(str_Datos_Equipo_Loc.nbEntrenador) & Chr(34)		' Nombre y apellido del entrenador local
@@ -208,15 +208,15 @@ Module Modulos_Xml_PB3
 					'
 					'Genero los registros de estadisticas DE LOS JUGADORES.
 					sql = "SELECT EST.idJugador "
-					sql = sql & ", nbJugador"
+					sql = sql & ", IFNULL(nbJugador,'') as nbJugador"
 					'
 					Select Case Datos_Compe.idDeporte
 						Case 3, 103			'Futbol o Futbol-Sala
 							' Football and futsal keep position in idDemarcacion. The alias lets
 							' Pst below read one field name for every sport.
-							sql = sql & ", idDemarcacion as idTipoJugador"
+							sql = sql & ", IFNULL(idDemarcacion,0) as idTipoJugador"
 						Case Else
-							sql = sql & ", idTipoJugador"
+							sql = sql & ", IFNULL(idTipoJugador,0) as idTipoJugador"
 					End Select
 					'
 					For j As Int16 = 1 To 99
@@ -224,11 +224,13 @@ Module Modulos_Xml_PB3
 						sql = sql & ",  IFNULL(" & Trim(t_Columnas_Jugadores(j).Columna) & ", 0) as " & Trim(t_Columnas_Jugadores(j).attrPB3)
 					Next
 					sql = sql & " FROM Estadisticas_OD_Jugadores_Partidos EST" 
-					' LEFT JOIN keeps statistic rows whose player has no Jugadores entry.
+					' LEFT JOIN keeps statistic rows whose player has no Jugadores entry, with an empty name
+					' and position 0.
 					sql = sql & " LEFT OUTER JOIN Jugadores JUG ON JUG.idJugador = EST.idJugador"
 					sql = sql & " WHERE EST.idCompe  = " & Datos_Param.iCom.ToString
 					sql = sql & "   AND EST.idCal    = " & Datos_Param.idCal.ToString
-					sql = sql & "   AND EST.idEquipo = " & rsTemp.Fields("idEquipo").Value.ToString
+					' The team id comes from the match row, because the team may have no statistics row.
+					sql = sql & "   AND EST.idEquipo = " & rsCal.Fields(IIf(i = 1, "idLoc", "idVis")).Value.ToString
 					' Only rows with a positive player id produce Jugador nodes.
 					sql = sql & "   AND EST.idJugador > 0 "
 					'
@@ -344,6 +346,11 @@ Module Modulos_Xml_PB3
 					End Try
 				End If
 			Catch ex As Exception
+				If Not streamWriter Is Nothing Then
+					streamWriter.Close()
+					streamWriter = Nothing
+				End If
+				If Not rsCal Is Nothing Then rsCal.Close()
 				PB3_Generar = -3000
 				sMensaje = ex.ToString
 			End Try
@@ -355,8 +362,8 @@ salida:
 	''' <summary>
 	''' Loads three 1-based, blank-terminated tables for the current sport. t_Columnas_Equipos takes
 	''' idTipoProtagonista 2, t_Columnas_Jugadores takes 6, and t_Columnas_Leyenda takes the
-	''' attribute names and descriptions of both. Each table is cleared and refilled only when its
-	''' query returns rows.
+	''' attribute names and descriptions of both. Each table is cleared, and refilled when its query
+	''' returns rows.
 	''' </summary>
 	Public Sub PB3_Sacar_Campos_Estadisticas()
 	' Vector para los campos de estadisticas de jugadores y equipos.
@@ -393,6 +400,9 @@ salida:
 			Loop
 			rsEstClasi.Close()
 			rsEstClasi = Nothing
+		Else
+			ReDim t_Columnas_Equipos(99)
+			rsEstClasi.Close()
 		End If
 		
 		sql = "SELECT * FROM ClasificacionesXmlCampos"
@@ -421,6 +431,9 @@ salida:
 			Loop
 			rsEstClasi.Close()
 			rsEstClasi = Nothing
+		Else
+			ReDim t_Columnas_Jugadores(99)
+			rsEstClasi.Close()
 		End If
 		
 		'Genero recordset con los attributos que constituyen la leyenda.
@@ -452,6 +465,9 @@ salida:
 			Loop
 			rsEstClasi.Close()
 			rsEstClasi = Nothing
+		Else
+			ReDim t_Columnas_Leyenda(99)
+			rsEstClasi.Close()
 		End If
 		'
 	End Sub

@@ -38,6 +38,7 @@ Module Modulos_Xml_TCM
         ' False overwrites any earlier file of the same name. Encoding.UTF8 writes the byte order
         ' mark before the declaration.
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sRuta & sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competiciones>")
         ' Every section writes through the module-level streamWriter, so the section routines only
@@ -63,6 +64,14 @@ Module Modulos_Xml_TCM
         streamWriter.Flush()
         streamWriter.Close()
         streamWriter = Nothing
+        Catch ex As Exception
+            ' Closed so the partial file is not left locked; the error still reaches the caller.
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
+            Throw
+        End Try
         'NOMBRE por si fuera necesario cambiar el primer literal
         sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & sRuta & sFichero_XML, "<Competiciones>,<DG,<Deportes,<Deporte,<Idiomas,<IDM,<ListaCompeticiones,<Competicion,<FASE")
         ' An empty message means the node check passed. Only then is the file copied to the online
@@ -90,6 +99,7 @@ Module Modulos_Xml_TCM
         sFichero_XML = sFichero_XML & ".Xml"
         sRuta = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sRuta & sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competiciones>")
         Call TCM_Seccion_Datos_Generales()
@@ -103,6 +113,14 @@ Module Modulos_Xml_TCM
         streamWriter.Flush()
         streamWriter.Close()
         streamWriter = Nothing
+        Catch ex As Exception
+            ' Closed so the partial file is not left locked; the error still reaches the caller.
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
+            Throw
+        End Try
         'NOMBRE por si fuera necesario cambiar el primer literal
         sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & sRuta & sFichero_XML, "<Competiciones>,<DG,<Deportes,<Deporte,<Idiomas,<IDM,<ListaCompeticiones,<Competicion,<FASE")
         ' Unlike TCM_Generar, this never copies the file online. It stays in the storage folder
@@ -238,7 +256,9 @@ Module Modulos_Xml_TCM
         sql = sql & " LEFT OUTER JOIN Conceptos DEP     ON DEP.idConcepto  = COM.iddeporte"
         sql = sql & "                                  AND DEP.idTipo      = 4"
         sql = sql & " LEFT OUTER JOIN Paises PAIS     ON PAIS.Pais  = COM.Pais"
-        ' This filter keeps only competitions with a service for one of the collected clients.
+        ' This filter keeps only competitions with a service for one of the collected clients; with
+        ' no clients, IN (NULL) keeps none.
+        If Trim(sClientes) = "" Then sClientes = "NULL"
         sql = sql & " WHERE idCliente IN (" & Trim(sClientes) & ")"
         sql = sql & " ORDER BY SER.idCompe"
         rsTmp = New ADODB.Recordset
@@ -325,7 +345,7 @@ Module Modulos_Xml_TCM
                 sLinea = sLinea & "></FASE>"
                 streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
             Case Else
-                sql = "SELECT FAS.*, nbConcepto as nbFase FROM CompeticionesFases FAS"
+                sql = "SELECT FAS.*, IFNULL(nbConcepto,'') as nbFase FROM CompeticionesFases FAS"
                 sql = sql & " LEFT OUTER JOIN Conceptos CON     ON CON.idConcepto  = FAS.CodFase"
                 sql = sql & "                                  AND CON.idTipo      = 22"
                 sql = sql & " WHERE idCompe = " & Trim(rsCom.Fields("idCompe").Value)
@@ -342,8 +362,8 @@ Module Modulos_Xml_TCM
                     sLinea = sLinea & " NCLF=""" & Trim(rsFase.Fields("NClasificados").Value) & """"
                     sLinea = sLinea & " NSETS=""" & Trim(rsFase.Fields("Sets").Value) & """"
                     sLinea = sLinea & " DULTSET=""" & Trim(rsFase.Fields("DifUltSet").Value) & """"
-                    ' nbFase comes from a left join and can be NULL when CodFase has no Conceptos
-                    ' row of type 22. Unlike the other values, it is not trimmed.
+                    ' nbFase comes from a left join and is empty when CodFase has no Conceptos row of
+                    ' type 22. Unlike the other values, it is not trimmed.
                     sLinea = sLinea & " NFASE=""" & ANSI_To_UTF8(rsFase.Fields("nbFase").Value) & """"
                     sLinea = sLinea & "></FASE>"
                     streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)

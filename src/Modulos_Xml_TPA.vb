@@ -54,12 +54,12 @@ Module Modulos_Xml_TPA
 
             sql = " SELECT idPais"
             sql = sql & ", Pais"
-            sql = sql & ", nbPais"
-            sql = sql & ", PaisINT"
+            sql = sql & ", IFNULL(nbPais,'') as nbPais"
+            sql = sql & ", IFNULL(PaisINT,'') as PaisINT"
             sql = sql & ", nbPaisINT"
             sql = sql & ", idPaisISO"
             sql = sql & ", AlfaISO3"
-            sql = sql & ", nbPaisPOR"
+            sql = sql & ", IFNULL(nbPaisPOR,'') as nbPaisPOR"
             sql = sql & " FROM Paises"
             sql = sql & " ORDER BY nbPais"
 
@@ -199,6 +199,11 @@ Module Modulos_Xml_TPA
         Catch ex As Exception
             ' Any failure in the queries or writes lands here, including errors raised inside
             ' Sacar_Televisones.
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
+            If Not bd Is Nothing Then bd.Close()
             TPA_Generar = -3000
             sMensaje = ex.ToString
         End Try

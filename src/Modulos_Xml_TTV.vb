@@ -74,6 +74,10 @@ Module Modulos_Xml_TTV
 
         Catch ex As Exception
             ' This also catches errors raised inside Sacar_Televisones.
+            If Not streamWriter Is Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             TTV_Generar = -3000
             sMensaje = ex.ToString
         End Try
@@ -100,6 +104,7 @@ Module Modulos_Xml_TTV
         Dim bd As New ADODB.Recordset
 
         bd.Open(sql, bdMySQL)
+        Try
 
         sLinea = "<Teles>"
         streamWriter.WriteLine(Chr(9) & sLinea)
@@ -131,6 +136,10 @@ Module Modulos_Xml_TTV
 
         sLinea = "</Teles>"
         streamWriter.WriteLine(Chr(9) & sLinea)
+        Catch ex As Exception
+            bd.Close()
+            Throw
+        End Try
 
         bd.Close()
         bd = Nothing

@@ -19,6 +19,12 @@ Public Class GenerarTests
 
         Assert.Equal(-2001S, salida.Generar(bd, "xyz", "COM=7"))
         Assert.EndsWith("XYZ", salida.Mensaje)
+
+        ' A storage folder that can't be made (a file has its name).
+        Directory.CreateDirectory(salida.Raiz)
+        File.WriteAllText(Path.Combine(salida.Raiz, "Fichero"), "")
+        Assert.Equal(-4000S, salida.Generar(bd, "TTV", "COM=7", "\Fichero\"))
+        Assert.StartsWith("ERROR AL CREAR DIRECTORIO", salida.Mensaje)
     End Sub
 
     <Fact>
@@ -35,6 +41,22 @@ Public Class GenerarTests
         Assert.Equal("", teles(0).Attribute("CTVS").Value)
         Assert.Equal("3,7", teles(1).Attribute("CTVS").Value)
         Assert.Equal(File.ReadAllText(sFichero), File.ReadAllText(salida.OnLine("TTV_00007.Xml")))
+    End Sub
+
+    <Fact>
+    Public Sub CAL_da_fechas_de_ocho_cifras_con_un_formato_de_fecha_d_M_yyyy()
+        ' DSIG, two days before the next round, is 8/10/2026 in the catalan short date.
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe, idTipoCompe, NJornadas) VALUES (43, 1, 'Liga', 1, 2)")
+        bd.Execute("INSERT INTO Calendario (idCompe, idCal, Jornada, Fecha, Hora, idEstado, idLoc, idVis, nbLoc, nbVis) VALUES " &
+                   "(43, 1, 1, '20261001', '1800', 7, 1, 2, 'Rojos', 'Azules'), (43, 2, 2, '20261010', '1800', 0, 2, 1, 'Azules', 'Rojos')")
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ca-ES")
+        Try
+            Assert.Equal(0S, salida.Generar(bd, "CAL", "COM=43"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Equal("20261008", XDocument.Load(salida.Almacen(43, "CNC_00043.Xml")).Root.Element("DG").Attribute("DSIG").Value)
     End Sub
 
     <Fact>

@@ -32,6 +32,8 @@ Public Class TcmTests
 
     <Fact>
     Public Sub TCM_lista_las_activas_con_sus_fases_y_deja_TCMF_y_TCMT_en_almacen()
+        ' Phase 3 has no name in Conceptos.
+        bd.Execute("INSERT INTO CompeticionesFases (idCompe, CodFase, NJornadas, NGrupos) VALUES (8, 3, 2, 0)")
         Assert.Equal(0S, salida.Generar(bd, "TCM", "COM=7"))
 
         Dim doc = XDocument.Load(salida.OnLine("TCM_00007.Xml"))
@@ -48,7 +50,7 @@ Public Class TcmTests
         Assert.Equal({"0|38"}, comps(0).Elements("FASE").Select(Function(f) f.Attribute("ID").Value & "|" & f.Attribute("NJOR").Value))
         Assert.Equal("", comps(1).Attribute("FINICIO").Value)
         Assert.Equal("ENG", comps(1).Attribute("PACOI").Value)
-        Assert.Equal({"2|Play Off", "1|Liga Regular"}, comps(1).Elements("FASE").Select(Function(f) f.Attribute("ID").Value & "|" & f.Attribute("NFASE").Value))
+        Assert.Equal({"3|", "2|Play Off", "1|Liga Regular"}, comps(1).Elements("FASE").Select(Function(f) f.Attribute("ID").Value & "|" & f.Attribute("NFASE").Value))
 
         ' TCMF keeps sports 1 and 101, TCMT all; a detail row with no competition has state 7.
         Dim tcmf = XDocument.Load(salida.Almacen(7, "TCMF_00007.Xml"))
@@ -70,6 +72,10 @@ Public Class TcmTests
         Assert.Equal(2, doc.Root.Element("ListaCompeticiones").Element("Competicion").Elements("FASE").Count())
         Assert.True(File.Exists(salida.Almacen(7, "TC1_00007_00003.Xml")))
         Assert.False(File.Exists(salida.Almacen(7, "TCMF_00007.Xml")))
+
+        ' A master client with no clients lists no competition.
+        Assert.Equal(0S, salida.Generar(bd, "TC1", "COM=7&CLI=5"))
+        Assert.Empty(Ids(XDocument.Load(salida.OnLine("TC1_00007_00005.Xml"))))
     End Sub
 
 End Class

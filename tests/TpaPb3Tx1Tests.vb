@@ -34,6 +34,17 @@ Public Class TpaPb3Tx1Tests
         Assert.Equal({"NAC"}, raiz.Element("CatAgencia").Elements("CAT").Select(Function(c) c.Attribute("NC").Value))
         Assert.Equal("+4024-00342", raiz.Element("TimeZones").Element("TZ").Attribute("LL").Value)
         Assert.True(File.Exists(salida.Almacen(10, "TPA_00010.Xml")))
+
+        ' A country with no international code or Portuguese name gets them empty.
+        bd.Execute("INSERT INTO Paises (idPais, Pais, nbPais, nbPaisINT, idPaisISO, AlfaISO3) VALUES (3, 'AND', 'Andorra', 'Andorra', 20, 'AND')")
+        Assert.Equal(0S, salida.Generar(bd, "TPA", "COM=10"))
+        Dim andorra = XDocument.Load(salida.OnLine("TPA_00010.Xml")).Root.Element("Paises").Element("PAIS")
+        Assert.Equal("ANDORRA||", andorra.Attribute("NB").Value & "|" & andorra.Attribute("SIGLASCOI").Value & "|" & andorra.Attribute("NBPOR").Value)
+        ' A failure (a type 2 TV with no list) leaves the file closed, so the next run writes it.
+        bd.Execute("INSERT INTO Televisiones (idTV, nbTV, abrTV, idTipo) VALUES (2, 'Canal Dos', 'C2', 2)")
+        Assert.Equal(-3000S, salida.Generar(bd, "TPA", "COM=10"))
+        bd.Execute("DELETE FROM Televisiones WHERE idTV = 2")
+        Assert.Equal(0S, salida.Generar(bd, "TPA", "COM=10"))
     End Sub
 
     ' Team and player statistics: the columns ClasificacionesXmlCampos names for the sport, as its attrPB3.
@@ -71,6 +82,22 @@ Public Class TpaPb3Tx1Tests
         Assert.Equal({"1|1|0", "2|2|1"}, raiz.Element("RCTOS").Elements("RC").Select(Function(r) r.Attribute("ID").Value & "|" & r.Attribute("MLC").Value & "|" & r.Attribute("MVC").Value))
         Assert.Equal({"GOL|Goles", "MIN|Minutos", "TIR|Tiros"}, raiz.Element("Leyenda").Elements("ATTR").Select(Function(a) a.Attribute("NOM").Value & "|" & a.Attribute("DES").Value))
         Assert.True(File.Exists(salida.Almacen(10, "PB3_00010_02_05_00101_00102.Xml")))
+
+        ' A team with no statistics row, a short name with "&", a player missing from Jugadores.
+        bd.Execute("UPDATE Equipos SET abrEquipo = 'C&E' WHERE idEquipo = 103")
+        bd.Execute("INSERT INTO Calendario (idCal, idCompe, CodFase, Jornada, idLoc, idVis, nbLoc, nbVis, Fecha, Hora) VALUES (501, 10, 2, 6, 103, 104, 'Club Este', 'Unión Oeste', '20251109', '1800')")
+        bd.Execute("INSERT INTO Estadisticas_OD_Jugadores_Partidos (idCompe, idCal, idEquipo, idJugador, C002, C004) VALUES (10, 501, 103, 3001, 1, 60)")
+        Assert.Equal(0S, salida.Generar(bd, "PB3", "COM=10&IDCAL=501"))
+        raiz = XDocument.Load(salida.OnLine("PB3_00010_02_06_00103_00104.Xml")).Root
+        Assert.Equal("C&E", raiz.Element("DG").Attribute("CORL").Value)
+        local = raiz.Element("EquipoLocal")
+        Assert.Null(local.Attribute("GOL"))
+        Assert.Equal("3001||0|1|60", String.Join("|", {"NID", "Nb", "Pst", "GOL", "MIN"}.Select(Function(a) local.Element("Jugador").Attribute(a).Value)))
+        ' A failure (a column the statistics lack) leaves the file closed, so the next run writes it.
+        bd.Execute("INSERT INTO ClasificacionesXmlCampos (idDeporte, idTipoProtagonista, Columna, attrPB3, nbDescri) VALUES (3, 6, 'C999', 'ZZZ', 'Nada')")
+        Assert.Equal(-3000S, salida.Generar(bd, "PB3", "COM=10&IDCAL=501"))
+        bd.Execute("DELETE FROM ClasificacionesXmlCampos WHERE Columna = 'C999'")
+        Assert.Equal(0S, salida.Generar(bd, "PB3", "COM=10&IDCAL=501"))
     End Sub
 
     <Fact>
@@ -85,6 +112,13 @@ Public Class TpaPb3Tx1Tests
         Assert.Equal("03| |4|3", String.Join("|", {"Fa", "Gr", "PL", "PV"}.Select(Function(a) raiz.Element("DG").Attribute(a).Value)))
         Assert.Equal("7", raiz.Element("EquipoLocal").Element("Jugador").Attribute("Pst").Value)
         Assert.Null(raiz.Element("RCTOS"))
+
+        ' With no statistic columns for the sport, no statistics and an empty legend.
+        bd.Execute("DELETE FROM ClasificacionesXmlCampos WHERE idDeporte = 1")
+        Assert.Equal(0S, salida.Generar(bd, "PB3", "COM=11&IDCAL=600"))
+        raiz = XDocument.Load(salida.OnLine("PB3_00011_03_01_00101_00102.Xml")).Root
+        Assert.Null(raiz.Element("EquipoLocal").Attribute("GOL"))
+        Assert.Empty(raiz.Element("Leyenda").Elements("ATTR"))
     End Sub
 
     <Fact>
@@ -120,6 +154,12 @@ Public Class TpaPb3Tx1Tests
         Assert.Equal(0S, salida.Generar(bd, "TX1", "COM=10&FAS=1&JOR=3"))
         Assert.Equal({"[RESULTADOS]", "1=R. Norte - Atlético Sur;1 - 0", "[CLASIFICACION]", "1=1. Atlético Sur;3;3;0;0;6;1;9"},
                      File.ReadAllLines(sFichero, Text.Encoding.Unicode).Skip(4).Take(4))
+
+        ' A failed query gives -3000 and leaves the file closed, so the next run writes it.
+        bd.Execute("RENAME TABLE ClasificacionFin TO ClasificacionFin_x")
+        Assert.Equal(-3000S, salida.Generar(bd, "TX1", "COM=10"))
+        bd.Execute("RENAME TABLE ClasificacionFin_x TO ClasificacionFin")
+        Assert.Equal(0S, salida.Generar(bd, "TX1", "COM=10"))
     End Sub
 
 End Class
