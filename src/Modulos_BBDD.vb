@@ -13,7 +13,7 @@ Module Modulos_BBDD
 
     ''' <summary>
     ''' Creates sTabla through ADOX on bdTmp unless a table of that name exists. Returns False when
-    ''' the table already existed and True otherwise.
+    ''' the table already existed or could not be created, and True otherwise.
     ''' </summary>
     Public Function Crear_Tabla_Zamora_Access(ByVal bdTmp As ADODB.Connection, ByVal sTabla As String) As Boolean
         Dim cat As ADOX.Catalog = Nothing
@@ -133,6 +133,8 @@ Module Modulos_BBDD
                 t = Nothing
                 cat = Nothing
             Catch ex As Exception
+                ' The table was not created, so the caller is told so.
+                Return False
             End Try
             bReturn = True
         End If

@@ -58,8 +58,9 @@ Module Modulos_Xml_Ranking
             End Try
         End Try
 
-        ' This runs after both success and a caught exception, so opened databases are closed
-        ' either way.
+        ' This runs after success, a caught exception and a failed open, so opened databases
+        ' are closed either way.
+FINAL:
         If bExiste_Gral Then
             bdEst_Gral.Close()
         End If
@@ -67,7 +68,6 @@ Module Modulos_Xml_Ranking
             bdEst_Flow.Close()
         End If
 
-FINAL:
 
         Return iRet
 
@@ -154,6 +154,7 @@ FINAL:
         Dim rs As Recordset
         rs = New Recordset
         rs.Open(sql, bdMySQL)
+        Try
         Do While rs.EOF = False
 
             Datos_Param.iTabla = rs.Fields("idTabla").Value
@@ -163,6 +164,11 @@ FINAL:
             rs.MoveNext()
 
         Loop
+        Catch ex As Exception
+            ' The recordset is closed before the error goes on to RKG_Preparar.
+            rs.Close()
+            Throw
+        End Try
         rs.Close()
         rs = Nothing
 
@@ -431,8 +437,9 @@ FINAL:
 
         End Select
 
-        ' A "-NN" part suffix is added only when the item count is above 100, for example "-01".
-        If iNroItems > 0 And iNroItems > 100 Then sFichero_XML = sFichero_XML & "-" & String.Format("{0:00}", iNroFic)
+        ' A "-NN" part suffix is added only when the item count is above the split size, for
+        ' example "-01", so each split file keeps its own name.
+        If iNroItems > 0 And iNroItems > iNroItems_Maximo Then sFichero_XML = sFichero_XML & "-" & String.Format("{0:00}", iNroFic)
 
         sFichero_XML = sFichero_XML & ".Xml"
 
@@ -487,13 +494,14 @@ FINAL:
         sLinea = sLinea & Get_Atributos_CODF_JOR()
         sLinea = sLinea & Get_Atributos_CE_EQ()
 
-        ' TS is the local time as yyyyMMddHHmmss.
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                                     String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                                     String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                                     String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                                     String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & _
-                                     String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        ' TS is the local time as yyyyMMddHHmmss, read from the clock once.
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dAhora.Year) & _
+                                     String.Format("{0:00}", dAhora.Month) & _
+                                     String.Format("{0:00}", dAhora.Day) & _
+                                     String.Format("{0:00}", dAhora.Hour) & _
+                                     String.Format("{0:00}", dAhora.Minute) & _
+                                     String.Format("{0:00}", dAhora.Second) & """"
 
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"

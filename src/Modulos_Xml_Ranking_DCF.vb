@@ -102,7 +102,7 @@ Module Modulos_Xml_Ranking_DCF
         streamWriter.WriteLine(vbTab & "<Equipos>")
 
         '-----------------------------------------------------------
-        sql = "SELECT nbEquipo"
+        sql = "SELECT IFNULL(nbEquipo, '') as nbEquipo"
         sql = sql & ", EST.idEquipo"
         For i As Short = 0 To T_COL.Length - 1
             sql = sql & ", " & T_COL(i) & " as Col" & Trim(i)    'Columnas constantes
@@ -243,6 +243,7 @@ Module Modulos_Xml_Ranking_DCF
         Dim iFich As Short = 1
         Dim iTotRegistros As Short
         Dim iContador As Short = 0
+        Dim iContadorTotal As Short = 0
 
         iTotRegistros = 0
         If Datos_CLF_XML.iNroItems = 0 Then
@@ -304,6 +305,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp = New Recordset
         rsTmp.Open(sql, bdMySQL)
         iContador = 1
+        iContadorTotal = 1
         Do While Not rsTmp.EOF
             ' After 100 players the current file is closed, and the next numbered file is
             ' opened with a fresh <Jugadores> element. The first file is opened with -1, later
@@ -323,8 +325,10 @@ Module Modulos_Xml_Ranking_DCF
             DCF_Generar_Jugadores_Detalle(rsTmp, "0", True)
             DCF_Generar_Jugadores_Pie()
 
+            ' iContador restarts in each file, iContadorTotal counts every row for the cap.
             iContador = iContador + 1
-            If iContador > iTotRegistros Then Exit Do
+            iContadorTotal = iContadorTotal + 1
+            If iContadorTotal > iTotRegistros Then Exit Do
 
             rsTmp.MoveNext()
         Loop
@@ -493,11 +497,14 @@ Module Modulos_Xml_Ranking_DCF
     ''' The result is Short, so a count above 32767 raises OverflowException.
     ''' </summary>
     Public Function DCF_Jugadores_Numero_Registros_FUT(ByVal iEqu As Integer,
-                                                       ByVal sWhere As String) As Short
+                                                       ByVal sWhere As String,
+                                                       Optional ByVal bFlow As Boolean = False) As Short
         Dim rsTmp As Recordset
         Dim Total_Registros As Short = 0
 
         sql = "SELECT Count(*) FROM Jugadores"
+        ' The flow listing reads JugadoresFlow in the flow database, so its count does too.
+        If bFlow Then sql = "SELECT Count(*) FROM JugadoresFlow"
         sql = sql & " WHERE NidJugador > 0 "
 
         If iEqu > 0 Then
@@ -508,7 +515,11 @@ Module Modulos_Xml_Ranking_DCF
         End If
 
         rsTmp = New Recordset
-        rsTmp.Open(sql, bdEst_Gral)
+        If bFlow Then
+            rsTmp.Open(sql, bdEst_Flow)
+        Else
+            rsTmp.Open(sql, bdEst_Gral)
+        End If
         Total_Registros = 0
         If Not rsTmp.EOF Then
             If Not IsDBNull(rsTmp.Fields(0).Value) Then Total_Registros = rsTmp.Fields(0).Value
@@ -553,6 +564,7 @@ Module Modulos_Xml_Ranking_DCF
         Dim rsTmp As Recordset
         Dim iFich As Short = 0
         Dim iContador As Short = 0
+        Dim iContadorTotal As Short = 0
         Dim iTotRegistros As Short
         '----------------------------------------------------
         iTotRegistros = 0
@@ -573,7 +585,7 @@ Module Modulos_Xml_Ranking_DCF
         Select Case iEqu
             ' With iEqu 0, all teams share one list, split into files of 30 players. For a
             ' single team the split size equals the row total, which gives one file. The flow
-            ' and Zamora paths also read iNroItems_Maximo but do not set it.
+            ' path sets it the same way; the Zamora path reads it but does not set it.
             Case 0
                 iNroItems_Maximo = 30
             Case Else
@@ -624,6 +636,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp.Open(sql, bdEst_Gral)
 
         iContador = 1
+        iContadorTotal = 1
         Do While Not rsTmp.EOF
             Select Case Datos_CLF_XML.idProta
                 Case 9
@@ -655,7 +668,8 @@ Module Modulos_Xml_Ranking_DCF
             DCF_Generar_Jugadores_Pie()
 
             iContador = iContador + 1
-            If iContador > iTotRegistros Then Exit Do
+            iContadorTotal = iContadorTotal + 1
+            If iContadorTotal > iTotRegistros Then Exit Do
             rsTmp.MoveNext()
         Loop
         rsTmp.Close()
@@ -708,14 +722,22 @@ Module Modulos_Xml_Ranking_DCF
         Dim rsTmp As Recordset
         Dim iFich As Short = 1
         Dim iContador As Short = 0
+        Dim iContadorTotal As Short = 0
         Dim iTotRegistros As Short
         '----------------------------------------------------
         iTotRegistros = 0
         If Datos_CLF_XML.iNroItems = 0 Then
-            iTotRegistros = DCF_Jugadores_Numero_Registros_FUT(iEqu, sWhere)
+            iTotRegistros = DCF_Jugadores_Numero_Registros_FUT(iEqu, sWhere, True)
         Else
             iTotRegistros = Datos_CLF_XML.iNroItems
         End If
+
+        Select Case iEqu
+            Case 0
+                iNroItems_Maximo = 30
+            Case Else
+                iNroItems_Maximo = iTotRegistros
+        End Select
 
         '-----------------------------------------------------------
         RKG_Abrir_Fichero(-1, iFich)
@@ -748,6 +770,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp = New Recordset
         rsTmp.Open(sql, bdEst_Flow)
         iContador = 1
+        iContadorTotal = 1
         Do While Not rsTmp.EOF
             If iContador > iNroItems_Maximo Then
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
@@ -762,11 +785,12 @@ Module Modulos_Xml_Ranking_DCF
 
             DCF_Generar_Jugadores_Cabeceras(rsTmp, False)
             DCF_Generar_Jugadores_Detalle(rsTmp, "1", True)
-            If bExiste_Flow Then DCF_Generar_Jugadores_FLOW_Columnas_GRAL(rsTmp.Fields("idJugador").Value, rsTmp.Fields("idEquipo").Value)
+            If bExiste_Gral Then DCF_Generar_Jugadores_FLOW_Columnas_GRAL(rsTmp.Fields("idJugador").Value, rsTmp.Fields("idEquipo").Value)
             DCF_Generar_Jugadores_Pie()
 
             iContador = iContador + 1
-            If iContador > iTotRegistros Then Exit Do
+            iContadorTotal = iContadorTotal + 1
+            If iContadorTotal > iTotRegistros Then Exit Do
             rsTmp.MoveNext()
         Loop
         rsTmp.Close()
@@ -807,6 +831,7 @@ Module Modulos_Xml_Ranking_DCF
         Dim rsTmp As Recordset
         Dim iFich As Short = 1
         Dim iContador As Short = 0
+        Dim iContadorTotal As Short = 0
 
         If bExiste_Gral = False Then Exit Sub
 
@@ -845,12 +870,14 @@ Module Modulos_Xml_Ranking_DCF
         ' Each row starts at 999999 during table preparation. Players who never get a computed
         ' coefficient keep that value and are left out here.
         sql = sql & " WHERE Coeficiente <> 999999"
+        If iEqu > 0 Then sql = sql & " AND CodigoEquipo = " & Trim(iEqu)
         ' The lowest coefficient ranks first. Ties go to fewer goals, then to more matches
         ' over 60 minutes, then by minutes played.
         sql = sql & " ORDER BY Coeficiente, NGolesEncajados, NPartidos60Min DESC, NMinutosJugados"
         rsTmp = New Recordset
         rsTmp.Open(sql, bdEst_Gral)
         iContador = 1
+        iContadorTotal = 1
         Do While Not rsTmp.EOF
             If iContador > iNroItems_Maximo Then
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
@@ -870,7 +897,9 @@ Module Modulos_Xml_Ranking_DCF
             DCF_Generar_Jugadores_Pie()
 
             iContador = iContador + 1
-            If iContador > Datos_CLF_XML.iNroItems Then Exit Do
+            iContadorTotal = iContadorTotal + 1
+            ' An iNroItems of 0 means every goalkeeper.
+            If Datos_CLF_XML.iNroItems > 0 And iContadorTotal > Datos_CLF_XML.iNroItems Then Exit Do
             rsTmp.MoveNext()
         Loop
         rsTmp.Close()
@@ -972,7 +1001,7 @@ Module Modulos_Xml_Ranking_DCF
             rsTmpZam.Fields("CodigoEquipo").Value = Trim(rsTmp.Fields("CodigoEquipo").Value)
             rsTmpZam.Fields("NMinutosJugados").Value = Trim(rsTmp.Fields("NMinutosJugados").Value)
             For i As Short = 0 To T_COL.Length - 1
-                rsTmpZam.Fields("Campo" & Trim(i + 1)).Value = Trim(rsTmp.Fields("Col" & Trim(i)).Value)
+                If T_FLOW(i) = "0" Then rsTmpZam.Fields("Campo" & Trim(i + 1)).Value = Trim(rsTmp.Fields("Col" & Trim(i)).Value)
             Next
             ' Campo columns beyond T_COL are set to 0, up to Campo30.
             For i As Short = T_COL.Length To 29

@@ -16,6 +16,7 @@ Module Modulos_Xml_Ranking_OCF
         Dim rsTmp As ADODB.Recordset
         Dim bExiste As Boolean
         Dim sTabla As String = ""
+        Dim j As Int16
 
         ' The whole <Equipos> block is written between this open and the close at the end. Every
         ' write depends on streamWriter being open.
@@ -50,6 +51,13 @@ Module Modulos_Xml_Ranking_OCF
                     ' T_COL(i) is inserted as a raw SQL expression, both as the selected total and
                     ' as the sort key.
                     sql = sql & ", " & T_COL(i) & " as Total"
+
+                    'OTRAS COLUMNAS DE VALORES DE LA TABLA
+                    If Datos_CLF_XML.idListaAttr > 0 Then
+                        For j = 0 To T_COL_ATTR.Length - 1
+                            sql = sql & ", IIF(ISNULL(" & T_COL_ATTR(j) & "),0," & T_COL_ATTR(j) & ") as Col" & Trim(CStr(j))
+                        Next
+                    End If
                     sql = sql & " FROM " & sTabla
                     ' On equal totals, the team with fewer matches played ranks first.
                     sql = sql & " ORDER BY " & T_COL(i) & " DESC, NPartidosJugados"
@@ -122,7 +130,7 @@ Module Modulos_Xml_Ranking_OCF
         If Datos_CLF_XML.idListaAttr > 0 Then
             For i = 0 To T_COL_ATTR.Length - 1
                 ' This requires columns Col0..ColN in the recordset, one per T_COL_ATTR entry, as
-                ' the OD queries build them. TO and ME must already be in sLinea, because this
+                ' every query here builds them. TO and ME must already be in sLinea, because this
                 ' loop reuses valor.
                 valor = Math.Round(rsTmp.Fields("Col" & Trim(CStr(i))).Value)
                 sLinea = sLinea & " " & Trim(T_SEC_ATTR(i)) & "=""" & Trim(CStr(valor)) & """"
@@ -151,7 +159,7 @@ Module Modulos_Xml_Ranking_OCF
         streamWriter.WriteLine(vbTab & "<Equipos>")
         For i = 0 To T_SEC.Length - 1
 
-            sql = "SELECT nbEquipo"
+            sql = "SELECT IFNULL(nbEquipo, '') as nbEquipo"
             sql = sql & ", EST.idEquipo"
             sql = sql & ", " & T_COL(i) & " as Total"
             sql = sql & ", C001 as PJ"
@@ -167,7 +175,7 @@ Module Modulos_Xml_Ranking_OCF
 
             sql = sql & " FROM Estadisticas_OD_Equipos_Acumuladas EST"
             ' The outer join keeps statistics rows whose team is absent from Equipos. Their name
-            ' is then NULL here, with no IFNULL.
+            ' is then NULL, which IFNULL turns into ''.
             sql = sql & " LEFT OUTER JOIN Equipos EQU ON EQU.idEquipo = EST.idEquipo"
             sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Compe.idCompe))
             If Trim(T_WHE(i)) <> "" Then
@@ -210,6 +218,7 @@ Module Modulos_Xml_Ranking_OCF
         Dim bExiste As Boolean
         Dim colNombre As String = ""
         Dim sTabla As String = ""
+        Dim j As Int16
 
         RKG_Abrir_Fichero(-1, 0)
 
@@ -242,6 +251,13 @@ Module Modulos_Xml_Ranking_OCF
                     sql = sql & ", " & colNombre & " as nbJugador"
                     sql = sql & ", " & T_COL(i) & " as Total"
                     sql = sql & ", NPartidosJugados as PJ"
+
+                    'OTRAS COLUMNAS DE VALORES DE LA TABLA
+                    If Datos_CLF_XML.idListaAttr > 0 Then
+                        For j = 0 To T_COL_ATTR.Length - 1
+                            sql = sql & ", IIF(ISNULL(" & T_COL_ATTR(j) & "),0," & T_COL_ATTR(j) & ") as Col" & Trim(CStr(j))
+                        Next
+                    End If
                     sql = sql & " FROM " & sTabla
                     ' On equal totals, the player with fewer minutes played ranks first.
                     sql = sql & " ORDER BY " & T_COL(i) & " DESC, NMinutosJugados"
@@ -434,6 +450,13 @@ Module Modulos_Xml_Ranking_OCF
             sql = sql & ", NPartidos as PJ"
             sql = sql & ", NombreArbitro as nbArbitro"
             sql = sql & ", " & T_COL(i) & " as Total"
+
+            'OTRAS COLUMNAS DE VALORES DE LA TABLA
+            If Datos_CLF_XML.idListaAttr > 0 Then
+                For j = 0 To T_COL_ATTR.Length - 1
+                    sql = sql & ", IIF(ISNULL(" & T_COL_ATTR(j) & "),0," & T_COL_ATTR(j) & ") as Col" & Trim(CStr(j))
+                Next
+            End If
             sql = sql & " FROM Arbitros "
             ' On equal totals, the referee with fewer matches ranks first.
             sql = sql & " ORDER BY " & T_COL(i) & " DESC, NPartidos"
