@@ -83,6 +83,13 @@ Public Class RkgTests
         Assert.Equal({"8", "7", "9"}, Atributos(XDocument.Load(salida.OnLine("DCF_00042_02_00108.Xml")).Root.Element("Jugadores").Elements("JUG"), "ID").Take(3))
         Assert.Equal(30, XDocument.Load(salida.OnLine("DCF_00042_02_00108.Xml")).Root.Element("Jugadores").Elements("JUG").Count())
         Assert.Equal(5, XDocument.Load(salida.OnLine("DCF_00042_02_00108-01.Xml")).Root.Element("Jugadores").Elements("JUG").Count())
+
+        ' A competition with flow figures only: the flow ranking needs no general database.
+        bd.Execute("INSERT INTO Competiciones (idCompe, idDeporte, nbCompe) VALUES (46, 1, 'Copa')")
+        salida.Access(Path.Combine(sCarpeta, "BF00046", "BF00046.mdb"), "BF",
+               "INSERT INTO JugadoresFlow (NidJugador, CodigoEquipo, Nombre, NombreEquipo, NMinutosJugados, NPartidosJugados, NRecuperaciones) VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30)")
+        Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=46&TABLA=107&SIGLAS=DCF"))
+        Assert.Equal({"7"}, Atributos(XDocument.Load(salida.OnLine("DCF_00046_02_00107.Xml")).Root.Element("Jugadores").Elements("JUG"), "ID"))
     End Sub
 
     <Fact>
