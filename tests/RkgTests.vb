@@ -27,7 +27,7 @@ Public Class RkgTests
         bd.Execute("INSERT INTO ClasificacionesXmlAttr (idListaAttr, idProtagonista, idDetalle, Columna, AttrXml) VALUES (1, 3, 1, 'NPartidos', 'PJ'), (1, 1, 1, 'NPartidosJugados', 'PJ')")
         bd.Execute("INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml, WhereSelect, Media, chkFlow) VALUES (101, 1, 'NGoles', 'GOL', '', '1', '0'), (101, 2, 'NRecuperaciones', 'REC', '', '0', '1')," &
                    " (102, 1, 'NGoles', 'GOL', '', '1', '0'), (102, 2, 'NRecuperaciones', 'REC', '', '0', '1'), (104, 1, 'NRecuperaciones', 'REC', '', '0', '1'), (105, 1, 'NTarjetas', 'TAR', '', '1', '0')," &
-                   " (106, 1, 'NRecuperaciones', 'REC', 'NRecuperaciones > 0', '0', '1'), (107, 1, 'NRecuperaciones', 'REC', '', '0', '1'), (108, 1, 'NGoles', 'GOL', '', '0', '0')")
+                   " (106, 1, 'NRecuperaciones', 'REC', 'NRecuperaciones > 0', '0', '1'), (107, 1, 'NRecuperaciones', 'REC', '', '0', '1'), (107, 2, 'NGoles', 'GOL', '', '0', '0'), (108, 1, 'NGoles', 'GOL', '', '0', '0')")
         Dim sCarpeta As String = Path.Combine("Infofutbol", "Estadisticas")
         salida.Access(Path.Combine(sCarpeta, "BE00042", "BE00042.mdb"), "BE",
                "INSERT INTO Equipos (CodigoEquipo, NombreEquipo, NPartidosJugados, NGoles, NTarjetas) VALUES (1, 'Rayo', 10, 15, 3), (2, 'Atleti', 10, 0, 5)",
@@ -89,7 +89,9 @@ Public Class RkgTests
         salida.Access(Path.Combine(sCarpeta, "BF00046", "BF00046.mdb"), "BF",
                "INSERT INTO JugadoresFlow (NidJugador, CodigoEquipo, Nombre, NombreEquipo, NMinutosJugados, NPartidosJugados, NRecuperaciones) VALUES (7, 1, 'Pepe', 'Rayo', 54000, 10, 30)")
         Assert.Equal(0S, salida.Generar(bd, "RKG", "COM=46&TABLA=107&SIGLAS=DCF"))
-        Assert.Equal({"7"}, Atributos(XDocument.Load(salida.OnLine("DCF_00046_02_00107.Xml")).Root.Element("Jugadores").Elements("JUG"), "ID"))
+        Dim soloFlujo = XDocument.Load(salida.OnLine("DCF_00046_02_00107.Xml")).Root.Element("Jugadores").Elements("JUG").ToList()
+        Assert.Equal({"7"}, Atributos(soloFlujo, "ID"))
+        Assert.Equal({"REC"}, Atributos(soloFlujo(0).Elements("CON"), "ID"))
     End Sub
 
     <Fact>
