@@ -153,11 +153,8 @@ Module Modulos_Xml_CSF
 
                 Catch ex As Exception
                     ' The partial file stays in storage, but the node check and all copies are
-                    ' skipped. A failing Flush or Close (e.g. disk full) must not stop the -8888.
-                    Try
-                        streamWriter.Flush()
-                    Catch ex2 As Exception
-                    End Try
+                    ' skipped. Close flushes and closes the file even when that flush fails (e.g.
+                    ' disk full), and such a failure must not stop the -8888.
                     Try
                         streamWriter.Close()
                     Catch ex2 As Exception

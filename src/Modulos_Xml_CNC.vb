@@ -184,11 +184,8 @@ Module Modulos_Xml_CNC
 
      Catch ex As Exception
         ' The writer is closed here too, so the partial file is not left locked. It is never
-        ' copied online. A failing Flush or Close (e.g. disk full) must not stop the -8888.
-        Try
-           streamWriter.Flush()
-        Catch ex2 As Exception
-        End Try
+        ' copied online. Close flushes and closes the file even when that flush fails (e.g. disk
+        ' full), and such a failure must not stop the -8888.
         Try
            streamWriter.Close()
         Catch ex2 As Exception

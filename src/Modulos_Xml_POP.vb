@@ -462,11 +462,9 @@ Module Modulos_Xml_POP
             ' Without MoveNext the loop never reaches EOF.
             SQLConv.MoveNext()
         Loop
-        Catch ex As Exception
+        Finally
             SQLConv.Close()
-            Throw
         End Try
-        SQLConv.Close()
         SQLConv = Nothing
 
     End Sub

@@ -164,12 +164,10 @@ FINAL:
             rs.MoveNext()
 
         Loop
-        Catch ex As Exception
-            ' The recordset is closed before the error goes on to RKG_Preparar.
+        Finally
+            ' The recordset is closed also when an error goes on to RKG_Preparar.
             rs.Close()
-            Throw
         End Try
-        rs.Close()
         rs = Nothing
 
         Return iRet

@@ -136,12 +136,9 @@ Module Modulos_Xml_TTV
 
         sLinea = "</Teles>"
         streamWriter.WriteLine(Chr(9) & sLinea)
-        Catch ex As Exception
+        Finally
             bd.Close()
-            Throw
         End Try
-
-        bd.Close()
         bd = Nothing
 
 
