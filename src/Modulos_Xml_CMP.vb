@@ -1591,8 +1591,8 @@ salir_Get_Ranking_Tenis:
     Public Sub Get_Proxima_Jornada()
 
         Dim rsTemporada As ADODB.Recordset
-        Dim iCampo As Short
-        Dim aCampo = {"<7", "=7"}
+        Dim iPasada As Short
+        Dim aEstado = {"<7", "=7"}
         Dim aOrden = {"", "DESC"}
 
         ' Results go to the module-level CMJ_Jornada, CMJ_idEstadio and CMJ_nbEstadio. They are
@@ -1605,15 +1605,15 @@ salir_Get_Ranking_Tenis:
         ' matchdays 1 to 3 at 7 and 4 to 10 below it, the result is 4; with every matchday at 7,
         ' it is the last one. The stadium is that of the first row returned for the chosen
         ' matchday.
-        For iCampo = 0 To UBound(aCampo)
+        For iPasada = 0 To UBound(aEstado)
             sql = "SELECT Jornada "
             sql = sql & ", IFNULL(CAL.idEstadio,'0') as idEstadio"
             sql = sql & ", IFNULL(nbEstadio,'') as nbEstadio"
             sql = sql & " FROM Calendario CAL"
             sql = sql & " LEFT OUTER JOIN Estadios EST    ON EST.idEstadio = CAL.idEstadio"
             sql = sql & " WHERE idCompe = " & Trim(Datos_Compe.idCompe)
-            sql = sql & "   AND idEstado " & aCampo(iCampo)
-            sql = sql & " ORDER BY Jornada " & aOrden(iCampo)
+            sql = sql & "   AND idEstado " & aEstado(iPasada)
+            sql = sql & " ORDER BY Jornada " & aOrden(iPasada)
 
             rsTemporada = New ADODB.Recordset
             rsTemporada.Open(sql, bdMySQL)
@@ -1629,7 +1629,7 @@ salir_Get_Ranking_Tenis:
             If Not CMJ_Jornada = 0 Then
                 Exit For
             End If
-        Next iCampo
+        Next iPasada
 
     End Sub
 End Module

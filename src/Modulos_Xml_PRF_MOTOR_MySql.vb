@@ -1404,7 +1404,7 @@ Module Modulos_Xml_PRF_MOTOR_MySql
     ''' Calendario_TEMP, Modalidad = iCat is applied for both sports.
     ''' </summary>
     Private Function PRF_MOTOR_Datos_ExtraCircuitos(ByVal iEstadio As Long, ByVal iCat As Integer) As String
-        Dim s As String, rs As Recordset, iMinImp As Short
+        Dim s As String, rs As Recordset, iPos As Short
 
         sql = "SELECT * FROM " & PREFIX_TABLA_HIS & "VueltaRapida"
         sql = sql & " WHERE NidCircuito = " & Trim(iEstadio)
@@ -1492,9 +1492,9 @@ Module Modulos_Xml_PRF_MOTOR_MySql
                 ' dots removed. For example, "12:34.5" becomes "12,345". A value with no ":" is
                 ' written unchanged, because InStr returns 0 and the If treats 0 as False.
                 Dim sT As String = Trim(rs.Fields("Tiempo").Value)
-                iMinImp = InStr(sT, ":")
-                If iMinImp Then
-                    sT = Mid(sT, 1, iMinImp - 1) & "," & String.Format("{0:000}", Trim(Replace(Mid(sT, iMinImp + 1), ".", "")))
+                iPos = InStr(sT, ":")
+                If iPos Then
+                    sT = Mid(sT, 1, iPos - 1) & "," & String.Format("{0:000}", Trim(Replace(Mid(sT, iPos + 1), ".", "")))
                 End If
                 s = s & " VMAXTPO=""" & sT & """"
             End If
