@@ -11,11 +11,7 @@ Module Modulos_Xml_CMP
     Public Function CMP_Preparar(ByRef sMensaje As String) As Short
 
         ' Returns the CMP_Generar code unchanged, and sMensaje comes back by reference.
-        Dim iRetorno As Short = 0
-
-        iRetorno = CMP_Generar(sMensaje)
-
-        CMP_Preparar = iRetorno
+        CMP_Preparar = CMP_Generar(sMensaje)
 
     End Function
 
@@ -1529,7 +1525,7 @@ salir_Get_Ranking_Tenis:
         sSql = sSql & "   AND idProtagonista = " & Trim(idJugador)
         sSql = sSql & "   AND NPJ > 0"
         sSql = sSql & "   AND Palmares_Jugadores.idCompeUnico = CompeticionesUID.idCompeUnico "
-        sSql = sSql & "   AND idTipoEquipo = " & Trim(2)
+        sSql = sSql & "   AND idTipoEquipo = 2"
         rsTemporada = New ADODB.Recordset
         rsTemporada.Open(sSql, bdMySQL)
         ' With no matching rows the function returns -1, not 0.

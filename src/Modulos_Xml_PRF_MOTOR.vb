@@ -1693,12 +1693,9 @@ Salida:
     ''' </summary>
     Public Function PRF_MOTOR_Sacar_datos_Jornada() As Short
 
-        Dim iError As Short
-
-        iError = 0
         Datos_JOR.idJor = Datos_Param.idJor
 
-        PRF_MOTOR_Sacar_datos_Jornada = iError
+        PRF_MOTOR_Sacar_datos_Jornada = 0
 
     End Function
 
