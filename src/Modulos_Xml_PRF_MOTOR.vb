@@ -36,12 +36,10 @@ Module Modulos_Xml_PRF_MOTOR
     Public Function PRF_MOTOR_Generar(ByRef sMensaje As String) As Short
 
         Dim iError As Short
-        Dim jError As Short
 
         Dim sDirectorio As String
 
         iError = 0
-        jError = 0
 
         ' File name is TipoXml, an underscore and iCom padded to five digits. For example, "PRF"
         ' and 42 give "PRF_00042.Xml". The store folder uses the same five-digit number.
