@@ -9,7 +9,7 @@ Module Modulos_Xml_Ranking_OCF
     Public Sub OCF_Generar_Equipos_FUT()
 
         '-----------------------
-        'GENERAR ESTADÃSTICAS
+        'GENERAR ESTADÍSTICAS
         '-----------------------
         Dim i As Int16
         Dim con As Int16
@@ -148,7 +148,7 @@ Module Modulos_Xml_Ranking_OCF
     Public Sub OCF_Generar_Equipos_OD()
 
         '-----------------------
-        'GENERAR ESTADÃSTICAS
+        'GENERAR ESTADÍSTICAS
         '-----------------------
         Dim i As Int16
         Dim rsTmp As ADODB.Recordset
@@ -210,7 +210,7 @@ Module Modulos_Xml_Ranking_OCF
     Public Sub OCF_Generar_Jugadores_FUT()
 
         '-----------------------
-        'GENERAR ESTADÃSTICAS
+        'GENERAR ESTADÍSTICAS
         '-----------------------
         Dim i As Int16
         Dim con As Int16
@@ -356,7 +356,7 @@ Module Modulos_Xml_Ranking_OCF
     Public Sub OCF_Generar_Jugadores_OD()
 
         '-----------------------
-        'GENERAR ESTADÃSTICAS
+        'GENERAR ESTADÍSTICAS
         '-----------------------
         Dim i As Int16
         Dim rsTmp As ADODB.Recordset
@@ -431,7 +431,7 @@ Module Modulos_Xml_Ranking_OCF
     Public Sub OCF_Generar_Arbitros_FUT()
 
         '-----------------------
-        'GENERAR ESTADÃSTICAS
+        'GENERAR ESTADÍSTICAS
         '-----------------------
         Dim i As Int16
         Dim rsTmp As ADODB.Recordset
