@@ -524,7 +524,6 @@ Module Modulos_Xml_CSF
     ''' </summary>
     Sub CSF_Seccion_Clasificacion_Detalle(ByVal rsTmp As ADODB.Recordset)
         Dim sTemporada As String
-        Dim bVentaja As Boolean = True
 
         Dim sCONT As String
         Dim sGB As String
@@ -542,13 +541,12 @@ Module Modulos_Xml_CSF
 
         Select Case Datos_Compe.idDeporte
             Case 12, 112, 212
-                ' bVentaja is always True here, so the ElseIf simply means bDobles is True.
                 If bDobles = False Then
 
                     sLinea = sLinea & " NOM=" & Chr(34) & ANSI_To_UTF8(Trim(rsTmp.Fields("nbEquipo").Value)) & Chr(34)
                     sLinea = sLinea & " COD=" & Chr(34) & String.Format("{0:0000}", rsTmp.Fields("idEquipo").Value) & Chr(34)
 
-                ElseIf bDobles = bVentaja Then
+                ElseIf bDobles = True Then
 
                     sLinea = sLinea & " NOM=" & Chr(34) & ANSI_To_UTF8(CSF_Sacar_Nombre_Jugadores_Dobles(rsTmp.Fields("idEquipo").Value)) & Chr(34)
                     sLinea = sLinea & " COD=" & Chr(34) & String.Format("{0:0000}", rsTmp.Fields("idEquipo").Value) & Chr(34)

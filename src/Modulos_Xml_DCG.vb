@@ -127,10 +127,10 @@ Module Modulos_Xml_DCG
     End Function
 
     Public Function Sacar_Atributo_Goles_Penalti(iJug As Long) As Short
-        Dim iii As Short
+        Dim iTotal As Short
         Dim Con As ADODB.Recordset
 
-        iii = 0
+        iTotal = 0
         Sacar_Atributo_Goles_Penalti = 0
 
         sql = "SELECT  count(*) as Total"
@@ -143,11 +143,11 @@ Module Modulos_Xml_DCG
         Con.Open(sql, bdMySQL, )
         '
         If (Con.EOF = False) Then
-            iii = CShort(Con.Fields("Total").Value)
+            iTotal = CShort(Con.Fields("Total").Value)
         End If
         '
         Con.Close()
         Con = Nothing
-        Return iii
+        Return iTotal
     End Function
 End Module
