@@ -204,7 +204,7 @@ Module Modulos_Xml_CSF
                 Catch ex As Exception
 
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sPathArchivoGenerico & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML
-                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
+                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message & ")"
 
                     CSF_Generar = -2003
                     Exit Function
@@ -220,7 +220,7 @@ Module Modulos_Xml_CSF
                 Catch ex As Exception
 
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sPathArchivoGenerico & sFichero_XML & " AL GENÉRICO " & Datos_DLL.Unidad_Almacen & sPathArchivoGenerico & sFichero_XML_FG
-                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
+                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message & ")"
 
                     CSF_Generar = -2003
                     Exit Function
@@ -238,7 +238,7 @@ Module Modulos_Xml_CSF
                 Catch ex As Exception
 
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sPathArchivoGenerico & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG
-                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
+                    sMensaje = sMensaje & vbCrLf & "(" & ex.Message & ")"
 
                     CSF_Generar = -2003
                     Exit Function
@@ -667,7 +667,6 @@ Module Modulos_Xml_CSF
         Dim iCodJug(2) As Integer
         Dim iJug As Short
 
-        Dim sRet As String
         Dim sRetJug As String
 
         '---- Sacar Código Jugador 1 y 2 completos
@@ -679,7 +678,7 @@ Module Modulos_Xml_CSF
         iCodJug(1) = (Datos_Compe.idDeporte * 1000000) + CInt(Mid(sCodJug, 1, 5))
         iCodJug(2) = (Datos_Compe.idDeporte * 1000000) + CInt(Mid(sCodJug, 6, 5))
 
-        sRet = "" : sRetJug = ""
+        sRetJug = ""
 
         For iJug = 1 To 2
 
@@ -707,9 +706,7 @@ Module Modulos_Xml_CSF
 
         Next
 
-        sRet = sRetJug
-
-        Return sRet
+        Return sRetJug
 
     End Function
 

@@ -11,7 +11,6 @@ Module Modulos_Xml_CNC_MOTOR
         '
         Dim nc As String
         Dim id As String
-        Dim ret As String
         '
         nc = ""
         id = ""
@@ -27,7 +26,6 @@ Module Modulos_Xml_CNC_MOTOR
         sSQL = sSQL & "   AND Jornada = " & iJor.ToString
         sSQL = sSQL & "   AND Puesto  = " & iPuesto.ToString
         sSQL = sSQL & "   AND idPruebaUnico = 1"
-        nc = ""
         tbXmClf = New ADODB.Recordset
         tbXmClf.Open(sSQL, bdMySQL)
         If tbXmClf.EOF = False Then
@@ -63,12 +61,10 @@ Module Modulos_Xml_CNC_MOTOR
                 tbXmClf.Close()
         End Select
         '
-        ret = " PTO" & Trim(iPuesto) & _
+        CNC_Ganador_Pruebas = " PTO" & Trim(iPuesto) & _
                            "=""" & nc & """" & _
                            " IDPTO" & Trim(iPuesto) & _
                            "=""" & id & """"
-        '
-        CNC_Ganador_Pruebas = ret
         '
     End Function
 

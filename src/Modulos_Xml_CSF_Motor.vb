@@ -81,14 +81,12 @@ Module Modulos_Xml_CSF_MOTOR
     '------------------------------------------------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puntos_Carreras(ByVal idJug As Integer, ByVal idEqu As Integer) As String
 
-        Dim PUNTOS_JORNADAS As String
         Dim iJor As Short
 
         Dim Puntos As String
         Dim PUNTOS_JORNADAS_SUM As String
 
 
-        PUNTOS_JORNADAS = ""
         Puntos = ""
         PUNTOS_JORNADAS_SUM = ""
 
@@ -149,11 +147,9 @@ Module Modulos_Xml_CSF_MOTOR
 
         Next iJor
 
-        PUNTOS_JORNADAS = Puntos
-
         ' This version runs one query per played round (two for superbikes), plus a tramo query
         ' when it applies.
-        CSF_Sacar_Puntos_Carreras = PUNTOS_JORNADAS
+        CSF_Sacar_Puntos_Carreras = Puntos
 
     End Function
 
@@ -162,14 +158,12 @@ Module Modulos_Xml_CSF_MOTOR
     '---------------------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puntos_Carreras_SUM(ByVal idJug As Integer, ByVal idEqu As Integer) As String
 
-        Dim PUNTOS_JORNADAS As String
         Dim iJor As Short
 
         Dim Puntos As String
         Dim PUNTOS_JORNADAS_SUM As String
 
 
-        PUNTOS_JORNADAS = ""
         Puntos = ""
         PUNTOS_JORNADAS_SUM = ""
 
@@ -232,9 +226,7 @@ Module Modulos_Xml_CSF_MOTOR
 
         End Select
 
-        PUNTOS_JORNADAS = Puntos
-
-        CSF_Sacar_Puntos_Carreras_SUM = PUNTOS_JORNADAS
+        CSF_Sacar_Puntos_Carreras_SUM = Puntos
 
     End Function
     '- Función que devuelve los Puntos que saca el un JUGADOR/EQUIPO en las CARRERAS de una JORNADA,...
@@ -242,7 +234,6 @@ Module Modulos_Xml_CSF_MOTOR
     '----------------------------------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puntos_Carreras_Jornada(ByVal idJug As Integer, ByVal idEqu As Integer, ByVal idPruebaUnico As Integer, ByVal iJor As Short) As String
 
-        Dim PUNTOS_JORNADAS As String
 
 
 
@@ -254,7 +245,6 @@ Module Modulos_Xml_CSF_MOTOR
         Dim HayDatos As Boolean
 
 
-        PUNTOS_JORNADAS = ""
         Puntos_Cadena = ""
 
         '- Sacar los datos para la gráfica
@@ -348,16 +338,14 @@ Module Modulos_Xml_CSF_MOTOR
                 ' Points are stored in tenths and shown with at most one decimal. For example, 125
                 ' becomes "12.5" and 120 becomes "12", because the ".x" part is added only when
                 ' Mod 10 is not zero. The integer division \ keeps the whole part exact.
-                Puntos_Cadena = Trim((Puntos \ 10))
+                Puntos_Cadena = Trim(Puntos \ 10)
                 If Puntos Mod 10 <> 0 Then
                     Puntos_Cadena = Puntos_Cadena & "." & Trim(Puntos Mod 10)
                 End If
 
         End Select
 
-        PUNTOS_JORNADAS = Puntos_Cadena
-
-        CSF_Sacar_Puntos_Carreras_Jornada = PUNTOS_JORNADAS
+        CSF_Sacar_Puntos_Carreras_Jornada = Puntos_Cadena
 
     End Function
 
@@ -367,7 +355,6 @@ Module Modulos_Xml_CSF_MOTOR
     '----------------------------------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puntos_Carreras_Jornada_SUM(ByVal idJug As Integer, ByVal idEqu As Integer, ByVal idPruebaUnico As Integer, ByVal iJor As Short) As String
 
-        Dim PUNTOS_JORNADAS As String
 
 
 
@@ -379,7 +366,6 @@ Module Modulos_Xml_CSF_MOTOR
         Dim HayDatos As Boolean
 
 
-        PUNTOS_JORNADAS = ""
         Puntos_Cadena = ""
 
         ' - Primero crear el ARRAY de las carreras
@@ -477,16 +463,14 @@ Module Modulos_Xml_CSF_MOTOR
                 End If
 
             Case Else
-                Puntos_Cadena = Trim((Puntos \ 10))
+                Puntos_Cadena = Trim(Puntos \ 10)
                 If Puntos Mod 10 <> 0 Then
                     Puntos_Cadena = Puntos_Cadena & "." & Trim(Puntos Mod 10)
                 End If
 
         End Select
 
-        PUNTOS_JORNADAS = Puntos_Cadena
-
-        CSF_Sacar_Puntos_Carreras_Jornada_SUM = PUNTOS_JORNADAS
+        CSF_Sacar_Puntos_Carreras_Jornada_SUM = Puntos_Cadena
 
     End Function
 
@@ -564,7 +548,7 @@ Module Modulos_Xml_CSF_MOTOR
         Do While Not rsClasificacion.EOF
 
             '- Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
-            Puntos = Trim((rsClasificacion.Fields("Puntos").Value \ 10))
+            Puntos = Trim(rsClasificacion.Fields("Puntos").Value \ 10)
             If rsClasificacion.Fields("Puntos").Value Mod 10 <> 0 Then
                 Puntos = Puntos & "." & Trim(rsClasificacion.Fields("Puntos").Value Mod 10)
             End If
@@ -641,7 +625,7 @@ Module Modulos_Xml_CSF_MOTOR
         Do While Not rsClasificacion.EOF
 
             '- Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
-            Puntos = Trim((rsClasificacion.Fields("Puntos").Value \ 10))
+            Puntos = Trim(rsClasificacion.Fields("Puntos").Value \ 10)
             If rsClasificacion.Fields("Puntos").Value Mod 10 <> 0 Then
                 Puntos = Puntos & "." & Trim(rsClasificacion.Fields("Puntos").Value Mod 10)
             End If
@@ -696,7 +680,7 @@ Module Modulos_Xml_CSF_MOTOR
         Do While Not rsClasificacion.EOF
 
             '- Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
-            Puntos = Trim((rsClasificacion.Fields("Puntos").Value \ 10))
+            Puntos = Trim(rsClasificacion.Fields("Puntos").Value \ 10)
             If rsClasificacion.Fields("Puntos").Value Mod 10 <> 0 Then
                 Puntos = Puntos & "." & Trim(rsClasificacion.Fields("Puntos").Value Mod 10)
             End If
@@ -722,11 +706,9 @@ Module Modulos_Xml_CSF_MOTOR
     '-------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puntos_Carreras_Jornada_Tramos(ByVal idJug As Integer, ByVal idEqu As Integer, ByVal iJor As Short) As Integer
 
-        Dim PUNTOS_JORNADAS As Integer
         Dim rsClasificacion As ADODB.Recordset
         Dim Puntos As Integer
 
-        PUNTOS_JORNADAS = 0
 
 
         '- Sacar los datos para la gráfica
@@ -767,9 +749,7 @@ Module Modulos_Xml_CSF_MOTOR
 
 
         'Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
-        PUNTOS_JORNADAS = Puntos
-
-        CSF_Sacar_Puntos_Carreras_Jornada_Tramos = PUNTOS_JORNADAS
+        CSF_Sacar_Puntos_Carreras_Jornada_Tramos = Puntos
 
     End Function
 
@@ -777,13 +757,11 @@ Module Modulos_Xml_CSF_MOTOR
     '-----------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puestos_General(ByVal idJug As Integer, ByVal idEqu As Integer, ByVal idPruebaUnico As Integer) As String
 
-        Dim PUNTOS_JORNADAS As String
         Dim rsClasificacion As ADODB.Recordset
 
         Dim iJor As Short
         Dim Puestos As String
 
-        PUNTOS_JORNADAS = ""
         Puestos = ""
 
 
@@ -862,9 +840,7 @@ Module Modulos_Xml_CSF_MOTOR
         Next iJor
 
         '- Poner en el FORMULARIO, si es por PUNTOS en la tabla o es el NUMERO DE VICTORIAS (Según la config de la competición)
-        PUNTOS_JORNADAS = Puestos
-
-        CSF_Sacar_Puestos_General = PUNTOS_JORNADAS
+        CSF_Sacar_Puestos_General = Puestos
 
     End Function
 

@@ -20,10 +20,10 @@ Module Modulos_Xml_DCG
             '
             DCG_Seccion_Datos_Generales()
             '
-            streamWriter.WriteLine("" & Chr(9) & "<Jugadores>")
+            streamWriter.WriteLine(Chr(9) & "<Jugadores>")
             sMensaje = ""
             DCG_Seccion_Jugadores(sMensaje)
-            streamWriter.WriteLine("" & Chr(9) & "</Jugadores>")
+            streamWriter.WriteLine(Chr(9) & "</Jugadores>")
             '
             streamWriter.WriteLine("</CLF>")
             streamWriter.Flush()
@@ -71,7 +71,7 @@ Module Modulos_Xml_DCG
         sLinea = sLinea & " TEMP=" & Chr(34) & Trim(CStr(Datos_Compe.Temporada)) & Chr(34)
         sLinea = sLinea & "></DG>"
         '
-        streamWriter.WriteLine("" & Chr(9) & sLinea)
+        streamWriter.WriteLine(Chr(9) & sLinea)
     End Sub
     '
     Public Function DCG_Seccion_Jugadores(ByRef sMensaje As String) As Short
@@ -119,7 +119,7 @@ Module Modulos_Xml_DCG
             sLinea = sLinea & " GP=" & Chr(34) & Trim(CStr(Sacar_Atributo_Goles_Penalti(CLng(Con.Fields("idJugador").Value)))) & Chr(34)
             sLinea = sLinea & "></JUG>"
             '
-            streamWriter.WriteLine("" & Chr(9) & Chr(9) & sLinea)
+            streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
             Con.MoveNext()
         Loop
         Con.Close()
@@ -131,7 +131,6 @@ Module Modulos_Xml_DCG
         Dim Con As ADODB.Recordset
 
         iTotal = 0
-        Sacar_Atributo_Goles_Penalti = 0
 
         sql = "SELECT  count(*) as Total"
         sql = sql & " FROM Carrusel CRR"

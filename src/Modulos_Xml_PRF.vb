@@ -172,10 +172,10 @@ Module Modulos_Xml_PRF
 			Case 1
 
 				' CLASIFICACION LOCAL
-				PRF_Seccion_Clf_Clasificacion((iJor), Datos_PAR.idLoc, Datos_PAR.nbLoc, 1)
+				PRF_Seccion_Clf_Clasificacion(iJor, Datos_PAR.idLoc, Datos_PAR.nbLoc, 1)
 
 				' CLASIFICACION VISITANTE
-				PRF_Seccion_Clf_Clasificacion((iJor), Datos_PAR.idVis, Datos_PAR.nbVis, 2)
+				PRF_Seccion_Clf_Clasificacion(iJor, Datos_PAR.idVis, Datos_PAR.nbVis, 2)
 
 			Case Else
 
@@ -196,10 +196,10 @@ Module Modulos_Xml_PRF
 					' para todas las jornadas del total de grupos a traves de la tabla de la clasifiacion.
 
 					' CLASIFICACION LOCAL
-					PRF_Seccion_Clf_Clasificacion((iJor), Datos_PAR.idLoc, Datos_PAR.nbLoc, 1)
+					PRF_Seccion_Clf_Clasificacion(iJor, Datos_PAR.idLoc, Datos_PAR.nbLoc, 1)
 
 					' CLASIFICACION VISITANTE
-					PRF_Seccion_Clf_Clasificacion((iJor), Datos_PAR.idVis, Datos_PAR.nbVis, 2)
+					PRF_Seccion_Clf_Clasificacion(iJor, Datos_PAR.idVis, Datos_PAR.nbVis, 2)
 
 				End If
 
@@ -553,14 +553,14 @@ Module Modulos_Xml_PRF
         rsTmp = Nothing
 
         ' Sin puesto ni puntos.
-        lPU = "0"
-        lPT = "0"
-        lPJ = Trim(iJugados)
-        lPG = Trim(iGanados)
-        lPE = Trim(iEmpatados)
-        lPP = Trim(iPerdidos)
-        lGF = Trim(iGolesFavor)
-        lGC = Trim(iGolesContra)
+        lPU = 0
+        lPT = 0
+        lPJ = iJugados
+        lPG = iGanados
+        lPE = iEmpatados
+        lPP = iPerdidos
+        lGF = iGolesFavor
+        lGC = iGolesContra
 
         Call PRF_Seccion_Clf_Detalle(sEqu, iNro, False)
     End Sub
@@ -723,10 +723,10 @@ Module Modulos_Xml_PRF
                 ' BUSCAMOS EL PUESTO DEL EQUIPO EN LA CLASIFICACION. *********
                 sql = "SELECT Puesto"
                 sql = sql & " FROM Clasificacion"
-                sql = sql & " WHERE idCompe = " & (Datos_Compe.idCompe.ToString)
-                sql = sql & "   AND codFase = " & (iFas.ToString)
-                sql = sql & "   AND Jornada = " & (iJor.ToString)
-                sql = sql & "   AND idEquipo = " & (iEqu.ToString)
+                sql = sql & " WHERE idCompe = " & Datos_Compe.idCompe.ToString
+                sql = sql & "   AND codFase = " & iFas.ToString
+                sql = sql & "   AND Jornada = " & iJor.ToString
+                sql = sql & "   AND idEquipo = " & iEqu.ToString
                 rsTmp = New ADODB.Recordset
                 rsTmp.Open(sql, bdMySQL)
 
@@ -777,7 +777,7 @@ Module Modulos_Xml_PRF
 
         ' DESCRIBIMOS EQUIVALENCIAS ENTRE TEMPORADAS DE LA COMPETICION EN CURSO
         sql = "SELECT * FROM Equivalencias"
-        sql = sql & " WHERE idUnico = " & (Datos_Compe.idCompeUnico.ToString)
+        sql = sql & " WHERE idUnico = " & Datos_Compe.idCompeUnico.ToString
 
         rsTmp = New ADODB.Recordset
         rsTmp.Open(sql, bdHis)
@@ -1082,7 +1082,7 @@ Module Modulos_Xml_PRF
 
         ' Recorremos los datos para saber que Divisiones utilizaremos.
         sql = "SELECT * FROM Equivalencias"
-        sql = sql & " WHERE idUnico = " & (Datos_Compe.idCompeUnico.ToString)
+        sql = sql & " WHERE idUnico = " & Datos_Compe.idCompeUnico.ToString
 
         rsTmp = New ADODB.Recordset
         rsTmp.Open(sql, bdHis)
@@ -2203,7 +2203,6 @@ Module Modulos_Xml_PRF
     Public Function PRF_Nivel_Competicion() As Short
 
         Dim iNivel As Short = 0
-        Dim iSalida As Short = 0
 
         ' LA BBDD GENERAL DE ESTADISTICAS EXISTE PARA LA COMPETICION. ******
         If Not bExiste_Gral Then
@@ -2232,9 +2231,7 @@ Module Modulos_Xml_PRF
         rsTmp.Close()
         rsTmp = Nothing
 
-        iSalida = iNivel
-
-        PRF_Nivel_Competicion = iSalida
+        PRF_Nivel_Competicion = iNivel
 
     End Function
 
