@@ -347,7 +347,7 @@ Module Modulos_Xml_CSF
         sql = sql & " ORDER BY Grupo, Puesto"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         '---- Control de Grupos
         sCODGRP = "zzz"
@@ -441,7 +441,7 @@ Module Modulos_Xml_CSF
 
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         '---- Control de Grupos
         sCODGRP = "zzz"
@@ -507,7 +507,7 @@ Module Modulos_Xml_CSF
         sql = sql & "   AND idLoc2 > 0"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         If Not rsTmp.EOF Then
             CAL_Comprobar_Si_Dobles = True
@@ -689,7 +689,7 @@ Module Modulos_Xml_CSF
             sql = sql & "   AND idJugador = " & Trim(iCodJug(iJug))
 
             rsTmp = New ADODB.Recordset
-            rsTmp.Open(sql, bdMySQL, , , -1)
+            rsTmp.Open(sql, bdMySQL)
 
             ' Names are joined with " # ". A player that is not found adds one space; because this
             ' test trims, a missing first player leaves no separator before the second name.
@@ -820,7 +820,7 @@ Module Modulos_Xml_CSF
         sql = sql & "   AND CAL.Jornada = " & Trim(Datos_JOR.idJor)
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         If Not rsTmp.EOF Then
             ' If the round has no calendar row, sEtapa keeps whatever value it already held.
@@ -865,7 +865,7 @@ Module Modulos_Xml_CSF
         sql = sql & " ORDER BY PRU.Orden"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         bPrimeraVez = False
         If Not rsTmp.EOF Then
@@ -927,7 +927,7 @@ Module Modulos_Xml_CSF
         sql = sql & "   AND Jornada <= " & Trim(iJornada)
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         If Not rsTmp.EOF Then
             If Not IsDBNull(rsTmp.Fields(0).Value) Then
@@ -1190,7 +1190,7 @@ Module Modulos_Xml_CSF
         End Select
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         While Not rsTmp.EOF
 
@@ -1590,7 +1590,7 @@ Module Modulos_Xml_CSF
                 sql = sql & "   AND idClf   = 1"
 
                 rsTmp = New ADODB.Recordset
-                rsTmp.Open(sql, bdMySQL, , , -1)
+                rsTmp.Open(sql, bdMySQL)
 
                 If Not rsTmp.EOF Then
                     If Not IsDBNull(rsTmp.Fields(0).Value) Then
@@ -1611,7 +1611,7 @@ Module Modulos_Xml_CSF
                             sql = sql & "   AND idClf   = 99"
 
                             rsTmp = New ADODB.Recordset
-                            rsTmp.Open(sql, bdMySQL, , , -1)
+                            rsTmp.Open(sql, bdMySQL)
 
                             If Not rsTmp.EOF Then
                                 If Not IsDBNull(rsTmp.Fields(0).Value) Then
@@ -1640,7 +1640,7 @@ Module Modulos_Xml_CSF
                     sql = sql & " WHERE idCompe = " & Trim(Datos_Compe.idCompe)
 
                     rsTmp = New ADODB.Recordset
-                    rsTmp.Open(sql, bdMySQL, , , -1)
+                    rsTmp.Open(sql, bdMySQL)
 
                     If Not rsTmp.EOF Then
                         If Not IsDBNull(rsTmp.Fields(0).Value) Then
@@ -1660,7 +1660,7 @@ Module Modulos_Xml_CSF
                 sql = sql & "   AND codFase = " & Trim(Datos_JOR.idFas)
 
                 rsTmp = New ADODB.Recordset
-                rsTmp.Open(sql, bdMySQL, , , -1)
+                rsTmp.Open(sql, bdMySQL)
 
                 If Not rsTmp.EOF Then
                     If Not IsDBNull(rsTmp.Fields(0).Value) Then
@@ -1702,7 +1702,7 @@ Module Modulos_Xml_CSF
         sql = sql & " ORDER BY Fecha DESC"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         If Not rsTmp.EOF Then
             CSF_Sacar_Fecha_Jornada = Formatear_Fechas(rsTmp.Fields("Fecha").Value, "AMD", "D-M-A")
@@ -1741,7 +1741,7 @@ Module Modulos_Xml_CSF
         sql = sql & " ORDER BY Fecha DESC"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         iCon = 0
 
@@ -1828,7 +1828,7 @@ Module Modulos_Xml_CSF
         sql = sql & " ORDER BY Fecha DESC"
 
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, , , -1)
+        rsTmp.Open(sql, bdMySQL)
 
         iCon = 0
 

@@ -56,7 +56,7 @@ Module Modulos_Xml_CSF_MOTOR
         If Not rsClasificacion.EOF Then
 
             '- Si hay alguna carrera ganada 
-            If Not IsDBNull(rsClasificacion.Fields(0).Value) = True Then
+            If Not IsDBNull(rsClasificacion.Fields(0).Value) Then
 
                 ' Count(*) always returns one row, which holds 0 when nothing matches. So the
                 ' result is normally a number, and "" appears only if the recordset is empty.

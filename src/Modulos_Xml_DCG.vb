@@ -102,7 +102,7 @@ Module Modulos_Xml_DCG
         sql = sql & " ORDER BY Total DESC, nbJugador"
         sql = sql & " LIMIT 0, 30"
         Con = New ADODB.Recordset
-        Con.Open(sql, bdMySQL, )
+        Con.Open(sql, bdMySQL)
         '
         sMensaje = sql
 
@@ -139,7 +139,7 @@ Module Modulos_Xml_DCG
         sql = sql & "   AND idEstado = 0"
         sql = sql & "   AND idJugador =" & Trim(CStr(iJug))
         Con = New ADODB.Recordset
-        Con.Open(sql, bdMySQL, )
+        Con.Open(sql, bdMySQL)
         '
         If (Con.EOF = False) Then
             iTotal = CShort(Con.Fields("Total").Value)
