@@ -19,19 +19,9 @@ Module Modulos_Xml_CSF
         '- CSF_Generar
         '------------------------------------------------------------------------------------
         '-- VARIABLES
-        Dim sPartidoAplazado As String
-        Dim bTestigo As Boolean
         Dim sPathArchivoGenerico As String
-        Dim iNumeroPartidosSinEmpezar As Integer
 
         Dim iRet As Short
-        Dim iTickCount As Integer
-        Dim iTickCountTemp As Integer
-
-        '-- LOG
-        iTickCount = 0
-        iTickCountTemp = 0
-        iTickCount = My.Computer.Clock.TickCount
 
         ' Returns 0 on success. Negative codes: -2009 when a non-racing sport's phase type is
         ' neither 0 nor 3, -8888 when writing fails, -9999 when the node check fails, and -2003
@@ -266,8 +256,6 @@ Module Modulos_Xml_CSF
 
 
                 End If
-
-                iTickCountTemp = My.Computer.Clock.TickCount
 
         End Select
 
@@ -523,19 +511,7 @@ Module Modulos_Xml_CSF
     ''' GB, conference, streak and last-ten attributes.
     ''' </summary>
     Sub CSF_Seccion_Clasificacion_Detalle(ByVal rsTmp As ADODB.Recordset)
-        Dim sTemporada As String
-
-        Dim sCONT As String
         Dim sGB As String
-
-        '-- Son los ratios
-        Dim sPLMED As String
-        Dim sTGPRB As String
-        Dim sACPRB As String
-        Dim sACPRU As String
-
-        Dim sPENAL As String
-        Dim sPUNF As String
 
         sLinea = "<Equipo PTO=" & Chr(34) & Trim(rsTmp.Fields("Puesto").Value) & Chr(34)
 
@@ -810,7 +786,6 @@ Module Modulos_Xml_CSF
     ''' </summary>
     Sub CSF_Clasificaciones_Otros_Deportes_Seccion_Jornada(ByVal idTipoClf As Integer)
         Dim rsTmp As ADODB.Recordset
-        Dim bPrimeraVez As Boolean
 
         '-- Recordset Cabecera
         sql = "SELECT Jornada "
@@ -866,11 +841,6 @@ Module Modulos_Xml_CSF
 
         rsTmp = New ADODB.Recordset
         rsTmp.Open(sql, bdMySQL)
-
-        bPrimeraVez = False
-        If Not rsTmp.EOF Then
-            bPrimeraVez = True
-        End If
 
         Select Case idTipoClf
             Case 999999
@@ -1050,8 +1020,6 @@ Module Modulos_Xml_CSF
     Sub CSF_Seccion_PUESTO_Clasificaciones_Otros_Deportes(ByVal idPrueba As Integer, ByVal idPruebaUnico As Short)
         Dim rsTmp As ADODB.Recordset
 
-        Dim sRCF As String
-
         '-- Añadidos 28/02/2012
         Dim sCON2 As String
         Dim sCON3 As String 'Pais
@@ -1061,14 +1029,7 @@ Module Modulos_Xml_CSF
         Dim sPACOI As String
 
         '-- Variables IAAF
-        Dim iJugValor As Integer
         Dim iEquValor As Short
-
-        Dim iJugNic As Integer
-        Dim iEquNic As Integer
-
-        Dim iPTOS As Long
-        Dim sTemporada As String
 
         Dim sCONT As String
         Dim sCONP As String
@@ -1087,9 +1048,6 @@ Module Modulos_Xml_CSF
         Dim iTIEMPO_MIN As Short
         Dim iTIEMPO_SEG As Short
         Dim iTIEMPO_CES As Short
-
-        Dim iJug As Short
-        Dim iEqu As Short
 
         sCON2 = ""
         sCON3 = "" : sPACOI = ""

@@ -79,9 +79,7 @@ Module Modulos_Xml_CNC_MOTOR
         Dim iJor As Short
         Dim tbXmClf As ADODB.Recordset
         Dim sSQL As String
-        Dim sDivision As String
         '
-        sDivision = ""
         ' ReDim drops whatever the tables held before, so every call rebuilds them from the
         ' database.
         ReDim T_COMPE_MOTOS_GANADOR(999, 3)

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports ADODB
 ''' <summary>
 ''' Helpers for the profile card of a player or team. Each builds SQL on the shared sql variable and
 ''' reads through the shared bdMySQL connection, and several share ARRAY_PUNTOS_JORNADA as a
@@ -84,11 +83,9 @@ Module Modulos_Xml_CSF_MOTOR
         Dim iJor As Short
 
         Dim Puntos As String
-        Dim PUNTOS_JORNADAS_SUM As String
 
 
         Puntos = ""
-        PUNTOS_JORNADAS_SUM = ""
 
         '- Sacar los datos para el array de Puntos Carreras por Jornada
         '-------------------------------------------------------------------------------
@@ -161,11 +158,9 @@ Module Modulos_Xml_CSF_MOTOR
         Dim iJor As Short
 
         Dim Puntos As String
-        Dim PUNTOS_JORNADAS_SUM As String
 
 
         Puntos = ""
-        PUNTOS_JORNADAS_SUM = ""
 
         '- Sacar los datos para el array de Puntos Carreras por Jornada
         '-------------------------------------------------------------------------------
@@ -848,13 +843,11 @@ Module Modulos_Xml_CSF_MOTOR
     '-----------------------------------------------------------------------------------------
     Public Function CSF_Sacar_Puestos_General_SUM(ByVal idJug As Integer, ByVal idEqu As Integer, ByVal idPruebaUnico As Integer) As String
 
-        Dim PUNTOS_JORNADAS As String
         Dim rsClasificacion As ADODB.Recordset
 
         Dim iJor As Short
         Dim Puestos As String
 
-        PUNTOS_JORNADAS = ""
         Puestos = ""
 
 

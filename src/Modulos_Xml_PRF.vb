@@ -3,10 +3,8 @@ Option Explicit On
 
 Imports ADODB
 Imports System
-Imports System.Math
 Imports System.IO
 Imports Microsoft.VisualBasic
-Imports System.Data.OleDb
 
 Module Modulos_Xml_PRF
 
@@ -155,7 +153,6 @@ Module Modulos_Xml_PRF
 	' ************************************************************
 	Public Sub PRF_Seccion_Clf_Actual()
 		Dim iJor As Short
-        Dim tFas As Short
 
 		' Cargamos el tipo de fase  idTipoFase.
 		Get_Sacar_Tipo_de_Fase(Datos_PAR.idFas)
@@ -1051,7 +1048,6 @@ Module Modulos_Xml_PRF
     ' HISTORICO DE PALMARES.
     ' ************************************************************************************
     Public Sub PRF_Seccion_Historico_Palmares_Detalle(ByVal bdHis As Connection)
-        Dim bPAL As Boolean
         Dim iPos As Short
         Dim sDatos As String
         Dim rsTmp As Recordset
@@ -1213,8 +1209,6 @@ Module Modulos_Xml_PRF
         For iPos = 0 To 20
             ' Unfilled slots hold Nothing, which trims to "" and ends the list.
             If Trim(sTemp(iPos)) = "" Then Exit For
-            bPAL = False
-            bPAL = True
 
             ' SI HAY VARIAS DIVISIONES, MARCAMOS LA DIVISION DE LA TEMPORADA.
             If iNum > 1 Then
