@@ -192,7 +192,7 @@ Module Modulos_Xml_CNC
         End Try
         streamWriter = Nothing
         sMensaje = "Error: CNC_Generar " & ex.ToString
-        CNC_Generar = -8888 : GoTo the
+        CNC_Generar = -8888 : GoTo Salida
      End Try
 
      sFecha = String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
@@ -207,7 +207,7 @@ Module Modulos_Xml_CNC
         Catch ex As Exception
            sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_CNF
            sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
-           CNC_Generar = -2003 : GoTo the
+           CNC_Generar = -2003 : GoTo Salida
         End Try
 
         If sCopiarFic = "" Then
@@ -220,7 +220,7 @@ Module Modulos_Xml_CNC
            Catch ex As Exception
               sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF & " en el directorio " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC
               sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
-              CNC_Generar = -2004 : GoTo the
+              CNC_Generar = -2004 : GoTo Salida
            End Try
 
            ' *** Le cambiamos los atributos FN y FG del node DG del xml  sFichero_CNC
@@ -234,13 +234,13 @@ Module Modulos_Xml_CNC
               Catch ex As Exception
                  sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC & " en el directorio " & Datos_DLL.Unidad_OnLine & sFichero_CNC
                  sMensaje = sMensaje & vbCrLf & "(" & ex.Message.ToString & ")"
-                 CNC_Generar = -2003 : GoTo the
+                 CNC_Generar = -2003 : GoTo Salida
               End Try
               iFinCopiaXML = My.Computer.Clock.TickCount
            End If
         End If
      End If
-the:
+Salida:
   End Function
 
   ''' <summary>
@@ -1209,7 +1209,7 @@ the:
         xmlDoc.Load(sDirectorio & sFichero)
      Catch ex As Exception
         sMensaje = "ERROR al leer el fichero " & sDirectorio & sFichero & " para cambiar los atributos FN y FG"
-        CNC_Cambiar_Atributos_FN_FG = -2005 : GoTo the
+        CNC_Cambiar_Atributos_FN_FG = -2005 : GoTo Salida
      End Try
      xmlNodeListDG = Nothing
      xmlNodeListDG = xmlDoc.SelectNodes("*/DG")
@@ -1227,9 +1227,9 @@ the:
         xmlDoc.Save(sDirectorio & sFichero)
      Catch ex As Exception
         sMensaje = "ERROR al grabar el fichero " & sDirectorio & sFichero & " después de cambiar los atributos FN y FG"
-        CNC_Cambiar_Atributos_FN_FG = -2006 : GoTo the
+        CNC_Cambiar_Atributos_FN_FG = -2006 : GoTo Salida
      End Try
-the:
+Salida:
   End Function
 
   ''' <summary>

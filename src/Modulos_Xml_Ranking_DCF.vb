@@ -60,8 +60,7 @@ Module Modulos_Xml_Ranking_DCF
 
         streamWriter.WriteLine(vbTab & "</Equipos>")
 
-        Dim FicheroXML As String = ""
-        RKG_Cerrar_Fichero(FicheroXML)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     ''' <summary>
@@ -137,8 +136,7 @@ Module Modulos_Xml_Ranking_DCF
 
         streamWriter.WriteLine(vbTab & "</Equipos>")
 
-        Dim FicheroXML As String = ""
-        RKG_Cerrar_Fichero(FicheroXML)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     ''' <summary>
@@ -228,8 +226,7 @@ Module Modulos_Xml_Ranking_DCF
 
         Select Case Datos_CLF_XML.idProta
             Case 9
-                Dim FicheroXML As String = ""
-                RKG_Cerrar_Fichero(FicheroXML)
+                RKG_Cerrar_Fichero("")
             Case Else
         End Select
     End Sub
@@ -312,8 +309,7 @@ Module Modulos_Xml_Ranking_DCF
             ' ones with the row total.
             If iContador > 100 Then
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
-                Dim FicheroXML As String = ""
-                RKG_Cerrar_Fichero(FicheroXML)
+                RKG_Cerrar_Fichero("")
 
                 iFich = iFich + 1
                 RKG_Abrir_Fichero(iTotRegistros, iFich)
@@ -336,8 +332,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp = Nothing
 
         streamWriter.WriteLine(vbTab & "</Jugadores>")
-        Dim sFichero As String = ""
-        RKG_Cerrar_Fichero(sFichero)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     ''' <summary>
@@ -643,8 +638,7 @@ Module Modulos_Xml_Ranking_DCF
                 Case Else
                     If iContador > iNroItems_Maximo Then
                         streamWriter.WriteLine(vbTab & "</Jugadores>")
-                        Dim FicheroXML As String = ""
-                        RKG_Cerrar_Fichero(FicheroXML)
+                        RKG_Cerrar_Fichero("")
                         '-----------------------------------------------------------
                         iFich = iFich + 1
                         RKG_Abrir_Fichero(iTotRegistros, iFich)
@@ -679,8 +673,7 @@ Module Modulos_Xml_Ranking_DCF
             Case 9
             Case Else
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
-                Dim FicheroXML As String = ""
-                RKG_Cerrar_Fichero(FicheroXML)
+                RKG_Cerrar_Fichero("")
         End Select
     End Sub
 
@@ -774,8 +767,7 @@ Module Modulos_Xml_Ranking_DCF
         Do While Not rsTmp.EOF
             If iContador > iNroItems_Maximo Then
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
-                Dim FicheroXML As String = ""
-                RKG_Cerrar_Fichero(FicheroXML)
+                RKG_Cerrar_Fichero("")
                 '-----------------------------------------------------------
                 iFich = iFich + 1
                 RKG_Abrir_Fichero(iTotRegistros, iFich)
@@ -796,8 +788,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp.Close()
         rsTmp = Nothing
         streamWriter.WriteLine(vbTab & "</Jugadores>")
-        Dim sFichero As String = ""
-        RKG_Cerrar_Fichero(sFichero)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     Public Sub DCF_Generar_Jugadores_FLOW_Columnas_GRAL(ByVal iJug As Integer,
@@ -881,8 +872,7 @@ Module Modulos_Xml_Ranking_DCF
         Do While Not rsTmp.EOF
             If iContador > iNroItems_Maximo Then
                 streamWriter.WriteLine(vbTab & "</Jugadores>")
-                Dim FicheroXML As String = ""
-                RKG_Cerrar_Fichero(FicheroXML)
+                RKG_Cerrar_Fichero("")
                 '-----------------------------------------------------------
                 iFich = iFich + 1
                 ' Every Zamora file, including later ones, is opened with -1.
@@ -906,8 +896,7 @@ Module Modulos_Xml_Ranking_DCF
         rsTmp = Nothing
 
         streamWriter.WriteLine(vbTab & "</Jugadores>")
-        Dim FicheroXML2 As String = ""
-        RKG_Cerrar_Fichero(FicheroXML2)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     ''' <summary>
@@ -920,10 +909,10 @@ Module Modulos_Xml_Ranking_DCF
         Dim rsTmpImp As Recordset
         Dim rsTmpZam As Recordset
         Dim sTemporada As String
-        Dim sFichero As String
+        Dim sDir As String
         Dim sTmp() As String
-        Dim sPartidosEquipos As Short
-        Dim sPartidosJugador As Short
+        Dim iPartidosEquipos As Short
+        Dim iPartidosJugador As Short
         Dim bdZamora As Connection
         Dim nPartidosLimite As Short
 
@@ -935,15 +924,15 @@ Module Modulos_Xml_Ranking_DCF
         sql = "SELECT MAX(NPartidosJugados) FROM Equipos"
         rsTmp = New Recordset
         rsTmp.Open(sql, bdEst_Gral)
-        sPartidosEquipos = 0
+        iPartidosEquipos = 0
         If Not rsTmp.EOF Then
-            If Not IsDBNull(rsTmp.Fields(0).Value) Then sPartidosEquipos = rsTmp.Fields(0).Value
+            If Not IsDBNull(rsTmp.Fields(0).Value) Then iPartidosEquipos = rsTmp.Fields(0).Value
         End If
         rsTmp.Close()
 
         ' For idTipoCompe 2 both counts stay equal, so the second coefficient rule below never
         ' applies.
-        sPartidosJugador = sPartidosEquipos
+        iPartidosJugador = iPartidosEquipos
 
         Select Case Datos_Compe.idTipoCompe
             Case 2
@@ -952,10 +941,10 @@ Module Modulos_Xml_Ranking_DCF
                 sql = "SELECT Count(*) FROM Equipos"
                 rsTmp = New Recordset
                 rsTmp.Open(sql, bdEst_Gral)
-                sPartidosJugador = 0
+                iPartidosJugador = 0
                 If Not rsTmp.EOF Then
                     ' Other competition types use (teams − 1) × 2, so 20 teams give 38.
-                    If Not IsDBNull(rsTmp.Fields(0).Value) Then sPartidosJugador = (rsTmp.Fields(0).Value - 1) * 2
+                    If Not IsDBNull(rsTmp.Fields(0).Value) Then iPartidosJugador = (rsTmp.Fields(0).Value - 1) * 2
                 End If
                 rsTmp.Close()
         End Select
@@ -1021,13 +1010,13 @@ Module Modulos_Xml_Ranking_DCF
         rsTmpImp = New Recordset
         rsTmpImp.Open(sql, bdEst_Gral)
         Do While Not rsTmpImp.EOF
-            sFichero = "\Drasara\Estadisticas\" & sTemporada & "\"
+            sDir = "\Drasara\Estadisticas\" & sTemporada & "\"
             ' Match databases missing on disk are skipped without error.
-            If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sFichero & Trim(rsTmpImp.Fields("BDPartido").Value)) Then
+            If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sDir & Trim(rsTmpImp.Fields("BDPartido").Value)) Then
                 sTmp = Split(rsTmpImp.Fields("BDPartido").Value, ".")
                 bdADO = New ADOconnection
                 ' sTmp(0) is BDPartido without its extension.
-                bdZamora = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sFichero, sTmp(0), 5)
+                bdZamora = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sDir, sTmp(0), 5)
                 bdADO = Nothing
 
                 sql = "SELECT NMinutosJugados"
@@ -1068,7 +1057,7 @@ Module Modulos_Xml_Ranking_DCF
 
 
         '-------------------------------------------------------------------
-        nPartidosLimite = sPartidosEquipos * 75 \ 100
+        nPartidosLimite = iPartidosEquipos * 75 \ 100
 
         sql = "SELECT * FROM Zamora"
         sql = sql & " WHERE NPartidos60Min > 0"
@@ -1089,7 +1078,7 @@ Module Modulos_Xml_Ranking_DCF
                 ' goals × 10000 over matches played. That scale is ten times the first rule,
                 ' so a rate of 1.0 gives 10000 instead of 1000 and ranks behind. Anyone
                 ' meeting neither rule keeps 999999.
-                If sPartidosEquipos <> sPartidosJugador Then
+                If iPartidosEquipos <> iPartidosJugador Then
                     If rsTmpZam.Fields("NPartidosJugados").Value > nPartidosLimite Then
                         rsTmpZam.Fields("Coeficiente").Value = (rsTmpZam.Fields("NGolesEncajados").Value * 10000) / rsTmpZam.Fields("NPartidosJugados").Value
                         rsTmpZam.Update()
@@ -1171,8 +1160,7 @@ Module Modulos_Xml_Ranking_DCF
 
         streamWriter.WriteLine(vbTab & "</Arbitros>")
 
-        Dim FicheroXML As String = ""
-        RKG_Cerrar_Fichero(FicheroXML)
+        RKG_Cerrar_Fichero("")
     End Sub
 
     '************************************************************************************************
@@ -1191,7 +1179,7 @@ Module Modulos_Xml_Ranking_DCF
         Dim idCompe As Integer
         Dim sNomCompe As String
         Dim sTemporada As String
-        Dim sFichero As String
+        Dim sDir As String
         Dim j As Short
         Dim k As Short
         Dim l As Short
@@ -1218,14 +1206,14 @@ Module Modulos_Xml_Ranking_DCF
             streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
 
             sTemporada = "BE" & String.Format("{0:00000}", idCompe)
-            sFichero = "\Drasara\Estadisticas\" & sTemporada & "\"
+            sDir = "\Drasara\Estadisticas\" & sTemporada & "\"
             ' Without the BE season database, zero CON elements are written for the general
             ' columns and then the flow columns. Every COM therefore lists the same statistics
             ' in the same order.
             If My.Computer.FileSystem.DirectoryExists(Datos_DLL.Unidad_Servidor & "\Drasara\Estadisticas\" & sTemporada) And
-                My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sFichero & sTemporada & ".mdb") Then
+                My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sDir & sTemporada & ".mdb") Then
                 bdADO = New ADOconnection
-                bdTemporada = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sFichero, sTemporada, 5)
+                bdTemporada = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sDir, sTemporada, 5)
                 bdADO = Nothing
 
 
@@ -1268,11 +1256,11 @@ Module Modulos_Xml_Ranking_DCF
                 ' BASE DE DATOS DE FLOW DE LA TEMPORADA
                 '------------------------------------------------------------------
                 sTemporada = "BF" & String.Format("{0:00000}", idCompe)
-                sFichero = "\Drasara\Estadisticas\" & sTemporada & "\"
+                sDir = "\Drasara\Estadisticas\" & sTemporada & "\"
                 ' Dir returns an empty string when the file is not found.
-                If Dir(Datos_DLL.Unidad_Servidor & sFichero & sTemporada & ".mdb") <> "" Then
+                If Dir(Datos_DLL.Unidad_Servidor & sDir & sTemporada & ".mdb") <> "" Then
                     bdADO = New ADOconnection
-                    bdTemporada = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sFichero, sTemporada, 5)
+                    bdTemporada = bdADO.OpenDatabase(Datos_DLL.Unidad_Servidor, sDir, sTemporada, 5)
                     bdADO = Nothing
 
                     DCF_Generar_Jugadores_GRAL_Columnas_FLOW(bdTemporada, iJug, iEqu, False)
