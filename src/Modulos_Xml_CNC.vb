@@ -311,7 +311,7 @@ Salida:
      End If
      sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
      sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"
-     sLinea = sLinea & ">" & "</DG>"
+     sLinea = sLinea & "></DG>"
      streamWriter.WriteLine(vbTab & sLinea)
   End Sub
 
@@ -690,7 +690,7 @@ Salida:
      If Not IsDBNull(rsTmp.Fields("Orden").Value) Then
         sLineaLocal = sLineaLocal & " OR=""" & Trim(rsTmp.Fields("Orden").Value) & """"
      Else
-        sLineaLocal = sLineaLocal & " OR=""" & "0" & """"
+        sLineaLocal = sLineaLocal & " OR=""0"""
      End If
 
      '20181018 Vamos a poner el minuto en determinados deportes
@@ -892,8 +892,8 @@ Salida:
            sLineaLocal = sLineaLocal & " LEFT OUTER JOIN Estadios     EST ON EST.idEstadio = CAL.idEstadio"
      End Select
      sLineaLocal = sLineaLocal & " LEFT OUTER JOIN Televisiones TV  ON TV.idTV = CAL.idTV"
-     sLineaLocal = sLineaLocal & "                                 AND TV.idClase = " & Trim(1)
-     sLineaLocal = sLineaLocal & "                                 AND TV.idCategoria = " & Trim(1)
+     sLineaLocal = sLineaLocal & "                                 AND TV.idClase = 1"
+     sLineaLocal = sLineaLocal & "                                 AND TV.idCategoria = 1"
      ' Only the idOrden 1 referee is joined here; it supplies idArbitro.
      sLineaLocal = sLineaLocal & " LEFT OUTER JOIN CalendarioArbitros ARB  ON ARB.idCompe = CAL.idCompe"
      sLineaLocal = sLineaLocal & "                                        AND ARB.idCal   = CAL.idCal"
@@ -961,8 +961,8 @@ Salida:
      sLineaLocal = sLineaLocal & "  FROM Calendario CAL"
      sLineaLocal = sLineaLocal & " LEFT OUTER JOIN Estadios     EST ON CAL.idEstadio = EST.idEstadio"
      sLineaLocal = sLineaLocal & " LEFT OUTER JOIN Televisiones TV  ON TV.idTV = CAL.idTV"
-     sLineaLocal = sLineaLocal & "                                 AND TV.idClase = " & Trim(1)
-     sLineaLocal = sLineaLocal & "                                 AND TV.idCategoria = " & Trim(1)
+     sLineaLocal = sLineaLocal & "                                 AND TV.idClase = 1"
+     sLineaLocal = sLineaLocal & "                                 AND TV.idCategoria = 1"
      sLineaLocal = sLineaLocal & " LEFT OUTER JOIN CalendarioArbitros ARB  ON ARB.idCompe = CAL.idCompe"
      sLineaLocal = sLineaLocal & "                                        AND ARB.idCal   = CAL.idCal"
      sLineaLocal = sLineaLocal & "                                        AND ARB.idOrden = 1"
@@ -1129,7 +1129,7 @@ Salida:
      Else
         dFe1 = New Date(CShort(Mid(sFechaMenorPro, 1, 4)), CShort(Mid(sFechaMenorPro, 5, 2)), CShort(Mid(sFechaMenorPro, 7, 2)))
         dFe2 = New Date(CShort(Mid(sFechaMayorFin, 1, 4)), CShort(Mid(sFechaMayorFin, 5, 2)), CShort(Mid(sFechaMayorFin, 7, 2)))
-        iDias = (DateDiff(DateInterval.Day, dFe2, dFe1))
+        iDias = DateDiff(DateInterval.Day, dFe2, dFe1)
      End If
 
      Select Case iDias

@@ -55,9 +55,9 @@ Module Modulos_Xml_CR3
             ' the encoding in the declaration.
             streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDir & sFichero_XML, False, System.Text.Encoding.UTF8)
             Try
-                ' Chr(63) is "?" and Chr(34) is a double quote. The line produces the standard XML
+                ' Chr(34) is a double quote. The line produces the standard XML
                 ' declaration with UTF-8 and standalone="yes".
-                streamWriter.WriteLine("<" & Chr(63) & "xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & Chr(63) & ">")
+                streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
                 streamWriter.WriteLine("<CRR>")
                 CR3_Seccion_Datos_Generales()
                 streamWriter.WriteLine(vbTab & "<RES>")
@@ -183,11 +183,11 @@ Salida:
             sql = sql & asFiltroPartidos(i)
             ' A match must satisfy both the competition-type filter (2 or 11) and the sport filter
             ' (12 or 112).
-            sql = sql & " AND idTipoCompe IN (" & Trim(2) & "," & Trim(11) & ")"
+            sql = sql & " AND idTipoCompe IN (2,11)"
             sql = sql & " AND idLoc > 0"
             sql = sql & " AND idVis > 0"
             sql = sql & " AND Division = 1"
-            sql = sql & " AND idDeporte IN(" & Trim(12) & "," & Trim(112) & ")"
+            sql = sql & " AND idDeporte IN(12,112)"
             sql = sql & asOrderPartidos(i)
 
             rsTmp = New ADODB.Recordset

@@ -41,14 +41,14 @@ Module Modulos_Xml_CRR
         End If
 
         '---------------------------------------------------------------------------------------------------------------------------
-        sFichero_XML = Datos_DLL.TipoXml & "_" & (String.Format("{0:00000}", Datos_Param.iCom))
+        sFichero_XML = Datos_DLL.TipoXml & "_" & String.Format("{0:00000}", Datos_Param.iCom)
         ' Named from the resolved round, not the parameters. For example, TipoXml X,
         ' competition 123, phase 2 and round 15 give "X_00123_02_15.Xml".
-        sFichero_XML = sFichero_XML & "_" & (String.Format("{0:00}", Datos_JOR.idFas))
-        sFichero_XML = sFichero_XML & "_" & (String.Format("{0:00}", Datos_JOR.idJor))
+        sFichero_XML = sFichero_XML & "_" & String.Format("{0:00}", Datos_JOR.idFas)
+        sFichero_XML = sFichero_XML & "_" & String.Format("{0:00}", Datos_JOR.idJor)
         sFichero_XML = sFichero_XML & ".Xml"
         '..........................................................................................................................
-        sFichero_XML_FG = "CR1_" & (String.Format("{0:00000}", Datos_Param.iCom))
+        sFichero_XML_FG = "CR1_" & String.Format("{0:00000}", Datos_Param.iCom)
         ' One fixed name per competition, for example "CR1_00123.Xml". It is overwritten on
         ' every publish where the caller gave a round.
         sFichero_XML_FG = sFichero_XML_FG & ".Xml"
@@ -64,9 +64,8 @@ Module Modulos_Xml_CRR
 
         Try
 
-            streamWriter.WriteLine(Chr(60) & Chr(63) & "xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & _
-                                   Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & Chr(63) & _
-                                   Chr(62))
+            streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & _
+                                   Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
 
             streamWriter.WriteLine("<CRR>")
 
@@ -79,12 +78,12 @@ Module Modulos_Xml_CRR
             ' Must run before Datos_JOR.idTipoFas is read for CRR_Seccion_Partidos.
             Get_Sacar_Tipo_de_Fase(Datos_JOR.idFas)
 
-            streamWriter.WriteLine("" & Chr(9) & "<RES>")
+            streamWriter.WriteLine(Chr(9) & "<RES>")
 
             sMensaje = ""
             iRetorno = CRR_Seccion_Partidos(iNroFechas, Datos_JOR.idTipoFas, sMensaje)
 
-            streamWriter.WriteLine("" & Chr(9) & "</RES>")
+            streamWriter.WriteLine(Chr(9) & "</RES>")
 
 
             streamWriter.WriteLine("</CRR>")
@@ -163,11 +162,11 @@ Module Modulos_Xml_CRR
 
         '...............................................................................................
 
-        sLinea = Chr(60) & "DG ID=" & Chr(34) & String.Format("{0:0000}", Datos_Compe.idCompe) & Chr(34)
+        sLinea = "<DG ID=" & Chr(34) & String.Format("{0:0000}", Datos_Compe.idCompe) & Chr(34)
         sLinea = sLinea & " DES=" & Chr(34) & ANSI_To_UTF8(Trim(Datos_Compe.nbCompe)) & Chr(34)
-        sLinea = sLinea & " JO=" & Chr(34) & (String.Format("{0:00}", Datos_JOR.idJor)) & Chr(34)
+        sLinea = sLinea & " JO=" & Chr(34) & String.Format("{0:00}", Datos_JOR.idJor) & Chr(34)
         If Datos_JOR.idFas > 0 Then
-            sLinea = sLinea & " FA=" & Chr(34) & (String.Format("{0:00}", Datos_JOR.idFas)) & Chr(34)
+            sLinea = sLinea & " FA=" & Chr(34) & String.Format("{0:00}", Datos_JOR.idFas) & Chr(34)
         Else
             sLinea = sLinea & " FA=" & Chr(34) & Chr(34)
         End If
@@ -203,7 +202,7 @@ Module Modulos_Xml_CRR
         '................................
         sLinea = sLinea & "></DG>"
 
-        streamWriter.WriteLine("" & Chr(9) & sLinea)
+        streamWriter.WriteLine(Chr(9) & sLinea)
 
 
     End Sub
@@ -248,8 +247,8 @@ Module Modulos_Xml_CRR
             sql = sql & " FROM Calendario CAL"
             sql = sql & " LEFT OUTER JOIN Estadios     EST ON EST.idEstadio = CAL.idEstadio"
             sql = sql & " LEFT OUTER JOIN Televisiones TV  ON TV.idTV = CAL.idTV"
-            sql = sql & "                                      AND TV.idClase = " & Trim(CStr(1))
-            sql = sql & "                                      AND TV.idCategoria = " & Trim(CStr(1))
+            sql = sql & "                                      AND TV.idClase = 1"
+            sql = sql & "                                      AND TV.idCategoria = 1"
             sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Compe.idCompe))
 
             ' Types 1 and 4 filter by round, and types 2, 6 and 11 by phase and round. Any
@@ -289,7 +288,7 @@ Module Modulos_Xml_CRR
             ' An empty pass ends the loop. If the round date itself has no rows, the
             ' other-date pass is not tried either.
             If rsTmp.EOF Then
-                sMensaje = (String.Format("{0:00000}", Datos_Compe.idCompe)) & "-CRR-Error. No existe en calendario " & Trim(sql)
+                sMensaje = String.Format("{0:00000}", Datos_Compe.idCompe) & "-CRR-Error. No existe en calendario " & Trim(sql)
                 CRR_Seccion_Partidos = -2006
                 rsTmp.Close()
                 Exit For
@@ -322,7 +321,7 @@ Module Modulos_Xml_CRR
                 iCntPartidos = iCntPartidos + 1
 
                 sGrupo = ""
-                sLinea = Chr(60) & "RE ID = " & Chr(34) & Trim(CStr(iCntPartidos)) & Chr(34)
+                sLinea = "<RE ID = " & Chr(34) & Trim(CStr(iCntPartidos)) & Chr(34)
                 If Not IsDBNull(rsTmp.Fields("Grupo").Value) Then
                     sGrupo = Trim(rsTmp.Fields("Grupo").Value)
                 End If
@@ -588,7 +587,7 @@ Module Modulos_Xml_CRR
 
                 ' The RE element is left open here. Every child (GOL, TAR, RCTOS) must be
                 ' written before the closing tag that follows the sport block.
-                streamWriter.WriteLine("" & Chr(9) & Chr(9) & sLinea)
+                streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
                 ' Football gets GOL/TAR children only when the counts are non-zero. Every
                 ' other sport always gets an RCTOS block, even an empty one.
@@ -622,7 +621,7 @@ Module Modulos_Xml_CRR
                 '----------------------------------------------------------------------------------------------------------
 
 
-                streamWriter.WriteLine("" & Chr(9) & Chr(9) & Chr(60) & Chr(47) & "RE" & Chr(62))
+                streamWriter.WriteLine(Chr(9) & Chr(9) & "</RE>")
 
                 rsTmp.MoveNext()
 
@@ -658,7 +657,7 @@ Module Modulos_Xml_CRR
 
         sql = sql & " AND idEstado = 0"
 
-        sql = sql & " AND idAccion < " & Trim(CStr(5))
+        sql = sql & " AND idAccion < 5"
 
         ' Events in the same part and minute come back in whatever order the database returns,
         ' which decides their running score and ID.
@@ -717,9 +716,9 @@ Module Modulos_Xml_CRR
 
                 Select Case sTipo
                     Case "G"
-                        sLiTmp = Chr(60) & "GOL ID=" & Chr(34) & Trim(CStr(iCntGolTar)) & Chr(34)
+                        sLiTmp = "<GOL ID=" & Chr(34) & Trim(CStr(iCntGolTar)) & Chr(34)
                     Case "T"
-                        sLiTmp = Chr(60) & "TAR ID=" & Chr(34) & Trim(CStr(iCntGolTar)) & Chr(34)
+                        sLiTmp = "<TAR ID=" & Chr(34) & Trim(CStr(iCntGolTar)) & Chr(34)
                 End Select
 
                 sLiTmp = sLiTmp & " ML=" & Chr(34) & Trim(CStr(iMarcadorL)) & Chr(34)
@@ -784,12 +783,12 @@ Module Modulos_Xml_CRR
 
                 Select Case sTipo
                     Case "G"
-                        sLiTmp = sLiTmp & Chr(60) & Chr(47) & "GOL" & Chr(62)
+                        sLiTmp = sLiTmp & "</GOL>"
                     Case "T"
-                        sLiTmp = sLiTmp & Chr(60) & Chr(47) & "TAR" & Chr(62)
+                        sLiTmp = sLiTmp & "</TAR>"
                 End Select
 
-                streamWriter.WriteLine("" & Chr(9) & Chr(9) & Chr(9) & sLiTmp)
+                streamWriter.WriteLine(Chr(9) & Chr(9) & Chr(9) & sLiTmp)
 
             End If
 
@@ -811,8 +810,8 @@ Module Modulos_Xml_CRR
 
         Dim iContador As Integer
 
-        sLinea = Chr(60) & "RCTOS>"
-        streamWriter.WriteLine("" & Chr(9) & Chr(9) & Chr(9) & sLinea)
+        sLinea = "<RCTOS>"
+        streamWriter.WriteLine(Chr(9) & Chr(9) & Chr(9) & sLinea)
         '................................
         For iContador = 1 To 9
             ' Order matters: the NULL test must come before Trim, and the empty-text test
@@ -824,16 +823,16 @@ Module Modulos_Xml_CRR
                 Continue For
             End If
 
-            sLinea = Chr(60) & "RC ID=" & Chr(34) & Trim(CStr(iContador)) & Chr(34)
+            sLinea = "<RC ID=" & Chr(34) & Trim(CStr(iContador)) & Chr(34)
             sLinea = sLinea & " MLC=" & Chr(34) & Trim(rsTmp.Fields("ResL" & Trim(CStr(iContador))).Value) & Chr(34)
             sLinea = sLinea & " MLV=" & Chr(34) & Trim(rsTmp.Fields("ResV" & Trim(CStr(iContador))).Value) & Chr(34)
             sLinea = sLinea & "></RC>"
 
-            streamWriter.WriteLine("" & Chr(9) & Chr(9) & Chr(9) & Chr(9) & sLinea)
+            streamWriter.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & sLinea)
         Next
         '................................
-        sLinea = Chr(60) & Chr(47) & "RCTOS>"
-        streamWriter.WriteLine("" & Chr(9) & Chr(9) & Chr(9) & sLinea)
+        sLinea = "</RCTOS>"
+        streamWriter.WriteLine(Chr(9) & Chr(9) & Chr(9) & sLinea)
         '................................
 
 
@@ -850,7 +849,7 @@ Module Modulos_Xml_CRR
         sql = "SELECT ResLoc, ResVis FROM Calendario "
         sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Compe.idCompe))
         sql = sql & "   AND CodFase = " & Trim(CStr(Datos_JOR.idFas))
-        sql = sql & "   AND Jornada = " & "1" & " "
+        sql = sql & "   AND Jornada = 1 "
         sql = sql & "   AND idLoc   = " & Trim(CStr(idVis))
         sql = sql & "   AND idVis   = " & Trim(CStr(idLoc))
 
@@ -916,7 +915,7 @@ Module Modulos_Xml_CRR
         sql = "SELECT HoraReal FROM Carrusel "
         sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Param.iCom))
         sql = sql & "   AND idCal   = " & Trim(CStr(idCal))
-        sql = sql & "   AND idAccion = " & Trim(CStr(1007))
+        sql = sql & "   AND idAccion = 1007"
 
         rsTmp = New Recordset
 

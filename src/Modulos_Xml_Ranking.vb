@@ -87,8 +87,8 @@ FINAL:
         ' "BE00042.mdb".
         sFich = "BE" & String.Format("{0:00000}", Datos_Compe.idCompe)
         sDir = "\Infofutbol\Estadisticas\" & sFich & "\"
-        If My.Computer.FileSystem.DirectoryExists(Datos_DLL.Unidad_Servidor & "" & sDir) = False Then
-            Try : Directory.CreateDirectory(Datos_DLL.Unidad_Servidor & "" & sDir)
+        If My.Computer.FileSystem.DirectoryExists(Datos_DLL.Unidad_Servidor & sDir) = False Then
+            Try : Directory.CreateDirectory(Datos_DLL.Unidad_Servidor & sDir)
             Catch ex As Exception
                 ' Only the folder is created here, never the database. If both folders fail, the
                 ' message names the second one.
@@ -97,7 +97,7 @@ FINAL:
             End Try
         End If
 
-        If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & "" & sDir & sFich & ".mdb") = False Then
+        If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sDir & sFich & ".mdb") = False Then
 
         Else
             bExiste_Gral = True
@@ -109,15 +109,15 @@ FINAL:
         sFichero = ""
         sFich = "BF" & String.Format("{0:00000}", Datos_Compe.idCompe)
         sDir = "\Infofutbol\Estadisticas\" & sFich & "\"
-        If My.Computer.FileSystem.DirectoryExists(Datos_DLL.Unidad_Servidor & "" & sDir) = False Then
-            Try : Directory.CreateDirectory(Datos_DLL.Unidad_Servidor & "" & sDir)
+        If My.Computer.FileSystem.DirectoryExists(Datos_DLL.Unidad_Servidor & sDir) = False Then
+            Try : Directory.CreateDirectory(Datos_DLL.Unidad_Servidor & sDir)
             Catch ex As Exception
                 iRet = -7777
                 sMensaje = "NO PUEDE CREAR EL DIRECTORIO " & sFich
             End Try
         End If
 
-        If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & "" & sDir & sFich & ".mdb") = False Then
+        If My.Computer.FileSystem.FileExists(Datos_DLL.Unidad_Servidor & sDir & sFich & ".mdb") = False Then
 
         Else
             bExiste_Flow = True

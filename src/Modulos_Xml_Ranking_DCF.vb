@@ -1202,7 +1202,7 @@ Module Modulos_Xml_Ranking_DCF
             ' are written as they stand if it leaves them so.
             Sacar_Nombre_Competicion(T_COM(j), idCompe, sNomCompe)
 
-            sLinea = "<COM ID=""" & String.Format("{0:0000}", idCompe) & """ DES=""" & ANSI_To_UTF8(sNomCompe) & """" & ">"
+            sLinea = "<COM ID=""" & String.Format("{0:0000}", idCompe) & """ DES=""" & ANSI_To_UTF8(sNomCompe) & """>"
             streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
 
             sTemporada = "BE" & String.Format("{0:00000}", idCompe)
@@ -1298,7 +1298,7 @@ Module Modulos_Xml_Ranking_DCF
         '------------------------------------------------------------------
         If T_COM.Length > 1 Then
             ' DES holds a single space.
-            sLinea = "<COM ID=""0000"" DES="" """ & ">"
+            sLinea = "<COM ID=""0000"" DES="" "">"
             streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
 
             For n = 0 To T_SEC.Length - 1
