@@ -681,7 +681,7 @@ Module Modulos_Xml_CRR
             ' include it. Events whose idEquipo is neither team never change the score.
             Select Case Rs_Tmp_GT.Fields("idAccion").Value
 
-                Case 1, 4, 3
+                Case eAcciones.enGol, eAcciones.enGolPenalti, 3
 
                     Select Case Rs_Tmp_GT.Fields("idEquipo").Value
 
@@ -700,7 +700,7 @@ Module Modulos_Xml_CRR
             Select Case sTipo
                 Case "G"
                     Select Case Rs_Tmp_GT.Fields("idAccion").Value
-                        Case 1, 4, 3
+                        Case eAcciones.enGol, eAcciones.enGolPenalti, 3
                             bValidado = True
                     End Select
                 Case "T"
@@ -760,7 +760,7 @@ Module Modulos_Xml_CRR
                 Select Case Rs_Tmp_GT.Fields("idAccion").Value
                     Case 3
                         sLiTmp = sLiTmp & " TI=" & Chr(34) & "2" & Chr(34)
-                    Case 4
+                    Case eAcciones.enGolPenalti
                         sLiTmp = sLiTmp & " TI=" & Chr(34) & "1" & Chr(34)
                     Case Else
                         sLiTmp = sLiTmp & " TI=" & Chr(34) & "0" & Chr(34)
@@ -881,7 +881,7 @@ Module Modulos_Xml_CRR
         sql = sql & " WHERE idCompe = " & Trim(CStr(Datos_Param.iCom))
         sql = sql & "   AND idCal   = " & Trim(CStr(idCal))
 
-        sql = sql & "   AND idAccion IN(" & Trim(CStr(1)) & "," & Trim(CStr(3)) & "," & Trim(CStr(4)) & "," & Trim(CStr(2)) & ")"
+        sql = sql & "   AND idAccion IN(" & Trim(CStr(eAcciones.enGol)) & ",3," & Trim(CStr(eAcciones.enGolPenalti)) & ",2)"
 
         sql = sql & "   AND idEstado = 0"
 
