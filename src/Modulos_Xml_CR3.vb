@@ -20,10 +20,8 @@ Module Modulos_Xml_CR3
         CR3_Preparar = iRes
     End Function
     Public Function CR3_Generar(ByRef sMensaje As String) As Short
-        Dim sLinea As String
         Dim iCodError As Short, iRes As Short
         Dim sDir As String
-        Dim Fichero_Sal As System.IO.StreamWriter
 
         iCodError = 0
 
@@ -114,7 +112,6 @@ Module Modulos_Xml_CR3
                     streamWriter.Close()
                     streamWriter = Nothing
                 End If
-            Finally
             End Try
         End If
 
@@ -149,7 +146,7 @@ Salida:
         streamWriter.WriteLine(vbTab & sLinea)
     End Sub
     Public Function CR3_Seccion_Partidos(ByRef sMensaje As String) As Short
-        Dim rsTmp As ADODB.Recordset, j As Short
+        Dim rsTmp As ADODB.Recordset
         Dim iCodError As Short, i As Short
         Dim asFiltroPartidos(3) As String, asOrderPartidos(3) As String
 
@@ -208,15 +205,11 @@ Salida:
         CR3_Seccion_Partidos = iCodError
     End Function
     Public Function CR3_Seccion_RES(ByVal rsTmp As ADODB.Recordset) As Short
-        Dim iCodError As Short, i As Short
-        Dim sGrupoNB As String, sTorneoNB As String, sMotivoNS As String, sMotivoNBB As String, sGrupoNBB As String, sTorneoNBB As String
+        Dim iCodError As Short
+        Dim sGrupoNB As String, sTorneoNB As String, sMotivoNS As String, sGrupoNBB As String, sTorneoNBB As String
         Dim sPaisEspL As String, sPaisEspV As String, sPaisPorL As String, sPaisPorV As String, sPaisCoiL As String, sPaisCoiV As String
 
-        Dim sTmp As String
-
-        Dim sFase As String, sFaseNB As String, sFaseNBB As String, sCodFase As String, _
-            sFasePadre As String, sFasePadre_NB As String, sFasePadre_NBB As String
-        Dim sJornada As String, sJornadaNB As String, sJornadaNBB As String
+        Dim sFaseNB As String, sFaseNBB As String, sCodFase As String
         Dim j As Integer
 
         sGrupoNB = ""
