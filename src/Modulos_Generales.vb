@@ -211,7 +211,7 @@ Module Modulos_Generales
     Public Function Comprobar_Nodos_Xml(ByVal sFic As String, ByVal sNodosIni As String) As String
         Dim bSalir As String
         Dim x As Short
-        Dim Punto As Integer, w As String
+        Dim Punto As Integer, sResto As String
         Dim sNodos() As String, sNodosF() As String, aCoincidencias1() As Integer, aCoincidencias2() As Integer
         Dim sr As System.IO.StreamReader
         Dim sCadena As String
@@ -238,18 +238,18 @@ Module Modulos_Generales
         Next x
 
         For x = 0 To sNodos.Length - 1
-            bSalir = False : w = sCadena
+            bSalir = False : sResto = sCadena
             Do While Not CBool(bSalir)
                 ' This is a plain substring count, so "<Equipo" also counts "<Equipos". Each entry
                 ' needs to match only its own tag.
-                Punto = InStr(w, sNodos(x))
+                Punto = InStr(sResto, sNodos(x))
 
                 If Punto = 0 Then
                     bSalir = True
                 Else
                     ' Searching resumes one character past the end of the match. A match of
                     ' "<Equipo" at position 1 resumes at position 9.
-                    w = Mid(w, Punto + Len(sNodos(x)) + 1)
+                    sResto = Mid(sResto, Punto + Len(sNodos(x)) + 1)
                     aCoincidencias1(x) = aCoincidencias1(x) + 1
                 End If
             Loop
@@ -261,14 +261,14 @@ Module Modulos_Generales
         Next x
 
         For x = 0 To sNodosF.Length - 1
-            bSalir = False : w = sCadena
+            bSalir = False : sResto = sCadena
             Do While Not CBool(bSalir)
-                Punto = InStr(w, sNodosF(x))
+                Punto = InStr(sResto, sNodosF(x))
 
                 If Punto = 0 Then
                     bSalir = True
                 Else
-                    w = Mid(w, Punto + Len(sNodosF(x)) + 1)
+                    sResto = Mid(sResto, Punto + Len(sNodosF(x)) + 1)
                     aCoincidencias2(x) = aCoincidencias2(x) + 1
                 End If
             Loop
@@ -359,7 +359,7 @@ Module Modulos_Generales
     ''' </summary>
     Public Sub Cargar_Array_Datos_Equipo(ByVal iCom As Integer)
         Dim rsTmp As ADODB.Recordset
-        Dim Coleccion_Equipos As New claseEqu
+        Dim Equipo As New claseEqu
 
         sql = "SELECT TEM.idEquipo"
         sql = sql & ", IFNULL(nbEquipo,'') as nbEquipo"
@@ -379,15 +379,15 @@ Module Modulos_Generales
         Do While Not rsTmp.EOF
             ' A new claseEqu is made for every row so the entries stay separate. Reusing one
             ' instance would leave every entry pointing at the last team read.
-            Coleccion_Equipos = New claseEqu
-            With Coleccion_Equipos
+            Equipo = New claseEqu
+            With Equipo
                 .idEquipo = Trim(rsTmp.Fields("idEquipo").Value)
                 .nbEquipo = Trim(rsTmp.Fields("nbEquipo").Value)
                 .abrEquipo = Trim(rsTmp.Fields("abrEquipo").Value)
                 .Pais = Trim(rsTmp.Fields("Pais").Value)
                 .PaisCOI = Trim(rsTmp.Fields("PaisCOI").Value)
             End With
-            Array_Equipos.Add(Coleccion_Equipos)
+            Array_Equipos.Add(Equipo)
             rsTmp.MoveNext()
         Loop
         rsTmp.Close()
@@ -564,8 +564,8 @@ Module Modulos_Generales
     ''' Input follows the same rules as Formatear_Fechas.
     ''' </summary>
     Public Function Fechas_Sumar_Dias(ByVal sFechaOrigen As String, ByVal iNroDias As Short, _
-                                      ByVal sFormatOrigen As String, ByVal sFormatDestion As String) As String
-        Dim sFec As String, sDia As Short, sMes As Short, sAno As Short
+                                      ByVal sFormatOrigen As String, ByVal sFormatDestino As String) As String
+        Dim sFec As String, iDia As Short, iMes As Short, iAno As Short
 
         Fechas_Sumar_Dias = ""
         If sFechaOrigen = "" Then
@@ -577,27 +577,27 @@ Module Modulos_Generales
 
             Select Case Replace(Replace(sFormatOrigen, "/", "-"), ".", "-")
                 Case "AMD"
-                    sDia = Mid(sFec, 7, 2)
-                    sMes = Mid(sFec, 5, 2)
-                    sAno = Mid(sFec, 1, 4)
+                    iDia = Mid(sFec, 7, 2)
+                    iMes = Mid(sFec, 5, 2)
+                    iAno = Mid(sFec, 1, 4)
                 Case "DMA"
-                    sDia = Mid(sFec, 1, 2)
-                    sMes = Mid(sFec, 3, 2)
-                    sAno = Mid(sFec, 5, 4)
+                    iDia = Mid(sFec, 1, 2)
+                    iMes = Mid(sFec, 3, 2)
+                    iAno = Mid(sFec, 5, 4)
                 Case "A-M-D"
                     Dim sTmp() As String
                     sTmp = Split(sFec, "-")
 
-                    sDia = sTmp(2)
-                    sMes = sTmp(1)
-                    sAno = sTmp(0)
+                    iDia = sTmp(2)
+                    iMes = sTmp(1)
+                    iAno = sTmp(0)
                 Case "D-M-A"
                     Dim sTmp() As String
                     sTmp = Split(sFec, "-")
 
-                    sDia = sTmp(0)
-                    sMes = sTmp(1)
-                    sAno = sTmp(2)
+                    iDia = sTmp(0)
+                    iMes = sTmp(1)
+                    iAno = sTmp(2)
             End Select
 
             ' DateSerial carries extra days over month and year ends, so day 30 of month 1 plus 3
@@ -605,8 +605,8 @@ Module Modulos_Generales
             ' String uses the current culture's short date format. That text is then read as
             ' D/M/A, so the result only lines up where that format puts the day first and a
             ' four-digit year last.
-            sFec = DateSerial(sAno, sMes, sDia + iNroDias)
-            Fechas_Sumar_Dias = Formatear_Fechas(sFec, "D/M/A", sFormatDestion)
+            sFec = DateSerial(iAno, iMes, iDia + iNroDias)
+            Fechas_Sumar_Dias = Formatear_Fechas(sFec, "D/M/A", sFormatDestino)
         End If
     End Function
     ''' <summary>
@@ -615,7 +615,7 @@ Module Modulos_Generales
     ''' PETA="3,5" PGRAL="102".
     ''' </summary>
     Public Function Get_Atributos_PETA_PGRAL() As String
-        Dim sCodPrPeta As Short, sListaPrPeta As String, sListaPrPos As String
+        Dim iCodPrPeta As Short, sListaPrPeta As String, sListaPrPos As String
         Dim rsTmp As ADODB.Recordset
         Dim sTmpPETA As String, sTmpPGRAL As String
 
@@ -634,20 +634,20 @@ Module Modulos_Generales
                 sTmpPETA = ""
                 sTmpPGRAL = ""
                 Do While Not rsTmp.EOF
-                    sCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
+                    iCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
 
-                    If sCodPrPeta > 100 Then
+                    If iCodPrPeta > 100 Then
                         If Trim(sTmpPGRAL) <> "" Then
                             sTmpPGRAL = sTmpPGRAL & ","
                         End If
 
-                        sTmpPGRAL = sTmpPGRAL & Trim(sCodPrPeta)
+                        sTmpPGRAL = sTmpPGRAL & Trim(iCodPrPeta)
                     Else
                         If Trim(sTmpPETA) <> "" Then
                             sTmpPETA = sTmpPETA & ","
                         End If
 
-                        sTmpPETA = sTmpPETA & Trim(sCodPrPeta)
+                        sTmpPETA = sTmpPETA & Trim(iCodPrPeta)
                     End If
 
                     rsTmp.MoveNext()
@@ -669,20 +669,20 @@ Module Modulos_Generales
                         sTmpPETA = ""
                         sTmpPGRAL = ""
                         Do While Not rsTmp.EOF
-                            sCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
+                            iCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
 
-                            If sCodPrPeta > 100 Then
+                            If iCodPrPeta > 100 Then
                                 If Trim(sTmpPGRAL) <> "" Then
                                     sTmpPGRAL = sTmpPGRAL & ","
                                 End If
 
-                                sTmpPGRAL = sTmpPGRAL & Trim(sCodPrPeta)
+                                sTmpPGRAL = sTmpPGRAL & Trim(iCodPrPeta)
                             Else
                                 If Trim(sTmpPETA) <> "" Then
                                     sTmpPETA = sTmpPETA & ","
                                 End If
 
-                                sTmpPETA = sTmpPETA & Trim(sCodPrPeta)
+                                sTmpPETA = sTmpPETA & Trim(iCodPrPeta)
                             End If
 
                             rsTmp.MoveNext()
@@ -704,20 +704,20 @@ Module Modulos_Generales
                         sTmpPETA = ""
                         sTmpPGRAL = ""
                         Do While Not rsTmp.EOF
-                            sCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
+                            iCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
 
-                            If sCodPrPeta > 100 Then
+                            If iCodPrPeta > 100 Then
                                 If Trim(sTmpPGRAL) <> "" Then
                                     sTmpPGRAL = sTmpPGRAL & ","
                                 End If
 
-                                sTmpPGRAL = sTmpPGRAL & Trim(sCodPrPeta)
+                                sTmpPGRAL = sTmpPGRAL & Trim(iCodPrPeta)
                             Else
                                 If Trim(sTmpPETA) <> "" Then
                                     sTmpPETA = sTmpPETA & ","
                                 End If
 
-                                sTmpPETA = sTmpPETA & Trim(sCodPrPeta)
+                                sTmpPETA = sTmpPETA & Trim(iCodPrPeta)
                             End If
 
                             rsTmp.MoveNext()
@@ -747,20 +747,20 @@ Module Modulos_Generales
                 sTmpPETA = ""
                 sTmpPGRAL = ""
                 Do While Not rsTmp.EOF
-                    sCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
+                    iCodPrPeta = Math.Abs(rsTmp.Fields("idPruebaUnico").Value)
 
-                    If sCodPrPeta > 100 Then
+                    If iCodPrPeta > 100 Then
                         If Trim(sTmpPGRAL) <> "" Then
                             sTmpPGRAL = sTmpPGRAL & ","
                         End If
 
-                        sTmpPGRAL = sTmpPGRAL & Trim(sCodPrPeta)
+                        sTmpPGRAL = sTmpPGRAL & Trim(iCodPrPeta)
                     Else
                         If Trim(sTmpPETA) <> "" Then
                             sTmpPETA = sTmpPETA & ","
                         End If
 
-                        sTmpPETA = sTmpPETA & Trim(sCodPrPeta)
+                        sTmpPETA = sTmpPETA & Trim(iCodPrPeta)
                     End If
 
                     rsTmp.MoveNext()

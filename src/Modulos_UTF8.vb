@@ -7,20 +7,15 @@ Module Modulos_UTF8
 
     Public Function ANSI_To_UTF8(ByVal sAnsi As String) As String
 
-        Dim sUTF8 As String
-
         ' & has to be escaped first; done after < and >, it would turn their &lt; and &gt; into
         ' &amp;lt; and &amp;gt;.
-        Dim sAlias As String = Replace(sAnsi, "&", "&amp;")
-        sAlias = Replace(sAlias, "<", "&lt;")
-        sAlias = Replace(sAlias, ">", "&gt;")
+        Dim sUTF8 As String = Replace(sAnsi, "&", "&amp;")
+        sUTF8 = Replace(sUTF8, "<", "&lt;")
+        sUTF8 = Replace(sUTF8, ">", "&gt;")
         ' Output goes inside double-quoted XML attributes, so " becomes '.
-        sAlias = Replace(sAlias, Chr(34), "'")
+        sUTF8 = Replace(sUTF8, Chr(34), "'")
         '         EL VERDADERO SIMBOLO ---> "
         '         CONVIENE USAR '
-
-        sUTF8 = sAlias
-
 
         Return sUTF8
 

@@ -328,9 +328,9 @@ Module Modulos_Xml_POB
     ''' </summary>
     Public Function Sacar_Estadisticas_Partido_Equipo(ByVal idEquipo As Integer, ByVal idCal As Integer, ByVal sCampoTabla As String) As String
         Dim RS1 As ADODB.Recordset
-        Dim iRes As String
+        Dim sRes As String
 
-        iRes = "0"
+        sRes = "0"
         If Trim(sCampoTabla) <> "" Then
             sql = "SELECT " & sCampoTabla & " FROM Estadisticas_OD_Equipos_Partidos"
             sql = sql & " WHERE idCompe = " & Trim(Datos_Compe.idCompe)
@@ -340,13 +340,13 @@ Module Modulos_Xml_POB
             RS1 = New ADODB.Recordset
             RS1.Open(sql, bdMySQL)
             If Not RS1.EOF Then
-                iRes = Trim(RS1(0).Value)
+                sRes = Trim(RS1(0).Value)
             End If
             RS1.Close()
             RS1 = Nothing
         End If
 
-        Sacar_Estadisticas_Partido_Equipo = iRes
+        Sacar_Estadisticas_Partido_Equipo = sRes
     End Function
 
     ''' <summary>
@@ -357,7 +357,6 @@ Module Modulos_Xml_POB
         Dim DJG As Short
         Dim RS As ADODB.Recordset
         Dim RS1 As ADODB.Recordset
-        Dim Err As Exception
 
         Dim DE0, DEF0 As Object
 
@@ -442,7 +441,7 @@ Module Modulos_Xml_POB
             Loop
             RS.Close()
             RS = Nothing
-        Catch Err
+        Catch ex As Exception
             ' The error is passed on, so a file missing players is not published.
             If Not RS1 Is Nothing Then RS1.Close()
             RS.Close()
@@ -457,9 +456,9 @@ Module Modulos_Xml_POB
     ''' </summary>
     Public Function Sacar_Estadisticas_Partido_Jugador(ByVal idEquipo As Integer, ByVal idJugador As Integer, ByVal idCal As Integer, ByVal sCampoTabla As String) As String
         Dim RS1 As ADODB.Recordset
-        Dim iRes As String
+        Dim sRes As String
 
-        iRes = "0"
+        sRes = "0"
         sql = "SELECT " & sCampoTabla & " FROM Estadisticas_OD_Jugadores_Partidos"
         sql = sql & " WHERE idCompe = " & Trim(Datos_Compe.idCompe)
         sql = sql & "   AND idCal   = " & Trim(idCal)
@@ -468,12 +467,12 @@ Module Modulos_Xml_POB
         RS1 = New ADODB.Recordset
         RS1.Open(sql, bdMySQL)
         If Not RS1.EOF Then
-            iRes = Trim(RS1(0).Value)
+            sRes = Trim(RS1(0).Value)
         End If
         RS1.Close()
         RS1 = Nothing
 
-        Sacar_Estadisticas_Partido_Jugador = iRes
+        Sacar_Estadisticas_Partido_Jugador = sRes
     End Function
 
     ''' <summary>

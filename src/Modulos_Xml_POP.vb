@@ -19,7 +19,7 @@ Module Modulos_Xml_POP
     Public Function POP_Generar(ByRef sMensaje As String) As Short
 
         Dim bTodo As Boolean
-        Dim sSubDiresctorio As String
+        Dim sSubDirectorio As String
 
         ' 0 on success, -9999 when the node check fails, -2003 when a copy fails.
         POP_Generar = 0
@@ -37,10 +37,10 @@ Module Modulos_Xml_POP
 
         ' ABRIR STREAM
         '-------------
-        sSubDiresctorio = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
+        sSubDirectorio = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
         ' False overwrites any earlier file of the same name. Encoding.UTF8 also writes a
         ' byte-order mark before the declaration.
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sSubDiresctorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
 
         Try
         streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
@@ -81,7 +81,7 @@ Module Modulos_Xml_POP
         '------------------------------------------------------------------------------
 
         sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & _
-                                       sSubDiresctorio & _
+                                       sSubDirectorio & _
                                        sFichero_XML, _
                                        "<Partido>,<DG,<EquipoLocal,<EquipoLocal,<EquipoVisitante")
         ' A non-empty message means a required node is missing. The file then stays only in the
@@ -106,9 +106,9 @@ Module Modulos_Xml_POP
             ' COPIAR EL FICHERO EN EL DIRECTORIO "O"
             '--------------------------------------
             Try
-                FileCopy(Datos_DLL.Unidad_Almacen & sSubDiresctorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
             Catch ex As Exception
-                sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDiresctorio & _
+                sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & _
                            sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & _
                            Datos_DLL.Directorio_OnLine & sFichero_XML
                 ' The first failed copy ends the function, so copies already made stay in the
@@ -124,9 +124,9 @@ Module Modulos_Xml_POP
                 ' Replace with count -1 changes every "POP_" in the name, so POP_00123... becomes
                 ' PO2_00123.... If TipoXml is not POP, the name stays the same and this copy
                 ' targets the same file as the one above.
-                FileCopy(Datos_DLL.Unidad_Almacen & sSubDiresctorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO2_",, -1))
+                FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO2_",, -1))
             Catch ex As Exception
-                sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDiresctorio & _
+                sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & _
                            sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & _
                            Datos_DLL.Directorio_OnLine & sFichero_XML
                 POP_Generar = -2003
@@ -137,9 +137,9 @@ Module Modulos_Xml_POP
         ' COPIAR EL FICHERO EN EL DIRECTORIO "P"
         '--------------------------------------
         Try
-            FileCopy(Datos_DLL.Unidad_Almacen & sSubDiresctorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO3_",, -1))
+            FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO3_",, -1))
         Catch ex As Exception
-            sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDiresctorio & _
+            sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & _
                        sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & _
                        Datos_DLL.Directorio_OnLine & sFichero_XML
             POP_Generar = -2003
@@ -375,7 +375,7 @@ Module Modulos_Xml_POP
         ' OBJETO: Seccion Jugadores
         ' FECHA ACTUALIZADO 06/02/2009
 
-        Dim SQLConv As ADODB.Recordset
+        Dim rsConv As ADODB.Recordset
         Dim sCampo As Object, sDemar As String
         Dim s As Short, sPst As String
 
@@ -403,25 +403,25 @@ Module Modulos_Xml_POP
         sql = sql & "   AND idPuesto IN (1,10)"
         ' Ordering by idPuesto puts all starters before the substitutes.
         sql = sql & " ORDER BY idPuesto, idPosicion, idDemarcacion, nbJugador"
-        SQLConv = New ADODB.Recordset
-        SQLConv.Open(sql, bdMySQL)
+        rsConv = New ADODB.Recordset
+        rsConv.Open(sql, bdMySQL)
 
 
         Try
-        Do While SQLConv.EOF = False
+        Do While rsConv.EOF = False
 
             ' Dorsal
             '-------
-            sLinea = "<Jugador Dorsal=" & Chr(34) & Trim(SQLConv.Fields("Dorsal").Value) & Chr(34)
+            sLinea = "<Jugador Dorsal=" & Chr(34) & Trim(rsConv.Fields("Dorsal").Value) & Chr(34)
 
             ' NID
-            sLinea = sLinea & " NID=" & Chr(34) & String.Format("{0:00000}", SQLConv.Fields("idJugador").Value) & Chr(34)
+            sLinea = sLinea & " NID=" & Chr(34) & String.Format("{0:00000}", rsConv.Fields("idJugador").Value) & Chr(34)
 
             ' Nb
-            sLinea = sLinea & " Nb=" & Chr(34) & ANSI_To_UTF8(Trim(SQLConv.Fields("nbJugador").Value)) & Chr(34)
+            sLinea = sLinea & " Nb=" & Chr(34) & ANSI_To_UTF8(Trim(rsConv.Fields("nbJugador").Value)) & Chr(34)
 
             ' Pst
-            Select Case SQLConv.Fields("idPuesto").Value
+            Select Case rsConv.Fields("idPuesto").Value
                 Case 1
                     sPst = "T"
                 Case 10
@@ -432,7 +432,7 @@ Module Modulos_Xml_POP
             End Select
 
             ' Dem
-            Select Case SQLConv.Fields("idDemarcacion").Value
+            Select Case rsConv.Fields("idDemarcacion").Value
                 Case 1
                     sDemar = "P"
                 Case 2
@@ -449,7 +449,7 @@ Module Modulos_Xml_POP
             sLinea = sLinea & " Pst=" & Chr(34) & Trim(sPst) & Chr(34)      ' Puesto
             sLinea = sLinea & " Dem=" & Chr(34) & Trim(sDemar) & Chr(34)    ' Demarcacion
 
-            sLinea = sLinea & " PS=" & Chr(34) & Trim(SQLConv.Fields("idPosicion").Value) & Chr(34)
+            sLinea = sLinea & " PS=" & Chr(34) & Trim(rsConv.Fields("idPosicion").Value) & Chr(34)
 
             ' 33 player statistics, all written as "0".
             For s = 0 To UBound(sCampo)
@@ -460,12 +460,12 @@ Module Modulos_Xml_POP
             streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
             ' Without MoveNext the loop never reaches EOF.
-            SQLConv.MoveNext()
+            rsConv.MoveNext()
         Loop
         Finally
-            SQLConv.Close()
+            rsConv.Close()
         End Try
-        SQLConv = Nothing
+        rsConv = Nothing
 
     End Sub
 

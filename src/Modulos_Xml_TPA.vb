@@ -12,7 +12,7 @@ Module Modulos_Xml_TPA
     ''' </summary>
     Public Function TPA_Generar(ByRef sMensaje As String) As Short
 
-        Dim bd As ADODB.Recordset
+        Dim rsTmp As ADODB.Recordset
         Dim Directorio_Almacen As String
 
         TPA_Generar = 0
@@ -63,33 +63,33 @@ Module Modulos_Xml_TPA
             sql = sql & " FROM Paises"
             sql = sql & " ORDER BY nbPais"
 
-            bd = New ADODB.Recordset
-            bd.Open(sql, bdMySQL)
+            rsTmp = New ADODB.Recordset
+            rsTmp.Open(sql, bdMySQL)
 
             streamWriter.WriteLine(Chr(9) & "<Paises>")
-            Do While bd.EOF = False
+            Do While rsTmp.EOF = False
 
-                sLinea = "<PAIS IDGS=""" & Microsoft.VisualBasic.Trim(bd.Fields("idPais").Value) & """ "
+                sLinea = "<PAIS IDGS=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idPais").Value) & """ "
                 ' NB is the upper-cased country name, while NBGS keeps the name as stored.
-                sLinea = sLinea & "NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(UCase(bd.Fields("nbPais").Value))) & """ "
-                sLinea = sLinea & "NBGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("nbPais").Value)) & """ "
-                sLinea = sLinea & "NBCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("nbPaisINT").Value)) & """ "
-                sLinea = sLinea & "SIGLASGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("Pais").Value)) & """ "
-                sLinea = sLinea & "SIGLASCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("PaisINT").Value)) & """ "
-                sLinea = sLinea & "IDISO3166=""" & Microsoft.VisualBasic.Trim(bd.Fields("IdpaisISO").Value) & """ "
-                sLinea = sLinea & "SISO3166=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("AlfaISO3").Value)) & """ "
-                sLinea = sLinea & "NBPOR=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("nbPaisPOR").Value)) & """ "
+                sLinea = sLinea & "NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(UCase(rsTmp.Fields("nbPais").Value))) & """ "
+                sLinea = sLinea & "NBGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPais").Value)) & """ "
+                sLinea = sLinea & "NBCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPaisINT").Value)) & """ "
+                sLinea = sLinea & "SIGLASGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("Pais").Value)) & """ "
+                sLinea = sLinea & "SIGLASCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("PaisINT").Value)) & """ "
+                sLinea = sLinea & "IDISO3166=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("IdpaisISO").Value) & """ "
+                sLinea = sLinea & "SISO3166=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("AlfaISO3").Value)) & """ "
+                sLinea = sLinea & "NBPOR=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPaisPOR").Value)) & """ "
                 sLinea = sLinea & "></PAIS>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
-                bd.MoveNext()
+                rsTmp.MoveNext()
 
             Loop
 
             streamWriter.WriteLine(Chr(9) & "</Paises>")
 
-            bd.Close()
-            bd = Nothing
+            rsTmp.Close()
+            rsTmp = Nothing
 
             'TELEVISIONES(FUTURO DEPRECATED)
 
@@ -105,27 +105,27 @@ Module Modulos_Xml_TPA
             sql = sql & " WHERE idTipo = 12"
             sql = sql & " ORDER BY idConcepto"
 
-            bd = New ADODB.Recordset
-            bd.Open(sql, bdMySQL)
+            rsTmp = New ADODB.Recordset
+            rsTmp.Open(sql, bdMySQL)
 
             streamWriter.WriteLine(Chr(9) & "<CatAgencia>")
 
-            Do While bd.EOF = False
+            Do While rsTmp.EOF = False
 
-                sLinea = "<CAT ID=""" & Microsoft.VisualBasic.Trim(bd.Fields("IdConcepto").Value) & """"
-                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("nbConcepto").Value)) & """"
-                sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("abrConcepto").Value)) & """"
+                sLinea = "<CAT ID=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("IdConcepto").Value) & """"
+                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbConcepto").Value)) & """"
+                sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("abrConcepto").Value)) & """"
                 sLinea = sLinea & "></CAT>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
-                bd.MoveNext()
+                rsTmp.MoveNext()
 
             Loop
 
             streamWriter.WriteLine(Chr(9) & "</CatAgencia>")
 
-            bd.Close()
-            bd = Nothing
+            rsTmp.Close()
+            rsTmp = Nothing
 
             'TimeZones
 
@@ -136,30 +136,30 @@ Module Modulos_Xml_TPA
             sql = sql & " FROM TimeZones "
             sql = sql & " ORDER BY idZona"
 
-            bd = New ADODB.Recordset
-            bd.Open(sql, bdMySQL)
+            rsTmp = New ADODB.Recordset
+            rsTmp.Open(sql, bdMySQL)
 
             sLinea = "<TimeZones>"
             streamWriter.WriteLine(Chr(9) & sLinea)
 
-            Do While bd.EOF = False
+            Do While rsTmp.EOF = False
 
-                sLinea = "<TZ IDTZ=""" & Microsoft.VisualBasic.Trim(bd.Fields("idZona").Value) & """"
-                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("Pais_Zona").Value)) & """"
-                sLinea = sLinea & " IDISO3166=""" & Microsoft.VisualBasic.Trim(bd.Fields("idPaisISO").Value) & """"
-                sLinea = sLinea & " LL=""" & Microsoft.VisualBasic.Trim(bd.Fields("LatLong").Value) & """"
+                sLinea = "<TZ IDTZ=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idZona").Value) & """"
+                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("Pais_Zona").Value)) & """"
+                sLinea = sLinea & " IDISO3166=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idPaisISO").Value) & """"
+                sLinea = sLinea & " LL=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("LatLong").Value) & """"
                 sLinea = sLinea & "></TZ>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
-                bd.MoveNext()
+                rsTmp.MoveNext()
 
             Loop
 
             sLinea = "</TimeZones>"
             streamWriter.WriteLine(Chr(9) & sLinea)
 
-            bd.Close()
-            bd = Nothing
+            rsTmp.Close()
+            rsTmp = Nothing
 
             'FINAL
 
@@ -203,7 +203,7 @@ Module Modulos_Xml_TPA
                 streamWriter.Close()
                 streamWriter = Nothing
             End If
-            If Not bd Is Nothing Then bd.Close()
+            If Not rsTmp Is Nothing Then rsTmp.Close()
             TPA_Generar = -3000
             sMensaje = ex.ToString
         End Try

@@ -101,45 +101,45 @@ Module Modulos_Xml_TTV
         sql = sql & " WHERE idClase = 1"
         sql = sql & " ORDER BY idTV"
 
-        Dim bd As New ADODB.Recordset
+        Dim rsTmp As New ADODB.Recordset
 
-        bd.Open(sql, bdMySQL)
+        rsTmp.Open(sql, bdMySQL)
         Try
 
         sLinea = "<Teles>"
         streamWriter.WriteLine(Chr(9) & sLinea)
 
-        Do While bd.EOF = False
+        Do While rsTmp.EOF = False
 
             'CASO GENERAL
-            sLinea = "<TELE ID=""" & Microsoft.VisualBasic.Trim(bd.Fields("idTV").Value) & """"
-            sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("nbTV").Value)) & """"
-            sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(bd.Fields("abrTV").Value)) & """"
+            sLinea = "<TELE ID=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idTV").Value) & """"
+            sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbTV").Value)) & """"
+            sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("abrTV").Value)) & """"
             ' Type 1 writes an empty CTVS. Any other type besides 1 and 2 writes no CTVS attribute
             ' at all.
-            Select Case bd.Fields("idTipo").Value
+            Select Case rsTmp.Fields("idTipo").Value
                 Case 1 'GENERAL
                     sLinea = sLinea & " CTVS="""""
                 Case 2 'PJ - Programas de Juego
                     ' This drops the first and last character, so ",3,7," becomes "3,7". The value
                     ' needs at least two characters, because a shorter one makes the Mid length
                     ' negative and raises an error.
-                    sLinea = sLinea & " CTVS=""" & Mid(bd.Fields("idsTelevisiones").Value, 2, Len(bd.Fields("idsTelevisiones").Value) - 2) & """"
+                    sLinea = sLinea & " CTVS=""" & Mid(rsTmp.Fields("idsTelevisiones").Value, 2, Len(rsTmp.Fields("idsTelevisiones").Value) - 2) & """"
             End Select
 
             sLinea = sLinea & "></TELE>"
             streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
-            bd.MoveNext()
+            rsTmp.MoveNext()
 
         Loop
 
         sLinea = "</Teles>"
         streamWriter.WriteLine(Chr(9) & sLinea)
         Finally
-            bd.Close()
+            rsTmp.Close()
         End Try
-        bd = Nothing
+        rsTmp = Nothing
 
 
     End Sub
