@@ -158,8 +158,8 @@ Module Modulos_Generales
         ' The outer join keeps the fixture when it has no Estadios row.
         sql = sql & " LEFT OUTER JOIN Estadios EST ON EST.idEstadio = CAL.idEstadio"
         sql = sql & " LEFT OUTER JOIN Televisiones TV  ON TV.idTV = CAL.idTV"
-        sql = sql & "                                 AND TV.idClase = " & Trim(1)
-        sql = sql & "                                 AND TV.idCategoria = " & Trim(1)
+        sql = sql & "                                 AND TV.idClase = 1"
+        sql = sql & "                                 AND TV.idCategoria = 1"
         sql = sql & " WHERE idCompe = " & Trim(iCom)
         sql = sql & "   AND idCal = " & Trim(idCal)
 

@@ -17,11 +17,7 @@ Module Modulos_QUI
         End If
         Sacar_Datos_Competicion(Datos_Param.iCom)
 
-        Dim Ret As Short = ACTUALIZA_QUI_Actualiza_Estado(sMensaje)
-
-        If Ret < 0 Then Return Ret
-
-        Return Ret
+        Return ACTUALIZA_QUI_Actualiza_Estado(sMensaje)
 
     End Function
 
@@ -212,8 +208,8 @@ Module Modulos_QUI
         Dim Rs_Competiciones As ADODB.Recordset
 
         sql = "SELECT * FROM Competiciones"
-        sql = sql & " WHERE idEstado = " & Trim(0)
-        sql = sql & "   AND idTipoCompe = " & Trim(10)          'Quiniela
+        sql = sql & " WHERE idEstado = 0"
+        sql = sql & "   AND idTipoCompe = 10"          'Quiniela
 
         Rs_Competiciones = New ADODB.Recordset
         Rs_Competiciones.Open(sql, bdMySQL)

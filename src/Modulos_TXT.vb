@@ -20,9 +20,7 @@ Module Modulos_Txt
 			SacarUltimaJornadaJugada(Datos_Compe.idCompe)
 		End If
 
-		Dim iRet As Short = TX1_Generar(sMensaje)
-
-		Return iRet
+		Return TX1_Generar(sMensaje)
 
 	End Function
 
@@ -259,7 +257,7 @@ Module Modulos_Txt
 		SacarAliasEquipo = nbEquipo
 
 		sql = "SELECT nbAlias FROM Alias"
-		sql = sql & " WHERE idTipoItem = " & Trim(2)
+		sql = sql & " WHERE idTipoItem = 2"
 		sql = sql & "  AND idItem = " & Trim(idEquipo)
 		sql = sql & "  AND idAlias = " & Trim(idAlias)
 

@@ -146,7 +146,7 @@ Module Modulos_Xml_ALI
 
                 sql = "SELECT * FROM Alias"
                 ' Team aliases use idTipoItem 2; competitions use 1 and venues use 3.
-                sql = sql & " WHERE idTipoItem = " & Trim(2)
+                sql = sql & " WHERE idTipoItem = 2"
                 sql = sql & "   AND idItem = " & Trim(rstEquipos!idEquipo)
                 sql = sql & "   AND idAlias = " & lAlias(iAlias)
                 sql = sql & " ORDER BY idAlias"
@@ -271,7 +271,7 @@ Module Modulos_Xml_ALI
             For iAlias As Int16 = 0 To UBound(lAlias)
 
                 sql = "SELECT * FROM Alias"
-                sql = sql & " WHERE idTipoItem = " & Trim(3)
+                sql = sql & " WHERE idTipoItem = 3"
                 sql = sql & "   AND idItem = " & Trim(rstGP!idEstadio)
                 sql = sql + "   AND idAlias = " + lAlias(iAlias)
                 sql = sql & " ORDER BY idAlias"
@@ -314,7 +314,7 @@ Module Modulos_Xml_ALI
         Dim rst As ADODB.Recordset
 
         sql = "SELECT * FROM Alias"
-        sql = sql & " WHERE idTipoItem = " & Trim(1)
+        sql = sql & " WHERE idTipoItem = 1"
         sql = sql & "   AND idItem = " & Trim(idCom)
         sql = sql & "   AND idAlias = " & Trim(iAlias)
 

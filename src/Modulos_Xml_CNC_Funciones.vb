@@ -165,7 +165,6 @@ Module Modulos_Xml_CNC_Funciones
     Dim rsTmp As Recordset
     '
     Dim iPOC_L, iPOC_V As Short
-    Dim sRet As String
     '
     sql = "SELECT * FROM Calendario "
     sql = sql & " WHERE idCompe = " & Datos_Compe.idCompe.ToString()
@@ -209,9 +208,7 @@ Module Modulos_Xml_CNC_Funciones
     rsTmp.Close()
     rsTmp = Nothing
 
-    sRet = " PL=" & Chr(34) & iPOC_L.ToString() & Chr(34) & " PV=" & Chr(34) & iPOC_V.ToString() & Chr(34)
-
-    Get_Atributos_NVISTORAS = sRet
+    Get_Atributos_NVISTORAS = " PL=" & Chr(34) & iPOC_L.ToString() & Chr(34) & " PV=" & Chr(34) & iPOC_V.ToString() & Chr(34)
   End Function
   Public Sub Get_Arbitros_Partido(idCal As Integer)
     ' Four slots, reset to 0 and "" so a match with fewer referees leaves no stale names. A fifth
@@ -330,13 +327,11 @@ Module Modulos_Xml_CNC_Funciones
 
   Public Function Get_Atributos_CON3_CON4(ByVal rsTmp As ADODB.Recordset) As String
     Dim PaisLOC, PaisLOC2, PaisVIS, PaisVIS2 As String
-    Dim sRet As String
 
     PaisLOC = ""
     PaisVIS = ""
     PaisLOC2 = ""
     PaisVIS2 = ""
-    sRet = ""
     '
     Select Case Datos_Compe.idDeporte
       Case 12, 112, 212, 19, 119, 219, 72, 172, 272
@@ -356,9 +351,7 @@ Module Modulos_Xml_CNC_Funciones
         PaisLOC = str_Datos_Equipo_Loc.PaisCOI
         PaisVIS = str_Datos_Equipo_Vis.PaisCOI
     End Select
-    sRet = " CON3=" & Chr(34) & ANSI_To_UTF8(PaisLOC & PaisLOC2) & Chr(34) & " CON4=" & Chr(34) & ANSI_To_UTF8(PaisVIS & PaisVIS2) & Chr(34)
-
-    Get_Atributos_CON3_CON4 = sRet
+    Get_Atributos_CON3_CON4 = " CON3=" & Chr(34) & ANSI_To_UTF8(PaisLOC & PaisLOC2) & Chr(34) & " CON4=" & Chr(34) & ANSI_To_UTF8(PaisVIS & PaisVIS2) & Chr(34)
   End Function
 
   Public Function Get_Atributos_CONP(ByVal rsTmp As ADODB.Recordset) As String
@@ -381,17 +374,15 @@ Module Modulos_Xml_CNC_Funciones
           sRet = sRet & "-"
           sRet = sRet & Trim(rsTmp.Fields("ResV" & iINV.ToString()).Value)
         Next
-        sRet = " CONP=" & Chr(34) & sRet & Chr(34)
-        Get_Atributos_CONP = sRet
+        Get_Atributos_CONP = " CONP=" & Chr(34) & sRet & Chr(34)
     End Select
     '
   End Function
 
   Public Function Get_Atributos_CON2_CONG(ByVal rsTmp As ADODB.Recordset) As String
-    Dim sCon2, sCodG, sRet, sClf As String
+    Dim sCon2, sCodG, sClf As String
     sCon2 = ""
     sCodG = ""
-    sRet = ""
     '
     sClf = Trim(rsTmp.Fields("Clf").Value)
     '
@@ -413,8 +404,7 @@ Module Modulos_Xml_CNC_Funciones
       sCon2 = Trim(rsTmp.Fields("Clf").Value)
       sCodG = ""
     End If
-    sRet = " CON2=" & Chr(34) & ANSI_To_UTF8(sCon2) & Chr(34) & " CODG=" & Chr(34) & Trim(sCodG) & Chr(34)
-    Get_Atributos_CON2_CONG = sRet
+    Get_Atributos_CON2_CONG = " CON2=" & Chr(34) & ANSI_To_UTF8(sCon2) & Chr(34) & " CODG=" & Chr(34) & Trim(sCodG) & Chr(34)
   End Function
 
   Public Function Get_Atributos_CON1(ByVal rsTmp As ADODB.Recordset, ByVal sTipoXml As String) As String

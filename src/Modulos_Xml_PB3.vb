@@ -248,8 +248,6 @@ Module Modulos_Xml_PB3
 							tRecEst = Math.Round(rsTemp1.Fields(t_Columnas_Jugadores(j).attrPB3).Value)
 							If Not IsDBNull(rsTemp1.Fields(t_Columnas_Jugadores(j).attrPB3).Value) Then
 								sLinea = sLinea & Trim(tRecEst)
-							Else
-								sLinea = sLinea & ""
 							End If
 							sLinea = sLinea & Chr(34)
 						Next

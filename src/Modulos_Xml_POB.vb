@@ -2,16 +2,11 @@ Imports System.IO
 
 Module Modulos_Xml_POB
     Public Function POB_Preparar(ByRef sMensaje As String) As Short
-        Dim iRes As Short
-        iRes = 0
-
         ' POB_Generar reads Datos_PAR and Datos_Compe throughout, and it is called only after
         ' Sacar_Datos_Partido.
         Call Sacar_Datos_Partido(Datos_Param.iCom, Datos_Param.idCal)
 
-        iRes = POB_Generar(sMensaje)
-
-        POB_Preparar = iRes
+        POB_Preparar = POB_Generar(sMensaje)
     End Function
 
     ''' <summary>

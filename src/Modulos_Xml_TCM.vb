@@ -217,8 +217,7 @@ Module Modulos_Xml_TCM
             Case "TCM"
                 sql = sql & " WHERE idEstado = 0"
             Case "TCMF"
-                ' Trim on a number only turns it into text, giving "IN (1,101)".
-                sql = sql & " WHERE idDeporte IN (" & Trim(1) & "," & Trim(101) & ")"
+                sql = sql & " WHERE idDeporte IN (1,101)"
             Case "TCMT"
         End Select
         sql = sql & " ORDER BY idCompe"
