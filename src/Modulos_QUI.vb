@@ -63,7 +63,7 @@ Module Modulos_QUI
         Rs_Quiniela = New ADODB.Recordset
         ' adOpenDynamic with adLockOptimistic, so the rows can be written back through Update
         ' below.
-        Rs_Quiniela.Open(sql, bdMySQL, 2, 3)
+        Rs_Quiniela.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
         n_Total = 0
         Do While Rs_Quiniela.EOF = False
