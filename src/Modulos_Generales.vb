@@ -209,7 +209,7 @@ Module Modulos_Generales
     ''' pair that differs.
     ''' </summary>
     Public Function Comprobar_Nodos_Xml(ByVal sFic As String, ByVal sNodosIni As String) As String
-        Dim bSalir As String
+        Dim bSalir As Boolean
         Dim x As Short
         Dim Punto As Integer, sResto As String
         Dim sNodos() As String, sNodosF() As String, aCoincidencias1() As Integer, aCoincidencias2() As Integer
@@ -239,7 +239,7 @@ Module Modulos_Generales
 
         For x = 0 To sNodos.Length - 1
             bSalir = False : sResto = sCadena
-            Do While Not CBool(bSalir)
+            Do While Not bSalir
                 ' This is a plain substring count, so "<Equipo" also counts "<Equipos". Each entry
                 ' needs to match only its own tag.
                 Punto = InStr(sResto, sNodos(x))
@@ -262,7 +262,7 @@ Module Modulos_Generales
 
         For x = 0 To sNodosF.Length - 1
             bSalir = False : sResto = sCadena
-            Do While Not CBool(bSalir)
+            Do While Not bSalir
                 Punto = InStr(sResto, sNodosF(x))
 
                 If Punto = 0 Then

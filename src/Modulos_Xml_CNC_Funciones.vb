@@ -453,7 +453,6 @@ Module Modulos_Xml_CNC_Funciones
                 Exit For
               End If
             Next
-            sCon1 = ""
             '
             For iP = 1 To iUP
               sPL = rsTmp.Fields("ResL" & iP.ToString()).Value.ToString()   'Partidas Local

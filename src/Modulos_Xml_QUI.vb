@@ -188,7 +188,6 @@ Module Modulos_Xml_QUI
 
     Dim rsCantidades As New Recordset
     rsCantidades.Open(sql, bdMySQL)
-    sCadena = ""
     For iAci = 1 To 6
       ' Builds the A1..A6 and P1..P6 attributes with @A1@-style placeholders that are filled after
       ' the read loop. A slot with no matching row keeps the 0 set below.

@@ -171,7 +171,7 @@ Module Modulos_Xml_TCM
         sql = sql & " WHERE idTipo = 4"
         sql = sql & " ORDER BY idConcepto"
         Dim rsCol As New ADODB.Recordset
-        rsCol.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsCol.Open(sql, bdMySQL)
         Do While rsCol.EOF = False
             sLinea = "<Deporte ID=""" & Trim(rsCol.Fields("idConcepto").Value) & """ "
             sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(rsCol.Fields("nbConcepto").Value)) & """"
@@ -193,7 +193,7 @@ Module Modulos_Xml_TCM
         sql = sql & " WHERE idTipo = 9"
         sql = sql & " ORDER BY idConcepto"
         Dim rsCol As New ADODB.Recordset
-        rsCol.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsCol.Open(sql, bdMySQL)
         Do While rsCol.EOF = False
             sLinea = "<IDM ID=""" & Trim(rsCol.Fields("idConcepto").Value) & """ "
             sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(rsCol.Fields("nbConcepto").Value)) & """"
@@ -222,7 +222,7 @@ Module Modulos_Xml_TCM
         End Select
         sql = sql & " ORDER BY idCompe"
         Dim rsTmp As New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsTmp.Open(sql, bdMySQL)
         Do While rsTmp.EOF = False
             Call TCM_Seccion_Competicion(rsTmp)
             rsTmp.MoveNext()
@@ -237,7 +237,7 @@ Module Modulos_Xml_TCM
         ' IN clause below.
         sql = sql & " WHERE idClienteMaster = " & Datos_Param.iCli.ToString
         Dim rsTmp As New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsTmp.Open(sql, bdMySQL)
         Dim sClientes As String = ""
         Do While rsTmp.EOF = False
             If Trim(sClientes) <> "" Then sClientes = sClientes & ","
@@ -261,7 +261,7 @@ Module Modulos_Xml_TCM
         sql = sql & " WHERE idCliente IN (" & Trim(sClientes) & ")"
         sql = sql & " ORDER BY SER.idCompe"
         rsTmp = New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsTmp.Open(sql, bdMySQL)
         Do While rsTmp.EOF = False
             Call TCM_Seccion_Competicion(rsTmp)
             rsTmp.MoveNext()
@@ -350,7 +350,7 @@ Module Modulos_Xml_TCM
                 sql = sql & " WHERE idCompe = " & Trim(rsCom.Fields("idCompe").Value)
                 sql = sql & " ORDER BY CodFase DESC"
                 Dim rsFase As New ADODB.Recordset
-                rsFase.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+                rsFase.Open(sql, bdMySQL)
                 Do While rsFase.EOF = False
                     sLinea = "<FASE ID=""" & Trim(rsFase.Fields("CodFase").Value) & """"
                     sLinea = sLinea & " GRP=""" & Trim(rsFase.Fields("TGrupos").Value) & """"
@@ -379,7 +379,7 @@ Module Modulos_Xml_TCM
         sql = sql & " WHERE idClienteMaster = " & Trim(Datos_Param.iCli)
         Dim sClientes As String
         Dim rsTmp As New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsTmp.Open(sql, bdMySQL)
         ' With no ClientesMaster row, CLI and IDCLI are still written, but empty, so the DG
         ' element keeps the same attribute set.
         If rsTmp.EOF = False Then
@@ -419,7 +419,7 @@ Module Modulos_Xml_TCM
         ' Sorting by sport first groups the history by sport, then by competition.
         sql = sql & " ORDER BY idDeporte, idCompe"
         Dim rsTmp As New ADODB.Recordset
-        rsTmp.Open(sql, bdMySQL, ADODB.CursorTypeEnum.adOpenUnspecified, ADODB.LockTypeEnum.adLockUnspecified)
+        rsTmp.Open(sql, bdMySQL)
         Do While rsTmp.EOF = False
             sLinea = "<Competicion ID=""" & Trim(rsTmp.Fields("idCompe").Value) & """"
             sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbCompe").Value)) & """"

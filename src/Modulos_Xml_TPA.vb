@@ -40,13 +40,13 @@ Module Modulos_Xml_TPA
             ' second.
             sLinea = sLinea & " TS=""" & String.Format("{0:0000}", Year(Today))
             sLinea = sLinea & String.Format("{0:00}", Month(Today))
-            sLinea = sLinea & String.Format("{0:00}", Microsoft.VisualBasic.DateAndTime.Day(Today))
+            sLinea = sLinea & String.Format("{0:00}", Day(Today))
             sLinea = sLinea & String.Format("{0:00}", Hour(TimeOfDay))
             sLinea = sLinea & String.Format("{0:00}", Minute(TimeOfDay))
             sLinea = sLinea & String.Format("{0:00}", Second(TimeOfDay)) & """"
-            sLinea = sLinea & " DEP=""" & Microsoft.VisualBasic.Trim(Datos_Compe.idDeporte) & """"
-            sLinea = sLinea & " IDUNICO=""" & Microsoft.VisualBasic.Trim(Datos_Compe.idCompeUnico) & """"
-            sLinea = sLinea & " TEMP=""" & Microsoft.VisualBasic.Trim(Datos_Compe.Temporada) & """"
+            sLinea = sLinea & " DEP=""" & Trim(Datos_Compe.idDeporte) & """"
+            sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
+            sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"
             sLinea = sLinea & "></DG>"
             streamWriter.WriteLine(Chr(9) & sLinea)
 
@@ -69,16 +69,16 @@ Module Modulos_Xml_TPA
             streamWriter.WriteLine(Chr(9) & "<Paises>")
             Do While rsTmp.EOF = False
 
-                sLinea = "<PAIS IDGS=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idPais").Value) & """ "
+                sLinea = "<PAIS IDGS=""" & Trim(rsTmp.Fields("idPais").Value) & """ "
                 ' NB is the upper-cased country name, while NBGS keeps the name as stored.
-                sLinea = sLinea & "NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(UCase(rsTmp.Fields("nbPais").Value))) & """ "
-                sLinea = sLinea & "NBGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPais").Value)) & """ "
-                sLinea = sLinea & "NBCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPaisINT").Value)) & """ "
-                sLinea = sLinea & "SIGLASGS=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("Pais").Value)) & """ "
-                sLinea = sLinea & "SIGLASCOI=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("PaisINT").Value)) & """ "
-                sLinea = sLinea & "IDISO3166=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("IdpaisISO").Value) & """ "
-                sLinea = sLinea & "SISO3166=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("AlfaISO3").Value)) & """ "
-                sLinea = sLinea & "NBPOR=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbPaisPOR").Value)) & """ "
+                sLinea = sLinea & "NB=""" & ANSI_To_UTF8(Trim(UCase(rsTmp.Fields("nbPais").Value))) & """ "
+                sLinea = sLinea & "NBGS=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbPais").Value)) & """ "
+                sLinea = sLinea & "NBCOI=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbPaisINT").Value)) & """ "
+                sLinea = sLinea & "SIGLASGS=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("Pais").Value)) & """ "
+                sLinea = sLinea & "SIGLASCOI=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("PaisINT").Value)) & """ "
+                sLinea = sLinea & "IDISO3166=""" & Trim(rsTmp.Fields("IdpaisISO").Value) & """ "
+                sLinea = sLinea & "SISO3166=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("AlfaISO3").Value)) & """ "
+                sLinea = sLinea & "NBPOR=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbPaisPOR").Value)) & """ "
                 sLinea = sLinea & "></PAIS>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
@@ -112,9 +112,9 @@ Module Modulos_Xml_TPA
 
             Do While rsTmp.EOF = False
 
-                sLinea = "<CAT ID=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("IdConcepto").Value) & """"
-                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbConcepto").Value)) & """"
-                sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("abrConcepto").Value)) & """"
+                sLinea = "<CAT ID=""" & Trim(rsTmp.Fields("IdConcepto").Value) & """"
+                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbConcepto").Value)) & """"
+                sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("abrConcepto").Value)) & """"
                 sLinea = sLinea & "></CAT>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
@@ -144,10 +144,10 @@ Module Modulos_Xml_TPA
 
             Do While rsTmp.EOF = False
 
-                sLinea = "<TZ IDTZ=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idZona").Value) & """"
-                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("Pais_Zona").Value)) & """"
-                sLinea = sLinea & " IDISO3166=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idPaisISO").Value) & """"
-                sLinea = sLinea & " LL=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("LatLong").Value) & """"
+                sLinea = "<TZ IDTZ=""" & Trim(rsTmp.Fields("idZona").Value) & """"
+                sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("Pais_Zona").Value)) & """"
+                sLinea = sLinea & " IDISO3166=""" & Trim(rsTmp.Fields("idPaisISO").Value) & """"
+                sLinea = sLinea & " LL=""" & Trim(rsTmp.Fields("LatLong").Value) & """"
                 sLinea = sLinea & "></TZ>"
                 streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 

@@ -30,13 +30,13 @@ Module Modulos_Xml_TTV
             sLinea = sLinea & " FG=""" & Datos_DLL.TipoXml & "_" & String.Format("{0:00000}", Datos_Param.iCom) & ".Xml"""
             sLinea = sLinea & " TS=""" & String.Format("{0:0000}", Year(Today))
             sLinea = sLinea & String.Format("{0:00}", Month(Today))
-            sLinea = sLinea & String.Format("{0:00}", Microsoft.VisualBasic.DateAndTime.Day(Today))
+            sLinea = sLinea & String.Format("{0:00}", Day(Today))
             sLinea = sLinea & String.Format("{0:00}", Hour(TimeOfDay))
             sLinea = sLinea & String.Format("{0:00}", Minute(TimeOfDay))
             sLinea = sLinea & String.Format("{0:00}", Second(TimeOfDay)) & """"
-            sLinea = sLinea & " DEP=""" & Microsoft.VisualBasic.Trim(Datos_Compe.idDeporte) & """"
-            sLinea = sLinea & " IDUNICO=""" & Microsoft.VisualBasic.Trim(Datos_Compe.idCompeUnico) & """"
-            sLinea = sLinea & " TEMP=""" & Microsoft.VisualBasic.Trim(Datos_Compe.Temporada) & """"
+            sLinea = sLinea & " DEP=""" & Trim(Datos_Compe.idDeporte) & """"
+            sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
+            sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"
             sLinea = sLinea & "></DG>"
             streamWriter.WriteLine(Chr(9) & sLinea)
 
@@ -112,9 +112,9 @@ Module Modulos_Xml_TTV
         Do While rsTmp.EOF = False
 
             'CASO GENERAL
-            sLinea = "<TELE ID=""" & Microsoft.VisualBasic.Trim(rsTmp.Fields("idTV").Value) & """"
-            sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("nbTV").Value)) & """"
-            sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Microsoft.VisualBasic.Trim(rsTmp.Fields("abrTV").Value)) & """"
+            sLinea = "<TELE ID=""" & Trim(rsTmp.Fields("idTV").Value) & """"
+            sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("nbTV").Value)) & """"
+            sLinea = sLinea & " NC=""" & ANSI_To_UTF8(Trim(rsTmp.Fields("abrTV").Value)) & """"
             ' Type 1 writes an empty CTVS. Any other type besides 1 and 2 writes no CTVS attribute
             ' at all.
             Select Case rsTmp.Fields("idTipo").Value
