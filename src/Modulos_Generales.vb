@@ -9,9 +9,7 @@ Module Modulos_Generales
     ''' </summary>
     Function Crear_Directorios(ByVal sUnidad As String, ByVal sDirectorio As String) As String
         Dim i As Integer
-        Dim sCodRet As String
         Dim sTmp() As String
-        Dim sCarpeta As String
         Dim sPath As String
 
         Crear_Directorios = ""
@@ -291,7 +289,7 @@ Module Modulos_Generales
     ''' the process, the open fails and the line is dropped.
     ''' </summary>
     Public Sub WriteLog(ByVal Texto As String)
-        Dim sHora As String, Fichero As Integer
+        Dim sHora As String
 
         sHora = TimeOfDay
         ' GUARDAR EN EL ARCHIVO LOG
@@ -615,7 +613,7 @@ Module Modulos_Generales
     ''' PETA="3,5" PGRAL="102".
     ''' </summary>
     Public Function Get_Atributos_PETA_PGRAL() As String
-        Dim iCodPrPeta As Short, sListaPrPeta As String, sListaPrPos As String
+        Dim iCodPrPeta As Short
         Dim rsTmp As ADODB.Recordset
         Dim sTmpPETA As String, sTmpPGRAL As String
 

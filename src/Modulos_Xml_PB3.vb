@@ -2,7 +2,6 @@ Imports System
 Imports ADODB
 Imports System.IO
 Imports System.Text
-Imports System.Text.Encoding
 Imports System.Xml
 
 

@@ -1,5 +1,4 @@
 Imports System.Math
-Imports System.Object
 
 Module Modulos_Xml_POP
     Public Function POP_Preparar(ByRef sMensaje As String) As Short
