@@ -123,7 +123,7 @@ Module Modulos_Xml_POP
                 ' Replace with count -1 changes every "POP_" in the name, so POP_00123... becomes
                 ' PO2_00123.... If TipoXml is not POP, the name stays the same and this copy
                 ' targets the same file as the one above.
-                FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO2_",, -1))
+                FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO2_"))
             Catch ex As Exception
                 sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & _
                            sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & _
@@ -136,7 +136,7 @@ Module Modulos_Xml_POP
         ' COPIAR EL FICHERO EN EL DIRECTORIO "P"
         '--------------------------------------
         Try
-            FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO3_",, -1))
+            FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Replace(sFichero_XML, "POP_", "PO3_"))
         Catch ex As Exception
             sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & _
                        sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & _
